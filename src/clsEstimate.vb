@@ -91,6 +91,44 @@ Partial Public Class clsEstimate
 
     End Function
 
+    ''' <summary>
+    ''' The contract's sales estimate number (SFES...), found through DSDBA.DOCUMENT_XREF as
+    ''' GetEstimateDocNoFromContract selects it for the contract's SO. "" when there is none.
+    ''' </summary>
+    Public Function GetSalesDocumentNo(ByVal dl As PEx.Common.clsDatabaseLogon) As String
+        Dim strDocNo As String = ""
+        Dim cnLookup As New SqlClient.SqlConnection
+        Dim ex As Exception
+        Dim da As SqlClient.SqlDataAdapter
+        Dim ds As New DataSet("dsLookup")
+        Dim dr As DataRow
+
+        If mstrContractNo = "" Then Return ""
+
+        cnLookup.ConnectionString = dl.ConnectString
+        cnLookup.Open()
+
+        Try
+            da = New SqlClient.SqlDataAdapter(GetEstimateDocNoFromContract(mstrContractNo, "SO", True, True), cnLookup)
+            da.Fill(ds, "Lookup")
+
+            For Each dr In ds.Tables(0).Rows
+                If Left(CStr(dr.Item(0)), 4) = "SFES" Then
+                    strDocNo = CStr(dr.Item(0))
+                    Exit For
+                End If
+            Next
+
+        Catch ex
+
+        End Try
+
+        cnLookup.Close()
+
+        GetSalesDocumentNo = strDocNo
+
+    End Function
+
 #End Region
 
 #Region "'Shared' Methods & Functions"
@@ -232,6 +270,8 @@ Partial Public Class clsEstimate
             If ds.Tables(0).Rows.Count = 1 Then
                 strBuyCurrency = CStr(ds.Tables(0).Rows(0).Item(0))
             End If
+
+            blnOK = True
 
             da = Nothing
             ds = Nothing

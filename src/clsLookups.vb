@@ -1195,9 +1195,11 @@ Public Class clsLookups
                             "Select one of the invoices related to this container", _
                             "Melnoro", dtbChooseInv)
 
-                ' Only a positive result counts as linked. strDocumentNos stays "|" on this path
-                ' even when the user makes a choice.
+                ' Only a positive result counts as linked; the chosen pair goes back in strDocumentNos.
                 If intInvoiceID > 0 Then
+                    For Each drLookup In dsLookup.Tables(0).Select("DS = 'SFDS" & intInvoiceID & "'")
+                        strDocumentNos = drLookup("DS") & "|" & drLookup("GR")
+                    Next
                     blnDocsExist = True
                 End If
             End If
@@ -3095,11 +3097,9 @@ Public Class clsLookups
         objConnection.Open()
         Dim strSQL As String = "SELECT TOP 1 ExchangeRate" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_CURRENCYDETAIL" & vbCrLf
-        strSQL = strSQL & " WHERE Currency =" & vbCrLf
-        strSQL = strSQL & " (select currencyID from SQSDBA.M_CURRENCY" & vbCrLf
-        strSQL = strSQL & " where CurrencyCode = @CurrencyCode)" & vbCrLf
-        ' Ascending MaturityDate with TOP 1 takes the row with the earliest maturity.
-        strSQL = strSQL & " ORDER BY MaturityDate"
+        strSQL = strSQL & " WHERE Currency = @CurrencyCode" & vbCrLf
+        ' Descending MaturityDate with TOP 1 takes the most recent rate.
+        strSQL = strSQL & " ORDER BY MaturityDate DESC"
         Dim objcommand As New System.Data.SqlClient.SqlCommand(strSQL, objConnection)
         AddStringParameter(objcommand, "@CurrencyCode", strCurr)
 
@@ -3449,7 +3449,7 @@ Public Class clsLookups
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
         Dim strSQL As String = "SELECT DISTINCT DOCUMENT_NO" & vbCrLf
-        strSQL = strSQL & " FROM DSDBA_D_DOCUMENTS" & vbCrLf
+        strSQL = strSQL & " FROM DSDBA.DOCUMENTS" & vbCrLf
         strSQL = strSQL & " WHERE DOCUMENT_TITLE = @Title" & vbCrLf
         strSQL = strSQL & " AND STATUS <> 'ZZ'" & vbCrLf
         strSQL = strSQL & " AND REFERENCE_1 = @Trader"
@@ -3466,7 +3466,7 @@ Public Class clsLookups
         daLookup.Fill(dsLookup, "Lookup")
         If dsLookup.Tables(0).Rows.Count > 0 Then
             Dim drLookup As System.Data.DataRow = dsLookup.Tables(0).Rows(0)
-            strProduct = drLookup(0) & "." & drLookup(1)
+            strProduct = drLookup(0)
         End If
 
         ' Clean up our resources...
@@ -3705,7 +3705,7 @@ Public Class clsLookups
 
             ' Get the data...
             daLookup.Fill(dsLookup, "Lookup")
-            If dsLookup.Tables(0).Rows.Count = 1 Then
+            If dsLookup.Tables(0).Rows.Count > 0 Then
                 dblIntDS = dsLookup
             End If
             'Clean up our resources...

@@ -971,6 +971,7 @@ Public Class clsPopulate
         strSQL &= " CountryName as DESCRIPTION" & vbNewLine
         strSQL &= " FROM PCSDBA.STA_COUNTRIES" & vbNewLine
         strSQL &= " WHERE Len(CountryName) > 0" & vbNewLine
+        If blnActiveOnly Then strSQL &= " AND active = 1" & vbNewLine
         strSQL &= " UNION" & vbNewLine
         strSQL &= " SELECT 1," & vbNewLine
         strSQL &= " 0 AS CODE," & vbNewLine
@@ -980,7 +981,6 @@ Public Class clsPopulate
             strSQL &= " '<Select Country>' as DESCRIPTION" & vbNewLine
         End If
         strSQL &= " FROM PCSDBA.STA_COUNTRIES" & vbNewLine
-        If blnActiveOnly Then strSQL &= " WHERE active = 1" & vbNewLine
         strSQL &= " ORDER BY 1, 3"
 
         sqlComm = New SqlCommand(strSQL, sqlConn)

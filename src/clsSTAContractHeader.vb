@@ -1192,7 +1192,7 @@ Public Class clsSTAContractHeader
             strSearch = strSearch & " WHERE CONTRACTNUMBER = @ContractNumber"
             objCommand = New SqlCommand(strSearch, objConnection)
             objCommand.Parameters.AddWithValue("@ContractNumber", If(mstrContractNumber, ""))
-            intCount = CType(objCommand.ExecuteScalar(), Integer)
+            intCount = objCommand.ExecuteNonQuery()
             blnTest = True
 
         Catch objException As Exception
@@ -2678,8 +2678,8 @@ ContractShipped:
             MessageBox.Show("Could not save details for contract " & strContractNo & "!", clsGlobals.gdl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Error)
         Else
             blnResult = True
+            MessageBox.Show("Contract " & strContractNo & " closed.", clsGlobals.gdl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
-        MessageBox.Show("Contract " & strContractNo & " closed.", clsGlobals.gdl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Information)
         objContractHeader = Nothing
         Return blnResult
 

@@ -218,7 +218,7 @@ Public Class clsSTAInvoice
     ''' ContainerNumber, assigns the next SFSI number, then saves. Returns the new InvoiceID, or 0
     ''' if the container is not found, numbering fails or the save fails.
     ''' </summary>
-    Public Shared Function CreateNewInvoice(ByVal dl As FenbeNix.Common.clsDatabaseLogon, _
+    Public Shared Function CreateNewInvoice(ByVal dl As PEx.Common.clsDatabaseLogon, _
     ByVal intContainerID As Int32, _
     ByVal strContractNumber As String, _
     ByRef strInvoiceNumber As String) As Integer
@@ -260,7 +260,7 @@ Public Class clsSTAInvoice
     ''' index check looks for DOCUMENT_NO 'SFDS57'. Any error is swallowed and returns False, so a
     ''' failed check reads as not spurious.
     ''' </summary>
-    Public Shared Function InvoiceAppearsSpurious(ByVal dl As FenbeNix.Common.clsDatabaseLogon, _
+    Public Shared Function InvoiceAppearsSpurious(ByVal dl As PEx.Common.clsDatabaseLogon, _
         ByVal intInvoiceID As Integer) As Boolean
         Dim blnResult As Boolean = False
         Dim intReturnCode As Integer = 0
@@ -323,7 +323,7 @@ Public Class clsSTAInvoice
     ''' Returns True once the DELETE runs, even if no row matched. Returns False on any error, and
     ''' the error is not kept.
     ''' </summary>
-    Public Shared Function DeleteInvoiceRecord(ByVal dl As FenbeNix.Common.clsDatabaseLogon, _
+    Public Shared Function DeleteInvoiceRecord(ByVal dl As PEx.Common.clsDatabaseLogon, _
         ByVal intInvoiceID As Integer) As Boolean
         Dim blnResult As Boolean = False
 

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 
 ''' <summary>
-''' Data object for one row of RENVORO.STA_PORTS. Its methods do not throw; they store the exception
+''' Data object for one row of PCSDBA.STA_PORTS. Its methods do not throw; they store the exception
 ''' text in ErrorMessage and return a default value.
 ''' </summary>
 Public Class clsSTAPort
@@ -36,10 +36,10 @@ Public Class clsSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT COUNTRYNAME" & vbNewLine
-            strSQL = strSQL & " FROM RENVORO.STA_COUNTRIES" & vbNewLine
+            strSQL = strSQL & " FROM PCSDBA.STA_COUNTRIES" & vbNewLine
             strSQL = strSQL & " WHERE CountryID = " & vbNewLine
             strSQL = strSQL & " (SELECT CountryID" & vbNewLine
-            strSQL = strSQL & " FROM RENVORO.STA_PORTS" & vbNewLine
+            strSQL = strSQL & " FROM PCSDBA.STA_PORTS" & vbNewLine
             strSQL = strSQL & " WHERE PORTID = " & mintPortID & vbNewLine & ")"
 
             cmdGetCountry = New SqlCommand(strSQL, cnSTAPort)
@@ -81,7 +81,7 @@ Public Class clsSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT *" & vbNewLine
-            strSQL = strSQL & " FROM RENVORO.STA_PORTS" & vbNewLine
+            strSQL = strSQL & " FROM PCSDBA.STA_PORTS" & vbNewLine
             strSQL = strSQL & " WHERE PortID = " & mintPortID & vbNewLine
 
             cmdInsert = New SqlCommand(strSQL, cnSTAPort)
@@ -162,7 +162,7 @@ Public Class clsSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT *" & vbNewLine
-            strSQL = strSQL & " FROM RENVORO.STA_PORTS" & vbNewLine
+            strSQL = strSQL & " FROM PCSDBA.STA_PORTS" & vbNewLine
             strSQL = strSQL & " WHERE PortID = " & mintPortID & vbNewLine
 
             cmdRetrieve = New SqlCommand(strSQL, cnSTAPort)

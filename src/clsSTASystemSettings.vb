@@ -316,6 +316,16 @@ Public Class clsSTASystemSettings
 	End Property
 	
 	Private mstrSystemTemplatesFolder As String
+
+	Public Property SystemTemplatesFolder() As String
+		Get
+			SystemTemplatesFolder = mstrSystemTemplatesFolder
+		End Get
+		Set(ByVal Value As String)
+			mstrSystemTemplatesFolder = Value
+		End Set
+	End Property
+
 	Private mstrBankChargeIsPercent As String
 	
 	Public Property BankChargeIsPercent() As String

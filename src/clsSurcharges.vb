@@ -402,8 +402,8 @@ Partial Public Class clsSurcharges
         If dsOldSurcharges Is Nothing Then
             Dim dsNewSurcharges As DataSet = GetEstimatedSurcharges()
             If dsNewSurcharges Is Nothing Then
-                If objSTAInvoice.ErrorMessage <> "" Then
-                    strMessage = "Error Code " & objSTAInvoice.ErrorMessage
+                If mstrErrorMessage <> "" Then
+                    strMessage = "Error Code " & mstrErrorMessage
                     MessageBox.Show("An Error occurred retrieving estimated surcharges:" & vbNewLine & strMessage, mdl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Error)
                     strMessage = Format(DateTime.Today, "dd/MM/yy") & " (version " & mdl.AppAndVersion(4) & ") Error in clsSTAInvoice|CreateInvoiceSurcharges: " & strMessage
                     ssLogFiles.AddToFile(gstrErrorLogFile, strMessage)
@@ -494,6 +494,48 @@ ExitSub:
         objSTAInvoice = Nothing
 
         Return blnOut
+
+    End Function
+
+    ''' <summary>
+    ''' The estimate's document surcharges (GetDocumentSurchargesQuery "Estimate"), for EstimateNo or
+    ''' else the contract's sales estimate. Nothing when there are none; ErrorMessage set on failure.
+    ''' </summary>
+    Function GetEstimatedSurcharges() As DataSet
+
+        Dim dsOut As DataSet = Nothing
+        Dim cn As New SqlConnection
+        Dim strSavedEstimateNo As String = mstrEstimateNo
+
+        mstrErrorMessage = ""
+        Try
+            If mstrEstimateNo = "" Then
+                Dim objEstimate As New clsEstimate
+                objEstimate.ContractNo = mstrContractNo
+                mstrEstimateNo = objEstimate.GetSalesDocumentNo(mdl)
+            End If
+
+            If mstrEstimateNo <> "" Then
+                cn.ConnectionString = mdl.ConnectString
+                cn.Open()
+
+                Dim da As New SqlDataAdapter(GetDocumentSurchargesQuery("Estimate"), cn)
+                Dim ds As New DataSet("dsLookup")
+                da.Fill(ds, "Lookup")
+
+                If ds.Tables(0).Rows.Count > 0 Then
+                    dsOut = ds
+                End If
+
+                cn.Close()
+            End If
+
+        Catch ex As Exception
+            mstrErrorMessage = ex.Message
+        End Try
+        mstrEstimateNo = strSavedEstimateNo
+
+        Return dsOut
 
     End Function
 
@@ -877,7 +919,7 @@ ExitSub:
                     strMainKey = drNewSurcharge("SURCHARGE_GROUP_CODE")
                     objActualSurcharge.SurchargeCode = strMainKey
                     If objActualSurcharge.Retrieve() Then
-                        If objActualSurcharge.SurchargeLocked = 1 Then
+                        If objActualSurcharge.SurchargeLocked Then
                             Continue For
                         End If
                     End If
@@ -930,13 +972,13 @@ ExitSub:
                                     If drInvoiceHeader("BankCollection") = True Then
                                         If drInvoiceHeader("ProfitCurrency") <> "USD" Then
                                             If drInvoiceHeader("ProfitCurrency") = "GBP" Then
-                                                dblOutlayValue += CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE")) / clsLookups.GetRatePerGBP(mdl, "USD")
+                                                dblOutlayValue += CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE"))) / clsLookups.GetRatePerGBP(mdl, "USD")
                                             End If
                                             If drInvoiceHeader("ProfitCurrency") = "EUR" Then
-                                                dblOutlayValue += CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE")) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
+                                                dblOutlayValue += CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE"))) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
                                             End If
                                         Else
-                                            dblOutlayValue += CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE"))
+                                            dblOutlayValue += CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE")))
                                         End If
                                     End If
 
@@ -944,13 +986,13 @@ ExitSub:
                                     If drInvoiceHeader("BankCollection") = True Then
                                         If drInvoiceHeader("ProfitCurrency") <> "USD" Then
                                             If drInvoiceHeader("ProfitCurrency") = "GBP" Then
-                                                dblOutlayValue += dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE")) / clsLookups.GetRatePerGBP(mdl, "USD")
+                                                dblOutlayValue += dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE"))) / clsLookups.GetRatePerGBP(mdl, "USD")
                                             End If
                                             If drInvoiceHeader("ProfitCurrency") = "EUR" Then
-                                                dblOutlayValue += dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE")) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
+                                                dblOutlayValue += dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE"))) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
                                             End If
                                         Else
-                                            dblOutlayValue += dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"))
+                                            dblOutlayValue += dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE")))
                                         End If
                                     End If
 
@@ -1022,7 +1064,7 @@ ExitSub:
                 strSurchargeCode = drOldSurcharge("SURCHARGE_CODE")
                 objActualSurcharge.SurchargeCode = strSurchargeCode
                 If objActualSurcharge.Retrieve() Then
-                    If objActualSurcharge.SurchargeLocked = 1 Then
+                    If objActualSurcharge.SurchargeLocked Then
                         Continue For
                     End If
                 End If
@@ -1073,13 +1115,13 @@ ExitSub:
                                     If drInvoiceHeader("BankCollection") = True Then
                                         If drInvoiceHeader("ProfitCurrency") <> "USD" Then
                                             If drInvoiceHeader("ProfitCurrency") = "GBP" Then
-                                                dblOutlayValue = CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE")) / clsLookups.GetRatePerGBP(mdl, "USD")
+                                                dblOutlayValue = CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE"))) / clsLookups.GetRatePerGBP(mdl, "USD")
                                             End If
                                             If drInvoiceHeader("ProfitCurrency") = "EUR" Then
-                                                dblOutlayValue = CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE")) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
+                                                dblOutlayValue = CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE"))) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
                                             End If
                                         Else
-                                            dblOutlayValue = CDbl(drContractSurcharge.IsNull("SURCHARGE_VALUE"))
+                                            dblOutlayValue = CDbl(If(drContractSurcharge.IsNull("SURCHARGE_VALUE"), 0, drContractSurcharge("SURCHARGE_VALUE")))
                                         End If
                                     End If
 
@@ -1087,13 +1129,13 @@ ExitSub:
                                     If drInvoiceHeader("BankCollection") = True Then
                                         If drInvoiceHeader("ProfitCurrency") <> "USD" Then
                                             If drInvoiceHeader("ProfitCurrency") = "GBP" Then
-                                                dblOutlayValue = dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE")) / clsLookups.GetRatePerGBP(mdl, "USD")
+                                                dblOutlayValue = dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE"))) / clsLookups.GetRatePerGBP(mdl, "USD")
                                             End If
                                             If drInvoiceHeader("ProfitCurrency") = "EUR" Then
-                                                dblOutlayValue = dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE")) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
+                                                dblOutlayValue = dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE"))) / clsLookups.GetRatePerGBP(mdl, "USD") * clsLookups.GetRatePerGBP(mdl, "EUR")
                                             End If
                                         Else
-                                            dblOutlayValue = dblInvoiceValueTotal * CDbl(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"))
+                                            dblOutlayValue = dblInvoiceValueTotal * CDbl(If(drContractSurcharge.IsNull("SURCHARGE_PERCENTAGE"), 0, drContractSurcharge("SURCHARGE_PERCENTAGE")))
                                         End If
                                     End If
 
@@ -1167,7 +1209,7 @@ ExitSub:
         objActualSurcharge.InvoiceNumber = mstrInvoiceNo
         objActualSurcharge.SurchargeCode = "INT"
         If objActualSurcharge.Retrieve() Then
-            If objActualSurcharge.SurchargeLocked = 1 Then
+            If objActualSurcharge.SurchargeLocked Then
                 GoTo FinishedPnL
             End If
         End If

@@ -376,8 +376,8 @@ Public Class clsXREF
         cnSecurityProfiles.ConnectionString = dl.ConnectString
         cnSecurityProfiles.Open()
 
-        ' The same FROM/WHERE text serves both the SELECT and the DELETE, so both address
-        ' exactly the same rows.
+        ' The SELECT finds the contract's CT rows in the estimate's group; the DELETE uses the same
+        ' text with NOT IN, so it removes the contract's CT rows outside that group.
         strWHERE = " FROM DSDBA.DOCUMENT_XREF" & ControlChars.NewLine
         strWHERE = strWHERE & " WHERE DOCUMENT_TYPE = 'CT'" & ControlChars.NewLine
         strWHERE = strWHERE & " AND DOCUMENT_NO = " & ControlChars.NewLine
@@ -416,7 +416,7 @@ Public Class clsXREF
 
                     ' Delete previous cross-references
                     strSQL = "DELETE" & ControlChars.NewLine
-                    strSQL = strSQL & strWHERE
+                    strSQL = strSQL & Replace(strWHERE, " AND MATCH_NO IN ", " AND MATCH_NO NOT IN ")
                     cmLookup = New SqlCommand(strSQL, cnSecurityProfiles)
                     cmLookup.Parameters.AddWithValue("@Contract", strContract)
                     cmLookup.Parameters.AddWithValue("@Estimate", strEstimate)

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Holds one row of PCSDBA.ZENTEZO_PAYMENTS, keyed by PaymentID. Failures are not raised: they are
+''' Holds one row of PCSDBA.STA_PAYMENTS, keyed by PaymentID. Failures are not raised: they are
 ''' written to ErrorMessage and shown through the return value.
 ''' </summary>
 Public Class clsZENTEZOPayment
@@ -56,7 +56,7 @@ Public Class clsZENTEZOPayment
             lcnnConnection.Open()
 
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PAYMENTS" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PAYMENTS" & vbNewLine
             lstrSQL = lstrSQL & " WHERE PaymentID = " & mintPaymentID & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -201,7 +201,7 @@ Public Class clsZENTEZOPayment
             lcnnConnection.Open()
 
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PAYMENTS" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PAYMENTS" & vbNewLine
             lstrSQL = lstrSQL & " WHERE PaymentID = " & mintPaymentID & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -275,7 +275,7 @@ Public Class clsZENTEZOPayment
                 lcmdSQL.Connection = lcnnConnection
 
                 lstrSQL = "DELETE " & vbNewLine
-                lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PAYMENTS" & vbNewLine
+                lstrSQL = lstrSQL & " FROM PCSDBA.STA_PAYMENTS" & vbNewLine
                 lstrSQL = lstrSQL & " WHERE PaymentID = " & mintPaymentID & vbNewLine
 
                 ' Run the command

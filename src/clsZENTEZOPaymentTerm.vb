@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Holds one row of PCSDBA.ZENTEZO_PAYMENTTERMS, keyed by the identity column PaymentTermID. Errors
+''' Holds one row of PCSDBA.STA_PAYMENTTERMS, keyed by the identity column PaymentTermID. Errors
 ''' go to ErrorMessage instead of being raised.
 ''' </summary>
 Public Class clsZENTEZOPaymentTerm
@@ -46,7 +46,7 @@ Public Class clsZENTEZOPaymentTerm
             lcnnConnection.Open()
 
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PAYMENTTERMS" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PAYMENTTERMS" & vbNewLine
             lstrSQL = lstrSQL & " WHERE PaymentTermID = " & mintPaymentTermID & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -130,7 +130,7 @@ Public Class clsZENTEZOPaymentTerm
             lcnnConnection.Open()
 
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PAYMENTTERMS" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PAYMENTTERMS" & vbNewLine
             lstrSQL = lstrSQL & " WHERE PaymentTermID = " & mintPaymentTermID & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Holds one row of PCSDBA.ZENTEZO_PROD_COMMODITY, keyed by the string Code, which the caller
+''' Holds one row of PCSDBA.STA_PROD_COMMODITY, keyed by the string Code, which the caller
 ''' supplies. No identity value is read back.
 ''' </summary>
 Public Class clsZENTEZOProdCommodity
@@ -50,7 +50,7 @@ Public Class clsZENTEZOProdCommodity
 
         Try
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_COMMODITY" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_COMMODITY" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -141,7 +141,7 @@ Public Class clsZENTEZOProdCommodity
 
         Try
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_COMMODITY" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_COMMODITY" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -198,7 +198,7 @@ Public Class clsZENTEZOProdCommodity
 
         Try
             lstrSQL = "DELETE" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_COMMODITY" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_COMMODITY" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Holds one row of PCSDBA.ZENTEZO_PROD_DESCRIPTION_1, keyed by the string Code, which the caller
+''' Holds one row of PCSDBA.STA_PROD_DESCRIPTION_1, keyed by the string Code, which the caller
 ''' supplies. No identity value is read back.
 ''' </summary>
 Public Class clsZENTEZOProdDescription1
@@ -47,7 +47,7 @@ Public Class clsZENTEZOProdDescription1
 
         Try
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_DESCRIPTION_1" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_DESCRIPTION_1" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -128,7 +128,7 @@ Public Class clsZENTEZOProdDescription1
 
         Try
             lstrSQL = "SELECT *" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_DESCRIPTION_1" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_DESCRIPTION_1" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
@@ -179,7 +179,7 @@ Public Class clsZENTEZOProdDescription1
 
         Try
             lstrSQL = "DELETE" & vbNewLine
-            lstrSQL = lstrSQL & " FROM PCSDBA.ZENTEZO_PROD_DESCRIPTION_1" & vbNewLine
+            lstrSQL = lstrSQL & " FROM PCSDBA.STA_PROD_DESCRIPTION_1" & vbNewLine
             lstrSQL = lstrSQL & " WHERE Code = @Code" & vbNewLine
 
             lcmdSQL = New SqlCommand(lstrSQL, lcnnConnection)
