@@ -13,7 +13,7 @@ Module Program
 
         Dim dl As New PEx.Common.clsDatabaseLogon
         dl.ConnectString = args(0)
-        dl.CompanyCode = If(args.Length > 1, args(1), "01")
+        dl.CompanyCode = If(args.Length > 1, args(1), "SEA")
         dl.UserName = Environment.UserName
         dl.AppAndVersion(2) = "Melnoro Example"
         dl.AppAndVersion(4) = "1.0"

@@ -44,18 +44,23 @@ Public Class Session
                 If payload Is Nothing Then Exit While
                 If reset Then mFmtOnly = False : mBrowse = False
                 mOut.SetLength(0)
-                Select Case type
-                    Case &H12 : PreLogin()
-                    Case &H10 : Login(payload)
-                    Case &H1 : Batch(Encoding.Unicode.GetString(payload, AllHeaders(payload), payload.Length - AllHeaders(payload)))
-                    Case &H3 : Rpc(payload)
-                    Case &H6 : Done(&HFD, &H20, 0, 0)
-                    Case Else : ErrorToken(New TdsError(50000, "Unsupported request type " & type)) : Done(&HFD, 2, 0, 0)
-                End Select
+                Try
+                    Select Case type
+                        Case &H12 : PreLogin()
+                        Case &H10 : Login(payload)
+                        Case &H1 : Batch(Encoding.Unicode.GetString(payload, AllHeaders(payload), payload.Length - AllHeaders(payload)))
+                        Case &H3 : Rpc(payload)
+                        Case &H6 : Done(&HFD, &H20, 0, 0)
+                        Case Else : Throw New TdsError(50000, "Unsupported request type " & type)
+                    End Select
+                Catch ex As Exception
+                    mOut.SetLength(0)
+                    ErrorToken(If(TryCast(ex, TdsError), New TdsError(50000, ex.Message)))
+                    Done(&HFD, 2, 0, 0)
+                End Try
                 Send()
             End While
-        Catch ex As IOException
-        Catch ex As ObjectDisposedException
+        Catch ex As Exception
         Finally
             If mConn IsNot Nothing Then mConn.Dispose()
             mStream.Dispose()
@@ -188,17 +193,20 @@ Public Class Session
     End Function
 
     Private Function RunOne(st As String, prms As Dictionary(Of String, Object), doneTok As Byte) As Boolean
+        Dim mark = mOut.Length, err As TdsError
         Try
             Statement(st, prms, doneTok)
             Return True
         Catch ex As TdsError
-            ErrorToken(ex)
+            err = ex
         Catch ex As SqliteException
             If Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") IsNot Nothing Then Console.Error.WriteLine(ex.Message & vbLf & Translate(st).Sql & vbLf & "----")
-            ErrorToken(New TdsError(If(ex.SqliteErrorCode = 19 AndAlso ex.Message.Contains("UNIQUE"), 2627, 50000), ex.Message))
+            err = New TdsError(If(ex.SqliteErrorCode = 19 AndAlso ex.Message.Contains("UNIQUE"), 2627, 50000), ex.Message)
         Catch ex As Exception
-            ErrorToken(New TdsError(50000, ex.Message))
+            err = New TdsError(50000, ex.Message)
         End Try
+        mOut.SetLength(mark)
+        ErrorToken(err)
         Done(doneTok, 3, 0, 0)
         Return False
     End Function
