@@ -1,6 +1,5 @@
 ' Stand-in of SQL Server for the tests and the example: the SQLite databases (one per schema), the schema scripts,
 ' stored procedures and functions, and the T-SQL functions SQLite lacks.
-Imports Microsoft.SqlServer.TransactSql.ScriptDom
 
 ''' <summary>A stored procedure (statements) or scalar function (one RETURN expression).</summary>
 Public Class Routine

@@ -2,8 +2,6 @@
 ' dotnet run --project stubs/SqlServer -- --port 14330 --data <folder> --script <file.sql> [--script <file.sql>]
 ' A new (empty or missing) data folder gets the scripts run into it; prints "READY <port>" when listening;
 ' stops when its standard input closes.
-Imports System.Net
-Imports System.Net.Sockets
 
 Module Program
     Function Main(args As String()) As Integer

@@ -1,5 +1,4 @@
 ' Stand-in of SQL Server for the tests and the example: one TDS 7.4 client connection, its SQL run on SQLite.
-Imports System.Net.Sockets
 
 ''' <summary>An error to send to the client as an ERROR token.</summary>
 Public Class TdsError
@@ -383,7 +382,8 @@ Public Class Session
                 c.Table = tbl : c.BaseName = colName
                 decl = Db.TableInfo(mConn, c.Schema, tbl).FirstOrDefault(Function(x) String.Equals(x.Name, colName, StringComparison.OrdinalIgnoreCase))
             End If
-            Dim vals = rows.Select(Function(r) r(i)).Where(Function(v) v IsNot Nothing AndAlso TypeOf v IsNot DBNull).ToList()
+            Dim ix = i
+            Dim vals = rows.Select(Function(r) r(ix)).Where(Function(v) v IsNot Nothing AndAlso TypeOf v IsNot DBNull).ToList()
             If decl IsNot Nothing Then
                 SetKind(c, decl.Type)
                 c.Nullable = Not decl.NotNull OrElse vals.Count < rows.Count

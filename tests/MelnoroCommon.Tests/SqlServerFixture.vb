@@ -1,8 +1,5 @@
 ' Starts the stand-in of SQL Server (stubs/SqlServer) for the tests: a free loopback port, a fresh data folder
 ' and both schema scripts; the tests get ConnectString; the process ends with the test run.
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 
 ''' <summary>One SQL Server stand-in process shared by the tests of the "Database" collection.</summary>
 Public Class SqlServerFixture
@@ -16,45 +13,58 @@ Public Class SqlServerFixture
 
     Public Sub New()
         Dim strRepo = FindRepoRoot()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim intPort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        mstrDataFolder = Path.Combine(Path.GetTempPath(), "melnoro-sql-" & Guid.NewGuid().ToString("N"))
+        Dim sbOutput As New Text.StringBuilder
+        ' A second try covers a build of the stand-in that collided with another build of it.
+        For intTry = 1 To 2
+            Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            listener.Start()
+            Dim intPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+            listener.Stop()
+            mstrDataFolder = IO.Path.Combine(IO.Path.GetTempPath(), "melnoro-sql-" & Guid.NewGuid().ToString("N"))
+            If StartServer(strRepo, intPort, sbOutput) Then
+                ConnectString = $"Data Source=127.0.0.1,{intPort};Initial Catalog=Melnoro;User ID=sa;Password=test;"
+                Return
+            End If
+            Dispose()
+        Next
+        Throw New InvalidOperationException("The SQL Server stand-in did not start:" & vbLf & sbOutput.ToString())
+    End Sub
+
+    ''' <summary>Builds and starts the stand-in; True once it prints its READY line.</summary>
+    Private Function StartServer(strRepo As String, intPort As Integer, sbOutput As Text.StringBuilder) As Boolean
         Dim psi As New ProcessStartInfo("dotnet") With {
-            .Arguments = $"run --project ""{Path.Combine(strRepo, "stubs", "SqlServer")}"" -c Release -- --port {intPort} --data ""{mstrDataFolder}""" &
-                         $" --script ""{Path.Combine(strRepo, "src", "Database", "MelnoroCommon.sql")}""" &
-                         $" --script ""{Path.Combine(strRepo, "stubs", "SqlServer", "DocumentSystem.sql")}""",
+            .Arguments = $"run --project ""{IO.Path.Combine(strRepo, "stubs", "SqlServer")}"" -c Release -- --port {intPort} --data ""{mstrDataFolder}""" &
+                         $" --script ""{IO.Path.Combine(strRepo, "src", "Database", "MelnoroCommon.sql")}""" &
+                         $" --script ""{IO.Path.Combine(strRepo, "stubs", "SqlServer", "DocumentSystem.sql")}""",
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True,
             .WorkingDirectory = strRepo}
-        mProcess = Process.Start(psi)
-        Dim sbErrors As New Text.StringBuilder
-        AddHandler mProcess.ErrorDataReceived, Sub(s, e)
-                                                   SyncLock sbErrors
-                                                       If e.Data IsNot Nothing Then sbErrors.AppendLine(e.Data)
-                                                   End SyncLock
-                                               End Sub
-        mProcess.BeginErrorReadLine()
+        Dim prc = Process.Start(psi)
+        mProcess = prc
+        AddHandler prc.ErrorDataReceived, Sub(s, e)
+                                              SyncLock sbOutput
+                                                  If e.Data IsNot Nothing Then sbOutput.AppendLine(e.Data)
+                                              End SyncLock
+                                          End Sub
+        prc.BeginErrorReadLine()
         Dim tskReady = Threading.Tasks.Task.Run(Function()
-                                                     Dim strLine = mProcess.StandardOutput.ReadLine()
+                                                     Dim strLine = prc.StandardOutput.ReadLine()
                                                      While strLine IsNot Nothing AndAlso Not strLine.StartsWith("READY ")
-                                                         strLine = mProcess.StandardOutput.ReadLine()
+                                                         SyncLock sbOutput
+                                                             sbOutput.AppendLine(strLine)
+                                                         End SyncLock
+                                                         strLine = prc.StandardOutput.ReadLine()
                                                      End While
                                                      Return strLine IsNot Nothing
                                                  End Function)
-        If Not tskReady.Wait(TimeSpan.FromMinutes(5)) OrElse Not tskReady.Result Then
-            Dispose()
-            Throw New InvalidOperationException("The SQL Server stand-in did not start: " & sbErrors.ToString())
-        End If
-        ConnectString = $"Data Source=127.0.0.1,{intPort};Initial Catalog=Melnoro;User ID=sa;Password=test;"
-    End Sub
+        Return tskReady.Wait(TimeSpan.FromMinutes(5)) AndAlso tskReady.Result
+    End Function
 
     Private Shared Function FindRepoRoot() As String
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(dir.FullName, "stubs", "SqlServer"))
+        Dim dir = New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not IO.Directory.Exists(IO.Path.Combine(dir.FullName, "stubs", "SqlServer"))
             dir = dir.Parent
         End While
-        If dir Is Nothing Then Throw New DirectoryNotFoundException("No folder above the tests holds stubs/SqlServer")
+        If dir Is Nothing Then Throw New IO.DirectoryNotFoundException("No folder above the tests holds stubs/SqlServer")
         Return dir.FullName
     End Function
 
@@ -70,8 +80,8 @@ Public Class SqlServerFixture
             mProcess = Nothing
         End If
         Try
-            If Directory.Exists(mstrDataFolder) Then Directory.Delete(mstrDataFolder, True)
-        Catch ex As IOException
+            If IO.Directory.Exists(mstrDataFolder) Then IO.Directory.Delete(mstrDataFolder, True)
+        Catch ex As IO.IOException
         End Try
     End Sub
 End Class
