@@ -237,7 +237,7 @@ Public Class InvoiceStockTests
         Dim pd2 As New clsSTAInvoiceProfitData
         pd2.ConnectString = mdl.ConnectString
         pd2.ContractNumber = strContract
-        pd2.InvoiceNumber = strInvoice
+        pd2.InvoiceNumber = strInvoice.ToLower()
         Assert.True(pd2.Retrieve(), pd2.ErrorMessage)
         Assert.Equal(1150, pd2.InvoiceValueTotal)
         Assert.Equal(1.25, pd2.ExchangeRate)
@@ -374,6 +374,230 @@ Public Class InvoiceStockTests
         Assert.Contains("InvoiceNumber", cscBad.ErrorMessage)
     End Sub
 
+    ' ---- J1-J3 ----
+
+    ''' <summary>
+    ''' A shipment document of the contract: item COD (cartons of 2 x 10 kg, priced per kg) with sub-items
+    ''' 1 "A|Large", 10 "A|Medium" and 2 "B|Small", and item HAKE (cases of 5 lb, priced per lb) with
+    ''' sub-item 1 "|Mixed"; dblDelivered scales the delivered quantities 10, 6, 4 and 2.
+    ''' </summary>
+    Private Sub MakeShipment(ByVal strDoc As String, ByVal strContract As String, ByVal strType As String, ByVal dblDelivered As Double)
+        Sql("INSERT INTO DSDBA.DOCUMENTS (COMPANY, DOCUMENT_NO, DOCUMENT_TYPE, REFERENCE_1, STATUS) VALUES ('SEA', @p0, @p1, @p2, 'UA')",
+            strDoc, strType, strContract)
+        Const strItem As String = "INSERT INTO DSDBA.DOCUMENT_ITEMS (COMPANY, DOCUMENT_NO, ITEM_ID, REPLICA_ITEM_SEQ, OUTER_UOM, UOM_CODE," &
+            " PRICE_PER_UOM_CODE, INNER_QTY, INNER_CONV_FACTOR) VALUES ('SEA', @p0, @p1, @p2, @p3, @p4, @p4, @p5, @p6)"
+        Sql(strItem, strDoc, "COD", 1, "0005", "0003", 2, 10)
+        Sql(strItem, strDoc, "HAKE", 2, "0009", "0004", 5, Nothing)
+        Const strSub As String = "INSERT INTO PCSDBA.D_DOCUMENT_SUBITEMS (COMPANY, DOCUMENT_NO, ITEM_ID, REPLICA_ITEM_SEQ, SUBITEM_SEQ," &
+            " QUALIFIER, DESCRIPTION, QUANTITY, DELIVERED_QUANTITY, DOCUMENT_NET_PRICE) VALUES ('SEA', @p0, @p1, @p2, @p3, @p4, @p5, 0, @p6, @p7)"
+        Sql(strSub, strDoc, "COD", 1, 1, "A", "Large", 10 * dblDelivered, 5)
+        Sql(strSub, strDoc, "COD", 1, 10, "A", "Medium", 6 * dblDelivered, 4.5)
+        Sql(strSub, strDoc, "COD", 1, 2, "B", "Small", 4 * dblDelivered, 4)
+        Sql(strSub, strDoc, "HAKE", 2, 1, Nothing, "Mixed", 2 * dblDelivered, 3)
+    End Sub
+
+    Private Function StockRows(ByVal strDoc As String) As DataTable
+        Using da As New SqlDataAdapter("SELECT * FROM PCSDBA.STA_STOCK_TRANSACTIONS WHERE DOCUMENT_NO = @p0 ORDER BY SEQUENCE_NO", mdl.ConnectString)
+            da.SelectCommand.Parameters.AddWithValue("@p0", strDoc)
+            Dim dt As New DataTable
+            da.Fill(dt)
+            Return dt
+        End Using
+    End Function
+
+    Private Function Balance(ByVal strContract As String, ByVal strItem As String, ByVal strCount As String, ByVal strLocation As String) As Double
+        Dim sb As New clsSTAStockBalance
+        sb.ConnectString = mdl.ConnectString
+        sb.Company = TestSetup.Company
+        sb.ContractNo = strContract
+        sb.ItemId = strItem
+        sb.ItemCount = strCount
+        sb.StockLocation = strLocation
+        Assert.True(sb.Retrieve(), "no balance for " & strItem & " " & strCount)
+        Return sb.Quantity
+    End Function
+
+    <Fact>
+    Public Sub AuthoriseInboundShipmentPostsItsStock()
+        Dim strContract As String = Uniq()
+        Dim strDoc As String = "SFGR" & strContract
+        MakeShipment(strDoc, strContract, "GR", 1)
+        Sql("INSERT INTO DSDBA.ACCOUNTING_PERIODS (COMPANY, YEARCODE, PERIOD, START_DATE, END_DATE) VALUES ('SEA', 'I10Y', '3', @p0, @p1)",
+            #3/1/2091#, #3/31/2091#)
+
+        Using da As New DialogAnswerer()
+            Assert.True(clsStock.AuthoriseShipmentDetails(mdl, "RE", strDoc, "COLD1", #3/15/2091#))
+            Assert.Empty(da.Seen)
+        End Using
+        Assert.Equal("A", CStr(Sql("SELECT STATUS FROM DSDBA.DOCUMENTS WHERE DOCUMENT_NO = @p0", strDoc)))
+        Dim dt As DataTable = StockRows(strDoc)
+        Assert.Equal(4, dt.Rows.Count)
+        Assert.All(dt.Rows.Cast(Of DataRow), Sub(r)
+                                                   Assert.Equal("I10Y", CStr(r("YEARCODE")))
+                                                   Assert.Equal("3", CStr(r("PERIOD")))
+                                                   Assert.Equal("COLD1", CStr(r("STOCK_LOCATION")))
+                                                   Assert.Equal("N", CStr(r("REVERSE_TRANSACTION")))
+                                               End Sub)
+        Assert.Equal(200, Balance(strContract, "COD", "A|Large", "COLD1"))
+        Assert.True(clsLookups.DocumentHasStockTransactions(mdl, "SFGR", strContract))
+    End Sub
+
+    <Fact>
+    Public Sub AuthoriseShipmentFailuresWarnAndLeaveTheDocumentUnauthorised()
+        Dim strContract As String = Uniq()
+        Dim strDoc As String = "SFDS" & strContract
+        MakeShipment(strDoc, strContract, "DS", 1)
+        Sql("INSERT INTO DSDBA.ACCOUNTING_PERIODS (COMPANY, YEARCODE, PERIOD, START_DATE, END_DATE) VALUES ('SEA', 'I10Z', '4', @p0, @p1)",
+            #4/1/2092#, #4/30/2092#)
+
+        Using da As New DialogAnswerer(DialogAnswerer.Click("OK"), DialogAnswerer.Click("OK"), DialogAnswerer.Click("OK"), DialogAnswerer.Click("OK"))
+            Assert.False(clsStock.AuthoriseShipmentDetails(mdl, "RE", Uniq(), "COLD1", #4/2/2092#))
+            Assert.False(clsStock.AuthoriseShipmentDetails(mdl, "DE", strDoc, "COLD1", #4/2/1950#))
+            Assert.Equal("UA", CStr(Sql("SELECT STATUS FROM DSDBA.DOCUMENTS WHERE DOCUMENT_NO = @p0", strDoc)))
+            ' no stock location: the first transaction fails and the authorisation is undone
+            Assert.False(clsStock.AuthoriseShipmentDetails(mdl, "DE", strDoc, "", #4/2/2092#))
+            Assert.Equal("UA", CStr(Sql("SELECT STATUS FROM DSDBA.DOCUMENTS WHERE DOCUMENT_NO = @p0", strDoc)))
+            Assert.Equal(0, StockRows(strDoc).Rows.Count)
+            Sql("UPDATE DSDBA.DOCUMENTS SET STATUS = 'A' WHERE DOCUMENT_NO = @p0", strDoc)
+            Assert.False(clsStock.AuthoriseShipmentDetails(mdl, "DE", strDoc, "COLD1", #4/2/2092#))
+            Assert.Equal(4, da.Seen.Count)
+            Assert.Contains("inbound shipment details cannot be found", da.Seen(0))
+            Assert.Contains("accounting period for the outbound", da.Seen(1))
+            Assert.Contains("Could not create transactions for the outbound shipment:", da.Seen(2))
+            Assert.Contains("StockLocation", da.Seen(2))
+            Assert.Contains("Could not authorise the outbound shipment", da.Seen(3))
+        End Using
+        Assert.Equal(0, StockRows(strDoc).Rows.Count)
+        Assert.False(clsLookups.DocumentHasStockTransactions(mdl, "SFDS", strContract))
+    End Sub
+
+    <Fact>
+    Public Sub StockTransactionsInAndOutGiveTheBalance()
+        Dim strContract As String = Uniq()
+        Dim strIn As String = "SFGR" & strContract
+        Dim strOut As String = "SFDS" & strContract
+        MakeShipment(strIn, strContract, "GR", 1)
+        MakeShipment(strOut, strContract, "DS", 0.5)
+        Dim strError As String = ""
+        Assert.True(clsStock.CreateStockTransactions(mdl, strError, strIn, "COLD1", #6/1/2026#, "2026", "6", "RE", "N", "N", "B-77", "WR-9"), strError)
+
+        Dim dt As DataTable = StockRows(strIn)
+        Assert.Equal(4, dt.Rows.Count)
+        ' ordered by the text of item and sub-item sequence: 11, 110, 12, 21
+        Assert.Equal(New String() {"A|Large", "A|Medium", "B|Small", "|Mixed"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEM_COUNT"))).ToArray())
+        Assert.Equal(New Double() {200, 120, 80}, dt.Rows.Cast(Of DataRow).Take(3).Select(Function(r) CDbl(r("QUANTITY"))).ToArray())
+        Assert.Equal(2 * 5 / 2.20462, CDbl(dt.Rows(3)("QUANTITY")), 3)
+        Assert.Equal(5.0, CDbl(dt.Rows(0)("PRICE")))
+        Assert.Equal(3 * 2.20462, CDbl(dt.Rows(3)("PRICE")), 3)
+        Assert.Equal(#6/1/2026#, CDate(dt.Rows(0)("TRANSACTION_DATE")))
+        Assert.Equal(#6/1/2026 12:00:03 AM#, CDate(dt.Rows(3)("TRANSACTION_DATE")))
+        Assert.Equal("B-77", CStr(dt.Rows(0)("BATCH_NO")))
+        Assert.Equal("WR-9", CStr(dt.Rows(0)("WAREHOUSE_REFERENCE")))
+        Assert.Equal("GR", CStr(dt.Rows(0)("DOCUMENT_TYPE")))
+        Assert.Equal(strContract, CStr(dt.Rows(0)("CONTRACT_NO")))
+        Assert.Equal(80, Balance(strContract, "COD", "B|Small", "COLD1"))
+
+        Assert.True(clsStock.CreateStockTransactions(mdl, strError, strOut, "COLD1", #6/2/2026#, "2026", "6", "DE", "N", "N"), strError)
+        dt = StockRows(strOut)
+        Assert.Equal(-100.0, CDbl(dt.Rows(0)("QUANTITY")))
+        Assert.True(dt.Rows(0).IsNull("PRICE"))
+        Assert.True(dt.Rows(0).IsNull("BATCH_NO"))
+        Assert.Equal(100, Balance(strContract, "COD", "A|Large", "COLD1"))
+        Assert.Equal(40, Balance(strContract, "COD", "B|Small", "COLD1"))
+        Assert.Equal(5 / 2.20462, Balance(strContract, "HAKE", "|Mixed", "COLD1"), 3)
+
+        ' a transaction written by hand counts once the balance is recalculated for its document
+        Dim st As New clsSTAStockTransaction
+        st.ConnectString = mdl.ConnectString
+        st.Company = TestSetup.Company
+        st.ContractNo = strContract
+        st.DocumentNo = strOut
+        st.DocumentType = "DS"
+        st.ItemId = "COD"
+        st.ItemCount = "A|Large"
+        st.SequenceNo = 5
+        st.StockLocation = "COLD1"
+        st.Quantity = -50
+        st.TransactionDate = #6/3/2026#
+        st.TransactionType = "DE"
+        st.Yearcode = "2026"
+        st.Period = "6"
+        st.ReverseTransaction = "N"
+        st.ColdstoreTransaction = "Y"
+        Dim intID As Integer = st.Save()
+        Assert.True(intID > 0, st.ErrorMessage)
+        Assert.Equal(100, Balance(strContract, "COD", "A|Large", "COLD1"))
+        Assert.True(clsStock.UpdateSTAStockBalance(strError, mdl, strContract, strOut, "DS"), strError)
+        Assert.Equal(50, Balance(strContract, "COD", "A|Large", "COLD1"))
+        Assert.Equal(40, Balance(strContract, "COD", "B|Small", "COLD1"))
+
+        ' no rows on the document: nothing to post, still True
+        Assert.True(clsStock.CreateStockTransactions(mdl, strError, Uniq(), "COLD1", #6/2/2026#, "2026", "6", "RE", "N", "N"))
+    End Sub
+
+    <Fact>
+    Public Sub StockTransactionAndBalanceRows()
+        Dim strContract As String = Uniq()
+        Dim st As New clsSTAStockTransaction
+        st.ConnectString = mdl.ConnectString
+        st.Company = TestSetup.Company
+        st.ContractNo = strContract
+        st.DocumentNo = "I10G" & 4711
+        st.DocumentType = "GR"
+        st.ItemId = "COD"
+        st.ItemCount = "A|Large"
+        st.SequenceNo = 1
+        st.StockLocation = "COLD2"
+        st.Quantity = 12.5
+        st.Price = 4.25
+        st.TransactionDate = #6/5/2026 8:00:01 AM#
+        st.TransactionType = "RE"
+        st.Yearcode = "2026"
+        st.Period = "6"
+        st.ReverseTransaction = "N"
+        st.ColdstoreTransaction = "N"
+        Dim intID As Integer = st.Save()
+        Assert.True(intID > 0, st.ErrorMessage)
+        Assert.True(clsLookups.DocumentHasStockTransactions(mdl, "I10G", "4711"))
+
+        Dim st2 As New clsSTAStockTransaction
+        st2.ConnectString = mdl.ConnectString
+        st2.Id = intID
+        Assert.True(st2.Retrieve(), st2.ErrorMessage)
+        Assert.Equal(strContract, st2.ContractNo)
+        Assert.Equal(4.25, st2.Price)
+        Assert.Equal(#6/5/2026 8:00:01 AM#, st2.TransactionDate)
+        st2.Quantity = 13
+        Assert.Equal(intID, st2.Save())
+        Assert.Equal(13.0, CDbl(Sql("SELECT QUANTITY FROM PCSDBA.STA_STOCK_TRANSACTIONS WHERE ID = @p0", intID)))
+        Assert.Equal(1, st2.Delete())
+        Assert.False(st2.Retrieve())
+        Assert.False(clsLookups.DocumentHasStockTransactions(mdl, "I10G", "4711"))
+        st.Id = 0
+        st.Period = ""
+        Assert.Equal(0, st.Save())
+        Assert.Contains("Period", st.ErrorMessage)
+
+        Dim sb As New clsSTAStockBalance
+        sb.ConnectString = mdl.ConnectString
+        sb.Company = TestSetup.Company
+        sb.ContractNo = strContract
+        sb.ItemId = "COD"
+        sb.ItemCount = "A|Large"
+        sb.StockLocation = "COLD2"
+        sb.Quantity = 30
+        Assert.True(sb.Save(), sb.ErrorMessage)
+        sb.Quantity = 25
+        Assert.True(sb.Save(), sb.ErrorMessage)
+        Assert.Equal(25, Balance(strContract, "COD", "A|Large", "COLD2"))
+        Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM PCSDBA.STA_STOCK_BALANCE WHERE CONTRACT_NO = @p0", strContract)))
+        Assert.Equal(1, sb.Delete())
+        Assert.False(sb.Retrieve())
+        sb.StockLocation = ""
+        Assert.False(sb.Save())
+        Assert.Contains("StockLocation", sb.ErrorMessage)
+    End Sub
+
     ' ---- K1 ----
 
     <Fact>
@@ -437,7 +661,7 @@ Public Class InvoiceStockTests
         Dim strObject As String = Uniq()
         Dim strLog As String = IO.Path.GetTempFileName()
         clsUpdates.AddObjectAuditEntry(mdl, "CORP\jsmith", "Form", strObject, strLog)
-        clsUpdates.AddObjectAuditEntry(mdl, "CORP\jsmith", "Form", strObject, strLog)
+        clsUpdates.AddObjectAuditEntry(mdl, "CORP\JSmith", "form", strObject.ToLower(), strLog)
         clsUpdates.AddObjectAuditEntry(mdl, "ajones", "Form", strObject, strLog)
         clsUpdates.AddObjectAuditEntry(mdl, "CORP\developer", "Form", strObject, strLog)
         clsUpdates.AddObjectAuditEntry(mdl, "CORP\Sam", "Form", strObject, strLog)
