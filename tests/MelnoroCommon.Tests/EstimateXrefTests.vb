@@ -8,11 +8,11 @@ Public Class EstimateXrefTests
     Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
     Private Shared mintNext As Integer = 1100000
 
-    Public Sub New(ByVal fixture As SqlServerFixture)
+    Public Sub New(fixture As SqlServerFixture)
         mdl = TestSetup.Logon(fixture)
     End Sub
 
-    Private Function Scalar(ByVal strSql As String, ByVal ParamArray values() As Object) As Object
+    Private Function Scalar(strSql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(mdl.ConnectString)
             cn.Open()
             Dim cmd As New SqlCommand(strSql, cn)
@@ -24,8 +24,8 @@ Public Class EstimateXrefTests
     End Function
 
     ''' <summary>A document of the contract: label + a number of this file's own, returned as its number.</summary>
-    Private Function Doc(ByVal strLabel As String, ByVal strType As String, ByVal strContract As String, Optional ByVal dblValue As Double = 0,
-                         Optional ByVal strCurrency As String = "USD", Optional ByVal strRef2 As String = "R2", Optional ByVal intNo As Integer = 0) As String
+    Private Function Doc(strLabel As String, strType As String, strContract As String, Optional dblValue As Double = 0,
+                         Optional strCurrency As String = "USD", Optional strRef2 As String = "R2", Optional intNo As Integer = 0) As String
         If intNo = 0 Then
             mintNext += 1
             intNo = mintNext
@@ -38,7 +38,7 @@ Public Class EstimateXrefTests
     End Function
 
     ''' <summary>Puts the documents (number, type pairs) into one new cross-reference group; returns its MATCH_NO.</summary>
-    Private Function Group(ByVal ParamArray docs() As String) As Integer
+    Private Function Group(ParamArray docs() As String) As Integer
         Dim intMatch As Integer = CInt(Scalar("SELECT ISNULL(MAX(MATCH_NO), 0) + 1 FROM DSDBA.DOCUMENT_XREF"))
         For i As Integer = 0 To docs.Length - 1 Step 2
             Scalar("INSERT INTO DSDBA.DOCUMENT_XREF (DOCUMENT_NO, MATCH_NO, DOCUMENT_TYPE, DOCUMENT_DATE) VALUES (@p0, @p1, @p2, @p3)",
@@ -47,7 +47,7 @@ Public Class EstimateXrefTests
         Return intMatch
     End Function
 
-    Private Function XrefCount(ByVal strWhere As String, ByVal ParamArray values() As Object) As Integer
+    Private Function XrefCount(strWhere As String, ParamArray values() As Object) As Integer
         Return CInt(Scalar("SELECT COUNT(*) FROM DSDBA.DOCUMENT_XREF WHERE " & strWhere, values))
     End Function
 

@@ -11,44 +11,43 @@ Public Class SurchargeTests
     Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
     Private Shared mintNext As Integer = 1200000
 
-    Public Sub New(ByVal fixture As SqlServerFixture)
+    Public Sub New(fixture As SqlServerFixture)
         mdl = TestSetup.Logon(fixture)
     End Sub
 
 #Region " Test data "
 
-    Private Function Scalar(ByVal strSql As String, ByVal ParamArray values() As Object) As Object
-        Using cn As New SqlConnection(mdl.ConnectString)
-            cn.Open()
-            Dim cmd As New SqlCommand(strSql, cn)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-            Next
-            Return cmd.ExecuteScalar()
+    Private Function Command(strSql As String, values() As Object) As SqlCommand
+        Dim cmd As New SqlCommand(strSql, New SqlConnection(mdl.ConnectString))
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+        Next
+        Return cmd
+    End Function
+
+    Private Function Scalar(strSql As String, ParamArray values() As Object) As Object
+        Using cmd As SqlCommand = Command(strSql, values)
+            cmd.Connection.Open()
+            Scalar = cmd.ExecuteScalar()
+            cmd.Connection.Close()
         End Using
     End Function
 
     ''' <summary>The rows of a query as "a:b|c:d" (numbers in invariant form).</summary>
-    Private Function Rows(ByVal strSql As String, ByVal ParamArray values() As Object) As String
-        Using cn As New SqlConnection(mdl.ConnectString)
-            Dim cmd As New SqlCommand(strSql, cn)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-            Next
-            Dim dt As New DataTable
-            Call New SqlDataAdapter(cmd).Fill(dt)
-            Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))))
-        End Using
+    Private Function Rows(strSql As String, ParamArray values() As Object) As String
+        Dim dt As New DataTable
+        Call New SqlDataAdapter(Command(strSql, values)).Fill(dt)
+        Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))))
     End Function
 
-    Private Function NewId(ByVal strTable As String, ByVal strIdColumn As String, ByVal strColumns As String, ByVal ParamArray values() As Object) As Integer
+    Private Function NewId(strTable As String, strIdColumn As String, strColumns As String, ParamArray values() As Object) As Integer
         Scalar("INSERT INTO " & strTable & " (" & strColumns & ") VALUES (" & String.Join(", ", Enumerable.Range(0, values.Length).Select(Function(i) "@p" & i)) & ")", values)
         Return CInt(Scalar("SELECT MAX(" & strIdColumn & ") FROM " & strTable))
     End Function
 
-    Private Function Doc(ByVal strLabel As String, ByVal strType As String, ByVal strContract As String, ByVal dblValue As Double,
-                         Optional ByVal strCurrency As String = "USD", Optional ByVal strRef2 As String = "", Optional ByVal strRef6 As String = "",
-                         Optional ByVal intNo As Integer = 0) As String
+    Private Function Doc(strLabel As String, strType As String, strContract As String, dblValue As Double,
+                         Optional strCurrency As String = "USD", Optional strRef2 As String = "", Optional strRef6 As String = "",
+                         Optional intNo As Integer = 0) As String
         If intNo = 0 Then
             mintNext += 1
             intNo = mintNext
@@ -59,8 +58,8 @@ Public Class SurchargeTests
         Return strLabel & intNo
     End Function
 
-    Private Function Company(ByVal intCountry As Integer, ByVal blnBank As Boolean, ByVal dblBulkLC As Double, ByVal blnAlwaysInsure As Boolean,
-                             ByVal objAgent As Object, ByVal dblCommission As Double) As Integer
+    Private Function Company(intCountry As Integer, blnBank As Boolean, dblBulkLC As Double, blnAlwaysInsure As Boolean,
+                             objAgent As Object, dblCommission As Double) As Integer
         Return NewId("PCSDBA.STA_COMPANIES", "CompanyID", "CompanyName, Country, BankCollection, BulkLC, AlwaysCreditInsure, AgentID, Commission, Active",
                      "Surcharge test company", intCountry, blnBank, dblBulkLC, If(blnAlwaysInsure, 1, 0), objAgent, dblCommission, 1)
     End Function
@@ -69,10 +68,10 @@ Public Class SurchargeTests
     ''' A contract with its SO (net 900) and PO (net 800) in strCurrency, a customer in strCountry (credit insurance
     ''' 0.25) and the customer's shipping terms strTerm.
     ''' </summary>
-    Private Function Contract(ByVal strCountry As String, ByVal strTerm As String, Optional ByVal strCPDays As String = "",
-                              Optional ByVal blnBank As Boolean = False, Optional ByVal dblBulkLC As Double = 0, Optional ByVal blnAlwaysInsure As Boolean = False,
-                              Optional ByVal dblCustAgent As Double = 0, Optional ByVal dblSuppAgent As Double = 0,
-                              Optional ByVal strCurrency As String = "USD", Optional ByVal strPrefix As String = "SX") As String
+    Private Function Contract(strCountry As String, strTerm As String, Optional strCPDays As String = "",
+                              Optional blnBank As Boolean = False, Optional dblBulkLC As Double = 0, Optional blnAlwaysInsure As Boolean = False,
+                              Optional dblCustAgent As Double = 0, Optional dblSuppAgent As Double = 0,
+                              Optional strCurrency As String = "USD", Optional strPrefix As String = "SX") As String
         mintNext += 1
         Dim strContract As String = strPrefix & mintNext
         Dim intCountry As Integer = NewId("PCSDBA.STA_COUNTRIES", "CountryID", "CountryName, LC, Duty, Commission, CreditInsurance, Active", strCountry, 0, 0, 0, 0.25, 1)
@@ -87,7 +86,7 @@ Public Class SurchargeTests
     End Function
 
     ''' <summary>A sales invoice of the contract (net 5000, rate 1.25) with its STA_INVOICES row; returns its number.</summary>
-    Private Function Invoice(ByVal strContract As String, Optional ByVal dblSupplierPaid As Double = 2500, Optional ByVal objDateSupplierPaid As Object = Nothing) As String
+    Private Function Invoice(strContract As String, Optional dblSupplierPaid As Double = 2500, Optional objDateSupplierPaid As Object = Nothing) As String
         Dim strTerm As String = CStr(Scalar("SELECT REFERENCE_2 FROM DSDBA.DOCUMENTS WHERE REFERENCE_1 = @p0 AND DOCUMENT_TYPE = 'SO'", strContract))
         Dim strCurrency As String = CStr(Scalar("SELECT DOCUMENT_CURRENCY FROM DSDBA.DOCUMENTS WHERE REFERENCE_1 = @p0 AND DOCUMENT_TYPE = 'SO'", strContract))
         Dim strInvoice As String = Doc("SFSI", "SI", strContract, 5000, strCurrency, strTerm)
@@ -96,12 +95,12 @@ Public Class SurchargeTests
         Return strInvoice
     End Function
 
-    Private Function InvoiceID(ByVal strInvoice As String) As Integer
+    Private Function InvoiceID(strInvoice As String) As Integer
         Return CInt(Scalar("SELECT InvoiceID FROM PCSDBA.STA_INVOICES WHERE InvoiceNumber = @p0", strInvoice))
     End Function
 
     ''' <summary>The contract's estimate pair SFES/SFEP (nets 1000/800, rate 1.25), cross-referenced to its SO.</summary>
-    Private Function Estimate(ByVal strContract As String) As String
+    Private Function Estimate(strContract As String) As String
         mintNext += 1
         Dim strES As String = Doc("SFES", "SO", "", 1000, intNo:=mintNext)
         Doc("SFEP", "PO", "", 800, intNo:=mintNext)
@@ -112,26 +111,26 @@ Public Class SurchargeTests
         Return strES
     End Function
 
-    Private Sub DocSurcharge(ByVal strDocNo As String, ByVal strCode As String, ByVal dblPercentage As Double, ByVal dblValue As Double, Optional ByVal strDetail As String = Nothing)
+    Private Sub DocSurcharge(strDocNo As String, strCode As String, dblPercentage As Double, dblValue As Double, Optional strDetail As String = Nothing)
         Scalar("INSERT INTO PCSDBA.D_DOCUMENT_SURCHARGES (COMPANY, DOCUMENT_LABEL, DOCUMENT_NO, SURCHARGE_CODE, SURCHARGE_REPLICA_SEQ, SURCHARGE_PERCENTAGE," &
                " SURCHARGE_VALUE, SURCHARGE_DETAIL) VALUES ('SEA', @p0, @p1, @p2, 0, @p3, @p4, @p5)", Left(strDocNo, 4), CInt(Mid(strDocNo, 5)), strCode, dblPercentage, dblValue, strDetail)
     End Sub
 
-    Private Sub ContractSurcharge(ByVal strContract As String, ByVal strCode As String, ByVal objPercentage As Object, ByVal objValue As Object)
+    Private Sub ContractSurcharge(strContract As String, strCode As String, objPercentage As Object, objValue As Object)
         Scalar("INSERT INTO PCSDBA.STA_SURCHARGES_CONTRACT (ContractNumber, SURCHARGE_CODE, SURCHARGE_PERCENTAGE, SURCHARGE_VALUE) VALUES (@p0, @p1, @p2, @p3)",
                strContract, strCode, objPercentage, objValue)
     End Sub
 
-    Private Sub ActualSurcharge(ByVal strContract As String, ByVal strInvoice As String, ByVal strCode As String, ByVal dblValue As Double, Optional ByVal blnLocked As Boolean = False)
+    Private Sub ActualSurcharge(strContract As String, strInvoice As String, strCode As String, dblValue As Double, Optional blnLocked As Boolean = False)
         Scalar("INSERT INTO PCSDBA.STA_SURCHARGES_ACTUAL (ContractNumber, InvoiceNumber, SURCHARGE_CODE, ACTUAL_VALUE, SURCHARGE_LOCKED) VALUES (@p0, @p1, @p2, @p3, @p4)",
                strContract, strInvoice, strCode, dblValue, blnLocked)
     End Sub
 
-    Private Function Surcharges(ByVal strContract As String, Optional ByVal strInvoice As String = "") As clsSurcharges
+    Private Function Surcharges(strContract As String, Optional strInvoice As String = "") As clsSurcharges
         Return New clsSurcharges With {.DatabaseLogon = mdl, .ContractNo = strContract, .InvoiceNo = strInvoice}
     End Function
 
-    Private Function Codes(ByVal strSql As String) As String
+    Private Function Codes(strSql As String) As String
         Dim dt As New DataTable
         Call New SqlDataAdapter(strSql, mdl.ConnectString).Fill(dt)
         Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SURCHARGE_CODE"))))
@@ -185,6 +184,10 @@ Public Class SurchargeTests
                        Tuple.Create("BANKV", 25.0), Tuple.Create("BANKF", 15.0), Tuple.Create("SPC", 9.0), Tuple.Create("CPC", 9.0), Tuple.Create("REJ", 0.0)}
             Assert.Equal(d.Item1, New clsSTASurchargeDefault With {.ConnectString = mdl.ConnectString, .SurchargeCode = d.Item1, .DefaultValue = d.Item2}.Save())
         Next
+        Dim dt As New DataTable
+        Call New SqlDataAdapter(Surcharges("").GetDefaultSurchargesQuery("LEV"), mdl.ConnectString).Fill(dt)
+        Assert.Equal("LEV|Levy|PS|C|2.5", String.Join("|", dt.Rows.Cast(Of DataRow).Single().ItemArray))
+        Assert.Equal(10, Codes(Surcharges("").GetDefaultSurchargesQuery()).Split(","c).Intersect({"LEV", "CRED", "REJ", "LOC", "MARI", "USMARI", "BANKV", "BANKF", "SPC", "CPC"}).Count())
         Const strSql As String = "SELECT SURCHARGE_CODE, ISNULL(SURCHARGE_PERCENTAGE, 0), ISNULL(SURCHARGE_VALUE, 0) FROM PCSDBA.STA_SURCHARGES_CONTRACT WHERE ContractNumber = @p0 ORDER BY SURCHARGE_CODE"
 
         ' UK customer, CIF, credit days, bank collection, bulk LC, agents on both sides; BANKF already agreed.
@@ -384,16 +387,6 @@ Public Class SurchargeTests
             Assert.Equal(t.Item3, String.Join(",", dtAll.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SURCHARGE_CODE"))).Where(Function(c) t.Item3.Split(","c).Contains(c))))
         Next
 
-        Assert.Equal("H5DEF", New clsSTASurchargeDefault With {.ConnectString = mdl.ConnectString, .SurchargeCode = "H5DEF", .DefaultValue = 4}.Save())
-        Scalar("DELETE FROM PCSDBA.M_SURCHARGES WHERE SURCHARGE_CODE = 'H5DEF'")
-        Scalar("INSERT INTO PCSDBA.M_SURCHARGES (COMPANY, SURCHARGE_CODE, SURCHARGE_NAME, SURCHARGE_APPLICATION, SURCHARGE_LEVEL, STATUS, PRINT_SEQ)" &
-               " VALUES ('OTH', 'H5DEF', 'Other company', 'VS', 'E', 'A', 1)")
-        Dim dt As New DataTable
-        Call New SqlDataAdapter(s.GetDefaultSurchargesQuery("H5DEF"), mdl.ConnectString).Fill(dt)
-        Assert.Equal("H5DEF|Other company|E|4", String.Join("|", dt.Rows(0)("SURCHARGE_CODE"), dt.Rows(0)("SURCHARGE_NAME"), dt.Rows(0)("SURCHARGE_LEVEL"), dt.Rows(0)("DEFAULT_VALUE")))
-        Assert.Contains("H5DEF", Codes(s.GetDefaultSurchargesQuery()))
-        Assert.DoesNotContain("H5DEF", Codes(s.GetAllSurchargesQuery("")))
-        Assert.Equal(1, New clsSTASurchargeDefault With {.ConnectString = mdl.ConnectString, .SurchargeCode = "H5DEF"}.Delete())
     End Sub
 
     <Fact>
@@ -421,20 +414,20 @@ Public Class SurchargeTests
 
 #Region " ucSurcharges "
 
-    Private Shared Function Grid(ByVal uc As ucSurcharges) As DataGridView
+    Private Shared Function Grid(uc As ucSurcharges) As DataGridView
         Return DialogAnswerer.AllControls(uc).OfType(Of DataGridView).First()
     End Function
 
-    Private Shared Function GridText(ByVal uc As ucSurcharges, ByVal ParamArray cols() As Integer) As String
+    Private Shared Function GridText(uc As ucSurcharges, ParamArray cols() As Integer) As String
         Return String.Join("|", Grid(uc).Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join(":", cols.Select(Function(c) Convert.ToString(r.Cells(c).Value)))))
     End Function
 
-    Private Shared Sub ClickMenu(ByVal uc As ucSurcharges, ByVal strItem As String)
+    Private Shared Sub ClickMenu(uc As ucSurcharges, strItem As String)
         CType(uc.GetType().GetProperty(strItem, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(uc), ToolStripMenuItem).PerformClick()
     End Sub
 
-    Private Function Control(ByVal frm As Form, ByVal strMode As String, ByVal strContract As String, ByVal strInvoice As String, ByVal blnPandL As Boolean,
-                             Optional ByVal strEstimate As String = "", Optional ByVal blnGetAll As Boolean = False) As ucSurcharges
+    Private Function Control(frm As Form, strMode As String, strContract As String, strInvoice As String, blnPandL As Boolean,
+                             Optional strEstimate As String = "", Optional blnGetAll As Boolean = False) As ucSurcharges
         frm.Controls.Clear()
         Dim uc As New ucSurcharges With {.DatabaseLogon = mdl, .DataMode = strMode, .ContractNo = strContract, .InvoiceNo = strInvoice, .EstimateNo = strEstimate}
         frm.Controls.Add(uc)
@@ -493,6 +486,10 @@ Public Class SurchargeTests
         ActualSurcharge(strContract, strInvoice, "CREDI", 12.5)
         ActualSurcharge(strContract, strInvoice, "INT", 4)
         ActualSurcharge(strContract, strInvoice, "LEV", 9)
+        Scalar("DELETE FROM PCSDBA.M_SURCHARGES WHERE SURCHARGE_CODE = 'PRCX'")
+        Scalar("INSERT INTO PCSDBA.M_SURCHARGES (COMPANY, SURCHARGE_CODE, SURCHARGE_NAME, SURCHARGE_APPLICATION, SURCHARGE_LEVEL, STATUS, PRINT_SEQ)" &
+               " VALUES ('SEA', 'PRCX', 'Price test', 'US', 'O', 'A', 1)")
+        ActualSurcharge(strContract, strInvoice, "PRCX", 6)
         Using frm As New Form
             frm.Show()
             Dim uc As ucSurcharges = Control(frm, "Recharge", strContract, strInvoice, False)
@@ -514,8 +511,11 @@ Public Class SurchargeTests
                 Assert.True(uc.SaveSurcharges())
                 Assert.Empty(da.Seen)
             End Using
-            Assert.Equal("CREDI:20:False|INT:4:False|LEV:9:False", Rows("SELECT SURCHARGE_CODE, ACTUAL_VALUE, SURCHARGE_LOCKED FROM PCSDBA.STA_SURCHARGES_ACTUAL" &
+            Assert.Equal("CREDI:20:False|INT:4:False|LEV:9:False|PRCX:6:False", Rows("SELECT SURCHARGE_CODE, ACTUAL_VALUE, SURCHARGE_LOCKED FROM PCSDBA.STA_SURCHARGES_ACTUAL" &
                                                                        " WHERE ContractNumber = @p0 ORDER BY SURCHARGE_CODE", strContract))
+            ' Price P&L: the price-based actual values.
+            uc = Control(frm, "Price", strContract, strInvoice, True)
+            Assert.Equal("PRCX:6.00", GridText(uc, 2, 8))
         End Using
     End Sub
 
