@@ -188,7 +188,8 @@ Public Class SurchargeTests
         Call New SqlDataAdapter(Surcharges("").GetDefaultSurchargesQuery("LEV"), mdl.ConnectString).Fill(dt)
         Assert.Equal("LEV|Levy|PS|C|2.5", String.Join("|", dt.Rows.Cast(Of DataRow).Single().ItemArray))
         Assert.Equal(10, Codes(Surcharges("").GetDefaultSurchargesQuery()).Split(","c).Intersect({"LEV", "CRED", "REJ", "LOC", "MARI", "USMARI", "BANKV", "BANKF", "SPC", "CPC"}).Count())
-        Const strSql As String = "SELECT SURCHARGE_CODE, ISNULL(SURCHARGE_PERCENTAGE, 0), ISNULL(SURCHARGE_VALUE, 0) FROM PCSDBA.STA_SURCHARGES_CONTRACT WHERE ContractNumber = @p0 ORDER BY SURCHARGE_CODE"
+        Const strSql As String = "SELECT SURCHARGE_CODE, ISNULL(SURCHARGE_PERCENTAGE, 0), ISNULL(SURCHARGE_VALUE, 0) FROM PCSDBA.STA_SURCHARGES_CONTRACT WHERE ContractNumber = @p0" &
+                                 " AND SURCHARGE_CODE IN ('LEV', 'CRED', 'LOC', 'MARI', 'USMARI', 'BANKV', 'BANKF', 'SPC', 'CPC', 'REJ') ORDER BY SURCHARGE_CODE"
 
         ' UK customer, CIF, credit days, bank collection, bulk LC, agents on both sides; BANKF already agreed.
         Dim strUK As String = Contract("UK", "CIF", "30", True, 1, False, 1.5, 2)
@@ -221,7 +222,7 @@ Public Class SurchargeTests
 
     <Fact>
     Public Sub InvoiceSurchargesFromTheEstimate()
-        Dim strContract As String = Contract("UK", "CIF")
+        Dim strContract As String = Contract("Ruritania", "CIF")
         Dim strES As String = Estimate(strContract)
         DocSurcharge(strES, "CREDI", 1.5, 0)
         DocSurcharge(strES, "LCI", 0, 0)
@@ -261,7 +262,7 @@ Public Class SurchargeTests
         Assert.Equal("", Rows(strSql, strES))
 
         ' A contract without an estimate: nothing to apply, and no error.
-        Dim strBare As String = Contract("UK", "CIF")
+        Dim strBare As String = Contract("Ruritania", "CIF")
         Dim strBareInvoice As String = Invoice(strBare)
         Dim sBare As clsSurcharges = Surcharges(strBare, strBareInvoice)
         Using da As New DialogAnswerer()
@@ -274,7 +275,7 @@ Public Class SurchargeTests
     <Fact>
     Public Sub PandLFromContractAndInvoiceSurcharges()
         ' Contract 1 (USD): bank collection, a line invoiced with sales claim and commission, contract surcharges, a group.
-        Dim strContract As String = Contract("UK", "CIF", blnBank:=True)
+        Dim strContract As String = Contract("Ruritania", "CIF", blnBank:=True)
         Dim strInvoice As String = Invoice(strContract)
         Dim strSO As String = CStr(Scalar("SELECT DOCUMENT_NO FROM DSDBA.DOCUMENTS WHERE REFERENCE_1 = @p0 AND DOCUMENT_TYPE = 'SO'", strContract))
         Dim intItem As Integer = mintNext
@@ -292,19 +293,21 @@ Public Class SurchargeTests
         ContractSurcharge(strContract, "CRED", 1, 0)
         ContractSurcharge(strContract, "REJ", 0.5, 0)
         ContractSurcharge(strContract, "LOC", 0.4, 0)
-        Scalar("DELETE FROM PCSDBA.D_SURCHARGE_GROUPS WHERE SURCHARGE_GROUP_CODE = 'GINS'")
         Scalar("INSERT INTO PCSDBA.D_SURCHARGE_GROUPS (COMPANY, SURCHARGE_GROUP_CODE, SURCHARGE_CODE) VALUES ('SEA', 'GINS', 'CRED')")
         Scalar("INSERT INTO PCSDBA.D_SURCHARGE_GROUPS (COMPANY, SURCHARGE_GROUP_CODE, SURCHARGE_CODE) VALUES ('SEA', 'GINS', 'REJ')")
         ActualSurcharge(strContract, strInvoice, "LOC", 7, True)
+        DocSurcharge(Estimate(strContract), "CREDI", 0.01, 0)
         Dim blnApplied As Boolean = False
         Dim s As clsSurcharges = Surcharges(strContract, strInvoice)
         Using da As New DialogAnswerer()
-            Assert.True(s.CalculatePandLData(False, blnApplied))
+            Assert.True(s.CalculatePandLData(True, blnApplied))
             Assert.Empty(da.Seen)
         End Using
+        Assert.True(blnApplied)
         Const strSql As String = "SELECT SURCHARGE_CODE, ACTUAL_VALUE FROM PCSDBA.STA_SURCHARGES_ACTUAL WHERE ContractNumber = @p0 ORDER BY SURCHARGE_CODE"
-        ' Outlays from claim 2 and commission 0.5 on 100 kg; GINS = CRED 1% + REJ 0.5% of 5000; BANKP 0.02 x 5000; LOC stays locked.
-        Assert.Equal("BANKF:10|BANKP:100|BANKV:35|CCLM:-200|CUP:50|GINS:75|LOC:7", Rows(strSql, strContract))
+        ' Outlays from claim 2 and commission 0.5 on 100 kg; GINS = CRED 1% + REJ 0.5% of 5000; BANKP 0.02 x 5000; LOC stays
+        ' locked; CREDI 0.01 x 5000 from the estimate, applied to this first invoice.
+        Assert.Equal("BANKF:10|BANKP:100|BANKV:35|CCLM:-200|CREDI:50|CUP:50|GINS:75|LOC:7", Rows(strSql, strContract))
         Dim pd As New clsSTAInvoiceProfitData With {.ConnectString = mdl.ConnectString, .ContractNumber = strContract, .InvoiceNumber = strInvoice}
         Assert.True(pd.Retrieve())
         Assert.Equal({5000.0, 5000.0, 2500.0, 1.0}, {pd.InvoiceValueGoods, pd.InvoiceValueTotal, pd.SupplierPaidValue, pd.ExchangeRate})
@@ -316,36 +319,38 @@ Public Class SurchargeTests
         Assert.Equal("CCLM:-200|CUP:50|GINS:75", Rows(strSql, strContract))
 
         ' Contract 2: interest on the supplier payment (36500 from 1 Jan to the 2 Mar due date, 5% then 8% from 31 Jan, 365 days).
-        Scalar("DELETE FROM SQSDBA.M_CURRENCY WHERE CURRENCY = 'XIN'")
         Scalar("INSERT INTO SQSDBA.M_CURRENCY (CURRENCY, TITLE) VALUES ('XIN', 'Interest test')")
-        Scalar("DELETE FROM PCSDBA.STA_INTERESTRATEHISTORY WHERE Currency = 'XIN'")
         Scalar("INSERT INTO PCSDBA.STA_INTERESTRATEHISTORY (DateOfChange, Currency, NewRate) VALUES (@p0, 'XIN', 5)", New Date(2025, 12, 1))
         Scalar("INSERT INTO PCSDBA.STA_INTERESTRATEHISTORY (DateOfChange, Currency, NewRate) VALUES (@p0, 'XIN', 8)", New Date(2026, 1, 31))
-        Dim strContract2 As String = Contract("UK", "FOB", strCurrency:="XIN")
-        Dim strInvoice2 As String = Invoice(strContract2, 36500, New Date(2026, 1, 1))
-        Scalar("UPDATE DSDBA.DOCUMENTS SET DUE_DATE = @p0 WHERE DOCUMENT_NO = @p1", New Date(2026, 3, 2), strInvoice2)
-        ContractSurcharge(strContract2, "BANKF", 0, 10)
-        Dim s2 As clsSurcharges = Surcharges(strContract2, strInvoice2)
-        Using da As New DialogAnswerer()
+        Try
+            Dim strContract2 As String = Contract("Ruritania", "FOB", strCurrency:="XIN")
+            Dim strInvoice2 As String = Invoice(strContract2, 36500, New Date(2026, 1, 1))
+            Scalar("UPDATE DSDBA.DOCUMENTS SET DUE_DATE = @p0 WHERE DOCUMENT_NO = @p1", New Date(2026, 3, 2), strInvoice2)
+            ContractSurcharge(strContract2, "BANKF", 0, 10)
+            Dim s2 As clsSurcharges = Surcharges(strContract2, strInvoice2)
+            Using da As New DialogAnswerer()
+                Assert.True(s2.CalculatePandLData(False, blnApplied))
+                Assert.Empty(da.Seen)
+            End Using
+            Assert.Equal("BANKF:10|INT:390", Rows(strSql, strContract2))
+            ' A locked interest row is kept on a new calculation.
+            Scalar("UPDATE PCSDBA.STA_SURCHARGES_ACTUAL SET ACTUAL_VALUE = 3, SURCHARGE_LOCKED = 1 WHERE ContractNumber = @p0 AND SURCHARGE_CODE = 'INT'", strContract2)
             Assert.True(s2.CalculatePandLData(False, blnApplied))
-            Assert.Empty(da.Seen)
-        End Using
-        Assert.Equal("BANKF:10|INT:390", Rows(strSql, strContract2))
-        ' A locked interest row is kept on a new calculation.
-        Scalar("UPDATE PCSDBA.STA_SURCHARGES_ACTUAL SET ACTUAL_VALUE = 3, SURCHARGE_LOCKED = 1 WHERE ContractNumber = @p0 AND SURCHARGE_CODE = 'INT'", strContract2)
-        Assert.True(s2.CalculatePandLData(False, blnApplied))
-        Assert.Equal("BANKF:10|INT:3", Rows(strSql, strContract2))
+            Assert.Equal("BANKF:10|INT:3", Rows(strSql, strContract2))
+        Finally
+            Scalar("DELETE FROM SQSDBA.M_CURRENCY WHERE CURRENCY = 'XIN'")
+        End Try
 
         ' An invoice without its document: the P&L stops with a message.
         Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
-            Assert.False(Surcharges(strContract2, "SFSI0").CalculatePandLData(False, blnApplied))
+            Assert.False(Surcharges(strContract, "SFSI0").CalculatePandLData(False, blnApplied))
             Assert.Contains("Error retrieving contract data", da.Seen(0))
         End Using
     End Sub
 
     <Fact>
     Public Sub SurchargeQueriesSelectTheirModesRows()
-        Dim strContract As String = Contract("UK", "CIF", strPrefix:="S'X")
+        Dim strContract As String = Contract("Ruritania", "CIF", strPrefix:="S'X")
         Dim strES As String = Estimate(strContract)
         Dim strInvoice As String = Invoice(strContract)
         For Each c In {"CREDI", "INT", "LEV"}
@@ -438,7 +443,7 @@ Public Class SurchargeTests
 
     <Fact>
     Public Sub ControlEditsAndSavesInvoiceSurcharges()
-        Dim strContract As String = Contract("UK", "CIF")
+        Dim strContract As String = Contract("Ruritania", "CIF")
         Dim strInvoice As String = Invoice(strContract)
         DocSurcharge(strInvoice, "CREDI", 2, 0)
         DocSurcharge(strInvoice, "CUP", 0, 30)
@@ -480,13 +485,12 @@ Public Class SurchargeTests
 
     <Fact>
     Public Sub ControlSavesRechargeDetailsAndActualValues()
-        Dim strContract As String = Contract("UK", "CIF")
+        Dim strContract As String = Contract("Ruritania", "CIF")
         Dim strInvoice As String = Invoice(strContract)
         DocSurcharge(strInvoice, "IVALV", 0, 20, "Port dues")
         ActualSurcharge(strContract, strInvoice, "CREDI", 12.5)
         ActualSurcharge(strContract, strInvoice, "INT", 4)
         ActualSurcharge(strContract, strInvoice, "LEV", 9)
-        Scalar("DELETE FROM PCSDBA.M_SURCHARGES WHERE SURCHARGE_CODE = 'PRCX'")
         Scalar("INSERT INTO PCSDBA.M_SURCHARGES (COMPANY, SURCHARGE_CODE, SURCHARGE_NAME, SURCHARGE_APPLICATION, SURCHARGE_LEVEL, STATUS, PRINT_SEQ)" &
                " VALUES ('SEA', 'PRCX', 'Price test', 'US', 'O', 'A', 1)")
         ActualSurcharge(strContract, strInvoice, "PRCX", 6)
@@ -521,7 +525,7 @@ Public Class SurchargeTests
 
     <Fact>
     Public Sub ControlListsEstimateSurcharges()
-        Dim strContract As String = Contract("UK", "CIF")
+        Dim strContract As String = Contract("Ruritania", "CIF")
         Dim strES As String = Estimate(strContract)
         Dim strInvoice As String = Invoice(strContract)
         DocSurcharge(strES, "CREDI", 2, 0)
