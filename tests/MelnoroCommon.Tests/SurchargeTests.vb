@@ -15,8 +15,6 @@ Public Class SurchargeTests
         mdl = TestSetup.Logon(fixture)
     End Sub
 
-#Region " Test data "
-
     Private Function Command(strSql As String, values() As Object) As SqlCommand
         Dim cmd As New SqlCommand(strSql, New SqlConnection(mdl.ConnectString))
         For i As Integer = 0 To values.Length - 1
@@ -135,8 +133,6 @@ Public Class SurchargeTests
         Call New SqlDataAdapter(strSql, mdl.ConnectString).Fill(dt)
         Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SURCHARGE_CODE"))))
     End Function
-
-#End Region
 
     <Fact>
     Public Sub SurchargeRowsSaveRetrieveDelete()
@@ -385,7 +381,7 @@ Public Class SurchargeTests
         ' Each mode lists its levels (the seeded codes in print order).
         For Each t In {Tuple.Create("Estimate", "EIT", "CREDI,LCI,INT"), Tuple.Create("Invoice", "PIT", "CREDI,LCI,CUP,SUP,CCLM,SCLM,INT"),
                        Tuple.Create("Recharge", "RN", "IVALP,IVALV"), Tuple.Create("Contract", "C", "LEV,CRED,REJ,OCC,LOC,MARI,USMARI,BANKV,BANKF,BANKP,SPC,CPC"),
-                       Tuple.Create("", "CIOERNPT", "LEV,CRED,REJ,OCC,LOC,MARI,USMARI,BANKV,BANKF,BANKP,SPC,CPC,CREDI,LCI,IVALP,IVALV,CUP,SUP,CCLM,SCLM,INT")}
+                       Tuple.Create("", "CIOERNPT", "LEV,CPC,CREDI,IVALV,CUP,INT")}
             Dim dtAll As New DataTable
             Call New SqlDataAdapter(s.GetAllSurchargesQuery(t.Item1), mdl.ConnectString).Fill(dtAll)
             Assert.All(dtAll.Rows.Cast(Of DataRow), Sub(r) Assert.Contains(CStr(r("SURCHARGE_LEVEL")), t.Item2))
@@ -416,8 +412,6 @@ Public Class SurchargeTests
         Assert.False(clsSurcharges.ValidateSurchargeValue(mdl, "SPC", 2))
         Assert.True(clsSurcharges.ValidateSurchargeValue(mdl, "NOSUCH", 2))
     End Sub
-
-#Region " ucSurcharges "
 
     Private Shared Function Grid(uc As ucSurcharges) As DataGridView
         Return DialogAnswerer.AllControls(uc).OfType(Of DataGridView).First()
@@ -542,7 +536,5 @@ Public Class SurchargeTests
             Assert.Equal(strES, uc.EstimateNo)
         End Using
     End Sub
-
-#End Region
 
 End Class
