@@ -1,0 +1,143 @@
+''' <summary>
+''' Data sets, pickers, combos and lists for screens (jobs L1-L4, M2-M12), filling real WinForms
+''' controls. Rows made here use contract numbers starting Q12, document numbers 812xxx and names
+''' starting Q12.
+''' </summary>
+<Collection("Database")>
+Public Class ScreenDataTests
+
+    Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
+
+    Public Sub New(ByVal fixture As SqlServerFixture)
+        mdl = TestSetup.Logon(fixture)
+    End Sub
+
+#Region "Rows"
+
+    ''' <summary>Inserts one row (values as parameters) and returns its identity, or 0.</summary>
+    Private Function Row(ByVal strTable As String, ByVal strColumns As String, ParamArray values() As Object) As Integer
+        Using cn As New SqlConnection(mdl.ConnectString)
+            cn.Open()
+            Dim strNames = String.Join(",", Enumerable.Range(0, values.Length).Select(Function(i) "@p" & i))
+            Using cmd As New SqlCommand("INSERT INTO " & strTable & " (" & strColumns & ") VALUES (" & strNames & ")", cn)
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+            Using cmd As New SqlCommand("SELECT @@IDENTITY", cn)
+                Dim o = cmd.ExecuteScalar()
+                Return If(IsDBNull(o), 0, CInt(o))
+            End Using
+        End Using
+    End Function
+
+    Private Sub Contract(ByVal strNo As String, ByVal strProgress As String, Optional ByVal dtDate As Date = #1/15/2030#,
+                         Optional ByVal intSupp As Integer = 0, Optional ByVal intCust As Integer = 0, Optional ByVal dtClosed As Object = Nothing,
+                         Optional ByVal intCancelled As Integer = 0, Optional ByVal intDest As Object = Nothing, Optional ByVal intDocNo As Object = Nothing)
+        Row("PCSDBA.STA_CONTRACT_HEADERS", "ContractNumber,ContractDate,Progress,SupplierID,CustomerID,Closed,WasCancelled,Destination,DocumentNo,ShippingComplete,ClaimsComplete,CashContract,Viewed",
+            strNo, dtDate, strProgress, intSupp, intCust, dtClosed, intCancelled, intDest, intDocNo, 0, 0, 0, 0)
+    End Sub
+
+    Private Sub Doc(ByVal strNo As String, ByVal strType As String, ByVal strRef1 As String, Optional ByVal strStatus As String = "A",
+                    Optional ByVal strInvStatus As String = Nothing, Optional ByVal dtDate As Date = #3/1/2030#,
+                    Optional ByVal dblNet As Object = Nothing, Optional ByVal intExt As Object = Nothing, Optional ByVal strRef As String = Nothing)
+        Row("DSDBA.DOCUMENTS", "COMPANY,DOCUMENT_NO,DOCUMENT_TYPE,REFERENCE_1,STATUS,INVOICE_STATUS,DOCUMENT_DATE,DOCUMENT_NET_VALUE,EXTRECID,REFERENCE,DOCUMENT_CURRENCY",
+            TestSetup.Company, strNo, strType, strRef1, strStatus, strInvStatus, dtDate, dblNet, intExt, strRef, "GBP")
+    End Sub
+
+    Private Sub Item(ByVal strDoc As String, ByVal strItem As String, ByVal intRIS As Integer, ByVal intCI As Integer,
+                     ByVal dblQty As Double, ByVal dblNet As Double, Optional ByVal strUOM As String = "0003", Optional ByVal strParent As String = Nothing)
+        Row("DSDBA.DOCUMENT_ITEMS", "COMPANY,DOCUMENT_NO,ITEM_ID,REPLICA_ITEM_SEQ,CONTRACT_ITEMID,DESCRIPTION,OUTER_QTY,OUTER_UOM,INNER_QTY,INNER_CONV_FACTOR,UOM_CODE,PRICE_PER_UOM_CODE,DOCUMENT_NET_VALUE,PARENT_DOCUMENT_NO",
+            TestSetup.Company, strDoc, strItem, intRIS, intCI, strItem & " line", dblQty, "0005", 10, 2, strUOM, "0003", dblNet, strParent)
+    End Sub
+
+    Private Sub SubItem(ByVal strDoc As String, ByVal strItem As String, ByVal intSeq As Integer, ByVal intLine As Object,
+                        ByVal dblQty As Double, ByVal dblPrice As Double, Optional ByVal intCI As Integer = 0)
+        Row("PCSDBA.D_DOCUMENT_SUBITEMS", "COMPANY,DOCUMENT_NO,ITEM_ID,REPLICA_ITEM_SEQ,SUBITEM_SEQ,LINE_NO,QUALIFIER,DESCRIPTION,QUANTITY,DOCUMENT_NET_PRICE,DOCUMENT_GROSS_PRICE,DOCUMENT_CLAIM,CONTRACT_ITEMID",
+            TestSetup.Company, strDoc, strItem, 1, intSeq, intLine, "Q", "count " & intSeq, dblQty, dblPrice, dblPrice, 0.5, intCI)
+    End Sub
+
+    Private Function Company(ByVal strName As String, ByVal intType As Object, Optional ByVal intActive As Integer = 1, Optional ByVal intCountry As Object = Nothing) As Integer
+        Return Row("PCSDBA.STA_COMPANIES", "CompanyName,CompanyType,Active,Country,BankCollection,AlwaysCreditInsure", strName, intType, intActive, intCountry, False, 0)
+    End Function
+
+    Private Function Country(ByVal strName As String, ByVal intActive As Integer, Optional ByVal strAccount As String = Nothing) As Integer
+        Return Row("PCSDBA.STA_COUNTRIES", "CountryName,Active,ACCOUNT,LC,Duty,Commission,CreditInsurance", strName, intActive, strAccount, 0, 0, 0, 0)
+    End Function
+
+    Private Function Container(ByVal strNo As String, ByVal strContract As String, Optional ByVal intSpecial As Integer = 0,
+                               Optional ByVal dtDocsIn As Object = Nothing, Optional ByVal dtETD As Object = Nothing) As Integer
+        Return Row("PCSDBA.STA_CONTAINERS", "ContainerNumber,ContractNumber,Special,DocsIN,ETD", strNo, strContract, intSpecial, dtDocsIn, dtETD)
+    End Function
+
+    Private Function Invoice(ByVal strNo As String, ByVal strContract As String, ByVal intContainer As Integer, Optional ByVal intPayment As Object = Nothing) As Integer
+        Return Row("PCSDBA.STA_INVOICES", "InvoiceNumber,ContractNumber,ContainerNumber,ContainerID,PaymentID,ManuallyRaised,EstimateApplied",
+                   strNo, strContract, "C" & intContainer, intContainer, intPayment, 0, 0)
+    End Function
+
+    Private Function Payment(ByVal strContract As String, ByVal strInvoice As String, ByVal dblValue As Double, ByVal dtDate As Date) As Integer
+        Return Row("PCSDBA.STA_PAYMENTS", "ContractNumber,InvoiceNumber,Currency,PaymentValue,PaymentType,PaymentDate,EntryDate",
+                   strContract, strInvoice, "GBP", dblValue, "BACS", dtDate, dtDate)
+    End Function
+
+    Private Sub Surcharge(ByVal strLabel As String, ByVal intNo As Integer, ByVal strCode As String, ByVal dblPercent As Object, ByVal dblValue As Object)
+        Row("PCSDBA.D_DOCUMENT_SURCHARGES", "COMPANY,DOCUMENT_LABEL,DOCUMENT_NO,SURCHARGE_CODE,SURCHARGE_REPLICA_SEQ,SURCHARGE_PERCENTAGE,SURCHARGE_VALUE",
+            TestSetup.Company, strLabel, intNo, strCode, 1, dblPercent, dblValue)
+    End Sub
+
+    Private Shared Function Col(ByVal ds As DataSet, ByVal strColumn As String) As String()
+        Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(strColumn))).ToArray()
+    End Function
+
+    Private Shared Function Texts(ByVal ctl As ListControl) As String()
+        Dim items As IList = If(TypeOf ctl Is ComboBox, CType(CType(ctl, ComboBox).Items, IList), CType(CType(ctl, ListBox).Items, IList))
+        Return items.Cast(Of Object).Select(Function(o) ctl.GetItemText(o)).ToArray()
+    End Function
+
+    Private Shared Function Rows(ByVal lvw As ListView) As String()
+        Return lvw.Items.Cast(Of ListViewItem).Select(Function(i) String.Join("|", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToArray()
+    End Function
+
+    Private Shared Function Bound(Of T As {Control, New})() As T
+        Dim ctl As New T
+        ctl.BindingContext = New BindingContext
+        Return ctl
+    End Function
+
+#End Region
+
+    <Fact>
+    Public Sub ContractHistoryMixesOrdersInvoicesAndPayments()
+        Contract("Q12-H1", "IV")
+        Doc("SFSO812001", "SO", "Q12-H1")
+        Item("SFSO812001", "COD", 1, 0, 10, 600)
+        Item("SFSO812001", "HAKE", 1, 0, 5, 400)
+        Doc("SFSO812002", "SO", "Q12-H1")
+        Item("SFSO812002", "COD", 1, 0, 2, 250)
+        Doc("SFSO812003", "SO", "Q12-H1", "ZZ")
+        Item("SFSO812003", "COD", 1, 0, 99, 9999)
+        Doc("SFSI812004", "SI", "Q12-H1", "A", "AV", #4/1/2030#, 1000)
+        Item("SFSI812004", "COD", 1, 0, 15, 1000)
+        Surcharge("SFSI", 812004, "IVALP", 20, Nothing)
+        Doc("SFSI812005", "SI", "Q12-H1", "A", "IV", #4/2/2030#, 500)
+        Item("SFSI812005", "COD", 1, 0, 5, 500)
+        Surcharge("SFSI", 812005, "IVALV", Nothing, 30)
+        Doc("SFSI812006", "SI", "Q12-H1", "A", "IV", #4/3/2030#, 800)
+        Item("SFSI812006", "COD", 1, 0, 8, 800)
+        Invoice("SFSI812004", "Q12-H1", 0)
+        Invoice("SFSI812005", "Q12-H1", 0)
+        Payment("Q12-H1", "SFSI812005", 700, #5/1/2030#)
+
+        Dim ds = clsDatasets.GetContractHistory(mdl, "Q12-H1")
+        Assert.NotNull(ds)
+        Dim rows = ds.Tables(0).Rows.Cast(Of DataRow).OrderBy(Function(r) CDate(r("DOC_DATE"))).ToList()
+        Assert.Equal(4, rows.Count)
+        Assert.Equal({"Ordered", "1250", "17", ""}, {rows(0)("DOC_STATUS"), rows(0)("ORDERED"), rows(0)("QUANTITY"), rows(0)("INV_NUM")}.Select(Function(o) CStr(o)))
+        Assert.Equal({"SFSI812004", "Advanced", "1000", "1200", "0"}, {rows(1)("INV_NUM"), rows(1)("DOC_STATUS"), rows(1)("NET_ADVANCED"), rows(1)("ADVANCED"), rows(1)("INVOICED")}.Select(Function(o) CStr(o)))
+        Assert.Equal({"SFSI812005", "Normal", "500", "530", "0"}, {rows(2)("INV_NUM"), rows(2)("DOC_STATUS"), rows(2)("NET_INVOICED"), rows(2)("INVOICED"), rows(2)("ADVANCED")}.Select(Function(o) CStr(o)))
+        Assert.Equal({"SFSI812005", "700"}, {rows(3)("INV_NUM"), rows(3)("PAID")}.Select(Function(o) CStr(o)))
+        Assert.Null(clsDatasets.GetContractHistory(mdl, "Q12-NONE"))
+    End Sub
+
+End Class
