@@ -140,4 +140,43 @@ Public Class ScreenDataTests
         Assert.Null(clsDatasets.GetContractHistory(mdl, "Q12-NONE"))
     End Sub
 
+    <Fact>
+    Public Sub DocumentLinesAndSubItemsPairSalesWithPurchases()
+        Dim intPack = Row("PCSDBA.STA_PACKINGS", "PackingCode,Packing,Active", "Q12PK", "Q12 cartons", 1)
+        Dim intCI = Row("PCSDBA.STA_CONTRACT_ITEMS", "ContractNumber,PackingID,F1,F2,AsPercent", "Q12-S1", intPack, 10, 2, 0)
+        Contract("Q12-S1", "AD")
+        Dim intCont = Container("Q12C-S1", "Q12-S1")
+        For Each strDoc In {"SFSO812101", "SFPO812101", "SFDS812102", "SFGR812102"}
+            Dim blnShip = strDoc.StartsWith("SFDS") OrElse strDoc.StartsWith("SFGR")
+            Doc(strDoc, strDoc.Substring(2, 2), "Q12-S1", intExt:=If(blnShip, CObj(intCont), Nothing))
+            Item(strDoc, "COD", 1, intCI, 4, 100)
+            Dim dblPrice = If(strDoc.StartsWith("SFSO") OrElse strDoc.StartsWith("SFDS"), 12.5, 9)
+            SubItem(strDoc, "COD", 1, 2, 3, dblPrice, intCI)
+            SubItem(strDoc, "COD", 2, Nothing, 1, dblPrice - 1, intCI)
+        Next
+        Item("SFSO812101", "BAD", 1, 0, 1, 1, "XXXX")
+
+        Dim ds = clsDatasets.GetDocumentItems(mdl, "C", "SFSO812101")
+        Assert.Equal({"COD|Carton|kg|GBP"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("ITEM_ID") & "|" & r("OUTER_UOM") & "|" & r("UOM") & "|" & r("DOCUMENT_CURRENCY")))
+        Assert.Equal({"BAD", "COD"}, Col(clsDatasets.GetDocumentItems(mdl, "SFSO812101"), "ITEM_ID"))
+        Assert.Null(clsDatasets.GetDocumentItems(mdl, "C", "SFSO812999"))
+        Assert.Null(clsDatasets.GetDocumentItems(mdl, "SFSO812999"))
+
+        ds = clsDatasets.GetDocumentSubItems(mdl, "C", "SFSO812101", "COD", 1)
+        Assert.Equal({"12.5|9", "11.5|8"}, ds.Tables(0).Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("SUBITEM_COUNT"))).Select(Function(r) r("SP") & "|" & r("PP")))
+        Assert.Equal(2, clsDatasets.GetDocumentSubItems(mdl, "S", "SFDS812102", "COD", 1).Tables(0).Rows.Count)
+        ' Sub-items without a line number come first.
+        Assert.Equal({"2", "1"}, Col(clsDatasets.GetSubItems(mdl, "SFSO812101", "COD", 1), "SUBITEM_SEQ"))
+        Assert.Equal({"2", "1"}, Col(clsDatasets.GetSubItemsForContractItem(mdl, intCI, "SFSO812101"), "SUBITEM_SEQ"))
+        Assert.Null(clsDatasets.GetSubItems(mdl, "SFSO812101", "COD", 2))
+
+        ds = clsDatasets.GetShipmentItems(mdl, "Q12-S1", 0, 0, True)
+        Assert.Equal({"SFSO812101|SFPO812101|2|11|7.5|Q12PK|0", "SFSO812101|SFPO812101|1|12|8.5|Q12PK|0"},
+                     ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("SALES_DOC"), r("PURCH_DOC"), r("SEQSA"), r("NET_SA"), r("NET_PU"), r("PACKING"), r("CONTAINER_ID"))))
+        ds = clsDatasets.GetShipmentItems(mdl, "Q12-S1", intCont, 812102, False)
+        Assert.Equal({"SFDS812102|SFGR812102|" & intCont & "|" & intCI}, ds.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) CInt(r("SEQSA")) = 1).Select(Function(r) String.Join("|", r("SALES_DOC"), r("PURCH_DOC"), r("CONTAINER_ID"), r("PARENT_CONTRACT_ITEMID"))))
+        Assert.Null(clsDatasets.GetShipmentItems(mdl, "Q12-S1", intCont, 812103, False))
+        Assert.Null(clsDatasets.GetShipmentItems(mdl, "Q12-S1", 0, 0, False))
+    End Sub
+
 End Class
