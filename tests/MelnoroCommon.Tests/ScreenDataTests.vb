@@ -179,4 +179,98 @@ Public Class ScreenDataTests
         Assert.Null(clsDatasets.GetShipmentItems(mdl, "Q12-S1", 0, 0, False))
     End Sub
 
+    <Fact>
+    Public Sub ContractListFiltersByStatusChoice()
+        Dim intCtry = Country("Q12 Listland", 1)
+        Dim intSupp = Company("Q12 List Supplier", 1)
+        Dim intCust = Company("Q12 List Customer", 2, intCountry:=intCtry)
+        Contract("Q12-L-NC", "NC", intSupp:=intSupp, intCust:=intCust)
+        Contract("Q12-L-IE", "IE", intSupp:=intSupp, dtClosed:=#2/1/2030#)
+        Contract("Q12-L-NU", "NU", intSupp:=intSupp)
+        Contract("Q12-L-NI", "NI", intSupp:=intSupp)
+        Contract("Q12-L-ZZ", "AD", intSupp:=intSupp, dtClosed:=#2/1/2030#, intCancelled:=1)
+        Contract("Q12-L-SR", "SR", #6/1/2030#, intSupp:=intSupp)
+        Contract("Q12-L-QQ", "QQ", intSupp:=intSupp)
+        Container("Q12C-L1", "Q12-L-NC")
+        Container("Q12C-L2", "Q12-L-NC")
+
+        Dim lst = Function(strStatus As String, blnProgress As Boolean) As String
+                      Dim ds = clsDatasets.GetContractList(mdl, strStatus, False, intSuppID:=intSupp, blnUseProgress:=blnProgress)
+                      Return If(ds Is Nothing, "", String.Join(",", Col(ds, "ContractNumber").Select(Function(c) c.Substring(6))))
+                  End Function
+        Assert.Equal("NC", lst("IC", False))
+        Assert.Equal("SR,NI,NC", lst("AC", False))
+        Assert.Equal("NI", lst("NI", False))
+        Assert.Equal("IE", lst("CL", False))
+        Assert.Equal("ZZ", lst("ZZ", False))
+        Assert.Equal("NU", lst("AB", False))
+        Assert.Equal("ZZ,NC,IE", lst("US", False))
+        Assert.Equal("SR", lst("SH", False))
+        Assert.Equal("ZZ,NU,NI,NC,IE", lst("*", True))
+        Assert.Equal("SR", lst("SR", True))
+
+        Dim dsList = clsDatasets.GetContractList(mdl, "AC", False, #6/1/2030#, #6/1/2030#, intSupp)
+        Assert.Equal({"Q12-L-SR"}, Col(dsList, "ContractNumber"))
+        dsList = clsDatasets.GetContractList(mdl, "AC", False, intCustID:=intCust, strContainerNo:="Q12C-L2")
+        Assert.Equal({"Q12-L-NC|New Contract|Q12 List Supplier|Q12 List Customer|Q12 Listland"},
+                     dsList.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("ContractNumber"), r("StatusName"), r("SupplierName"), r("CustomerName"), r("CountryName"))))
+        Assert.Equal(2, clsDatasets.GetContractList(mdl, "IC", True, intSuppID:=intSupp).Tables(0).Rows.Count)
+        Assert.Null(clsDatasets.GetContractList(mdl, "AC", False, intCustID:=intCust, strContainerNo:="Q12C-NONE"))
+    End Sub
+
+    <Fact>
+    Public Sub ContainerListsFollowDocsAndClosing()
+        Dim intPort = Row("PCSDBA.STA_PORTS", "Port,Active", "Q12 Harbour", 1)
+        Dim intLine = Company("Q12 Shipping Line", 3)
+        Contract("Q12-K-OPEN", "AD", intDest:=intPort)
+        Contract("Q12-K-SHUT", "CL", dtClosed:=#2/1/2030#, intDest:=intPort)
+        Contract("Q12-K-NOPORT", "AD")
+        Dim intC1 = Container("Q12C-K1", "Q12-K-OPEN")
+        Row("PCSDBA.STA_CONTAINERS", "ContainerNumber,ContractNumber,Special,DocsIN,ShippingLine", "Q12C-K2", "Q12-K-OPEN", 0, #3/1/2030#, intLine)
+        Container("Q12C-K3", "Q12-K-SHUT")
+        Container("Q12C-K4", "Q12-K-NOPORT")
+
+        Dim has = Function(strStatus As String, strNo As String) clsDatasets.GetContainerList(mdl, strStatus, strNo) IsNot Nothing
+        Assert.Equal({True, False, True, True, False}, {has("NDI", "Q12C-K1"), has("NDI", "Q12C-K2"), has("NDO", "Q12C-K2"), has("", "Q12C-K2"), has("", "Q12C-K3")})
+        Assert.Equal({True, False, False}, {has("CL", "Q12C-K3"), has("CL", "Q12C-K1"), has("", "Q12C-K4")})
+        Dim ds = clsDatasets.GetContainerList(mdl, "NDO", "Q12C-K2")
+        Assert.Equal("Q12-K-OPEN|Q12 Shipping Line|Q12 Harbour", String.Join("|", ds.Tables(0).Rows(0)("ContractNumber"), ds.Tables(0).Rows(0)("ShippingLine"), ds.Tables(0).Rows(0)("Destination")))
+
+        Assert.Equal({"Q12C-K1", "Q12C-K2"}, Col(clsDatasets.GetContractContainers(mdl, "Q12-K-OPEN"), "ContainerNumber").OrderBy(Function(c) c))
+        Assert.Null(clsDatasets.GetContractContainers(mdl, "Q12-K-NONE"))
+
+        Doc("SFSO812201", "SO", "Q12-K-OPEN")
+        Doc("SFDS812202", "DS", "Q12-K-OPEN", intExt:=intC1)
+        Doc("SFSO812203", "SO", "Q12-K-OPEN", "ZZ")
+        ds = clsDatasets.GetContractDocumentsForContract(mdl, "Q12-K-OPEN")
+        Assert.Equal({"SFDS812202|DS|Q12C-K1", "SFSO812201|SO|"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("DOCUMENT_NO"), r("DOCUMENT_TYPE"), r("CONTAINERNUMBER").ToString())).OrderBy(Function(x) x))
+        Assert.Null(clsDatasets.GetContractDocumentsForContract(mdl, "Q12-K-NONE"))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyListsAndMasterTables()
+        Dim intType = Row("PCSDBA.STA_COMPANYTYPES", "CompanyType,Active", "Q12 Packer", 1)
+        Dim intCtry = Country("Q12 Coland", 1)
+        Company("Q12 Beta", intType, 0, intCtry)
+        Company("Q12 Alpha", intType)
+        Company("Q12 Typeless", 812999)
+
+        Dim ds = clsDatasets.GetSTACompanies(mdl, intType, True)
+        Assert.Equal({"Q12 Alpha|Q12 Packer|", "Q12 Beta|Q12 Packer|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("COMPANYNAME") & "|" & r("COMPANYTYPE") & "|" & r("COUNTRYNAME")))
+        ds = clsDatasets.GetSTACompanies(mdl, intType, False)
+        Assert.Equal({"Q12 Alpha|Y|", "Q12 Beta|N|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("COMPANYNAME") & "|" & r("ACTIVE") & "|" & r("COUNTRY")))
+        ' A company whose type has no row is kept only in the short list.
+        Assert.Equal({"Q12 Typeless"}, Col(clsDatasets.GetSTACompanies(mdl, 812999, True), "COMPANYNAME"))
+        Assert.Null(clsDatasets.GetSTACompanies(mdl, 812999, False))
+        Assert.Contains("Q12 Typeless", Col(clsDatasets.GetSTACompanies(mdl, 0, True), "COMPANYNAME"))
+
+        Row("PCSDBA.STA_PACKINGS", "PackingCode,Packing,Active", "Q12Z", "Q12 last code", 1)
+        Row("PCSDBA.STA_PACKINGS", "PackingCode,Packing,Active", "Q12Y", "Q12 off", 0)
+        Row("PCSDBA.STA_PACKINGS", "PackingCode,Packing,Active", "Q12A", "Q12 first code", 1)
+        Dim mine = Function(dsM As DataSet) String.Join(",", Col(dsM, "PackingCode").Where(Function(c) c.StartsWith("Q12") AndAlso c.Length = 4))
+        Assert.Equal("Q12A,Q12Z", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", True)))
+        Assert.Equal("Q12Z,Q12A", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", True, True)))
+        Assert.Equal("Q12Z,Q12Y,Q12A", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", False)))
+    End Sub
+
 End Class
