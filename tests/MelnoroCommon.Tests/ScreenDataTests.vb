@@ -14,10 +14,14 @@ Public Class ScreenDataTests
 
 #Region "Rows"
 
-    ''' <summary>Inserts one row (values as parameters) and returns its identity, or 0.</summary>
+    ''' <summary>Inserts one row (values as parameters) and returns its identity, or 0. Columns starting
+    ''' with "*" give the identity column's value too.</summary>
     Private Function Row(ByVal strTable As String, ByVal strColumns As String, ParamArray values() As Object) As Integer
         Using cn As New SqlConnection(mdl.ConnectString)
             cn.Open()
+            Dim blnID = strColumns.StartsWith("*")
+            strColumns = strColumns.TrimStart("*"c)
+            If blnID Then Call New SqlCommand("SET IDENTITY_INSERT " & strTable & " ON", cn).ExecuteNonQuery()
             Dim strNames = String.Join(",", Enumerable.Range(0, values.Length).Select(Function(i) "@p" & i))
             Using cmd As New SqlCommand("INSERT INTO " & strTable & " (" & strColumns & ") VALUES (" & strNames & ")", cn)
                 For i = 0 To values.Length - 1
@@ -25,6 +29,7 @@ Public Class ScreenDataTests
                 Next
                 cmd.ExecuteNonQuery()
             End Using
+            If blnID Then Call New SqlCommand("SET IDENTITY_INSERT " & strTable & " OFF", cn).ExecuteNonQuery()
             Using cmd As New SqlCommand("SELECT @@IDENTITY", cn)
                 Dim o = cmd.ExecuteScalar()
                 Return If(IsDBNull(o), 0, CInt(o))
@@ -182,8 +187,8 @@ Public Class ScreenDataTests
     <Fact>
     Public Sub ContractListFiltersByStatusChoice()
         Dim intCtry = Country("Q12 Listland", 1)
-        Dim intSupp = Company("Q12 List Supplier", 1)
-        Dim intCust = Company("Q12 List Customer", 2, intCountry:=intCtry)
+        Dim intSupp = Company("Q12 List Supplier", Nothing)
+        Dim intCust = Company("Q12 List Customer", Nothing, intCountry:=intCtry)
         Contract("Q12-L-NC", "NC", intSupp:=intSupp, intCust:=intCust)
         Contract("Q12-L-IE", "IE", intSupp:=intSupp, dtClosed:=#2/1/2030#)
         Contract("Q12-L-NU", "NU", intSupp:=intSupp)
@@ -221,7 +226,7 @@ Public Class ScreenDataTests
     <Fact>
     Public Sub ContainerListsFollowDocsAndClosing()
         Dim intPort = Row("PCSDBA.STA_PORTS", "Port,Active", "Q12 Harbour", 1)
-        Dim intLine = Company("Q12 Shipping Line", 3)
+        Dim intLine = Company("Q12 Shipping Line", Nothing)
         Contract("Q12-K-OPEN", "AD", intDest:=intPort)
         Contract("Q12-K-SHUT", "CL", dtClosed:=#2/1/2030#, intDest:=intPort)
         Contract("Q12-K-NOPORT", "AD")
@@ -249,16 +254,16 @@ Public Class ScreenDataTests
 
     <Fact>
     Public Sub CompanyListsAndMasterTables()
-        Dim intType = Row("PCSDBA.STA_COMPANYTYPES", "CompanyType,Active", "Q12 Packer", 1)
+        Dim intType = Row("PCSDBA.STA_COMPANYTYPES", "*CompanyTypeID,CompanyType,Active", 812901, "Q12 Packer", 1)
         Dim intCtry = Country("Q12 Coland", 1)
         Company("Q12 Beta", intType, 0, intCtry)
         Company("Q12 Alpha", intType)
         Company("Q12 Typeless", 812999)
 
         Dim ds = clsDatasets.GetSTACompanies(mdl, intType, True)
-        Assert.Equal({"Q12 Alpha|Q12 Packer|", "Q12 Beta|Q12 Packer|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("COMPANYNAME") & "|" & r("COMPANYTYPE") & "|" & r("COUNTRYNAME")))
+        Assert.Equal({"Q12 Alpha|Q12 Packer|", "Q12 Beta|Q12 Packer|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) CStr(r("COMPANYNAME")).StartsWith("Q12")).Select(Function(r) r("COMPANYNAME") & "|" & r("COMPANYTYPE") & "|" & r("COUNTRYNAME")))
         ds = clsDatasets.GetSTACompanies(mdl, intType, False)
-        Assert.Equal({"Q12 Alpha|Y|", "Q12 Beta|N|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("COMPANYNAME") & "|" & r("ACTIVE") & "|" & r("COUNTRY")))
+        Assert.Equal({"Q12 Alpha|Y|", "Q12 Beta|N|Q12 Coland"}, ds.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) CStr(r("COMPANYNAME")).StartsWith("Q12")).Select(Function(r) r("COMPANYNAME") & "|" & r("ACTIVE") & "|" & r("COUNTRY")))
         ' A company whose type has no row is kept only in the short list.
         Assert.Equal({"Q12 Typeless"}, Col(clsDatasets.GetSTACompanies(mdl, 812999, True), "COMPANYNAME"))
         Assert.Null(clsDatasets.GetSTACompanies(mdl, 812999, False))
@@ -271,6 +276,201 @@ Public Class ScreenDataTests
         Assert.Equal("Q12A,Q12Z", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", True)))
         Assert.Equal("Q12Z,Q12A", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", True, True)))
         Assert.Equal("Q12Z,Q12Y,Q12A", mine(clsDatasets.GetMasterData(mdl, "PCSDBA.STA_PACKINGS", False)))
+    End Sub
+
+    <Fact>
+    Public Sub StandardComboReadsTheNamedMasterTable()
+        Dim intCtry = Country("Q12 Portland", 1)
+        Dim intZeta = Row("PCSDBA.STA_PORTS", "Port,CountryID,Active", "Q12 Zeta Port", intCtry, 1)
+        Row("PCSDBA.STA_PORTS", "Port,CountryID,Active", "Q12 Alpha Port", intCtry, 1)
+        Row("PCSDBA.STA_PORTS", "Port,CountryID,Active", "Q12 Dead Port", intCtry, 0)
+        Row("PCSDBA.STA_PORTS", "Port,CountryID,Active", "Q12 Other Port", 0, 1)
+
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Port", 2, True, intCtry)
+        Assert.Equal({"<Select Port>", "Q12 Alpha Port", "Q12 Zeta Port"}, Texts(cbo))
+        Assert.Equal(0, CInt(cbo.SelectedValue))
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Port", 2, False, intCtry, True, 0, True)
+        Assert.Equal({"<Select Port>", "<All Ports>", "Q12 Alpha Port", "Q12 Dead Port", "Q12 Zeta Port"}, Texts(cbo))
+        Assert.Equal({-1, -2}, {CInt(CType(cbo.Items(0), DataRowView)("CODE")), CInt(CType(cbo.Items(1), DataRowView)("CODE"))})
+        ' One real entry is preselected.
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Port", 2, True, intCtry, intIDisLtEq:=intZeta)
+        Assert.Equal(intZeta, CInt(cbo.SelectedValue))
+
+        Row("PCSDBA.STA_PAYMENTTERMS", "PaymentTermCode,PaymentTerm,Active", "Q12N", "Q12 net thirty", 1)
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Payment Term", 3, True)
+        Assert.Contains("Q12N: Q12 net thirty", Texts(cbo))
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Payment Term", 1, True)
+        Assert.Equal("<Select Payment Term>", Texts(cbo)(0))
+        Assert.Contains("Q12N", Texts(cbo))
+        Assert.ThrowsAny(Of Exception)(Sub() clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Port", 4, True))
+    End Sub
+
+    <Fact>
+    Public Sub YearAndMonthCombosListContractDatesNewestFirst()
+        Contract("Q12-Y1", "NC", #3/5/2091#)
+        Contract("Q12-Y2", "NC", #11/20/2092#)
+        Contract("Q12-Y3", "NC", #11/2/2092#)
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTAYearsCombo(mdl, cbo)
+        Dim years = Texts(cbo)
+        Assert.Equal({"2092", "2091"}, years.Where(Function(y) y.StartsWith("209")))
+        Assert.Equal(years.OrderByDescending(Function(y) y), years)
+        Assert.Equal(years(0), CStr(cbo.SelectedValue))
+        clsPopulate.PopulateSTAMonthsCombo(mdl, cbo)
+        Dim months = Texts(cbo)
+        Assert.Equal({"2092-11", "2091-03"}, months.Where(Function(m) m.StartsWith("209")))
+        Assert.Equal(months.OrderByDescending(Function(m) m, StringComparer.Ordinal), months)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyPickersListOneTypeWithPlaceholders()
+        Dim intType = Row("PCSDBA.STA_COMPANYTYPES", "*CompanyTypeID,CompanyType,Active", 812902, "Q12 Grower", 1)
+        Row("PCSDBA.STA_COMPANYTYPES", "CompanyType,Active", "Q12 Retired type", 0)
+        Country("Q12 Typeland", 1)
+        Dim intMango = Company("Q12 Mango", intType)
+        Company("Q12 Kiwi", intType, 0)
+        Company("", intType)
+
+        Dim lst = Bound(Of ListBox)()
+        clsPopulate.PopulateSTACompanyList(mdl, lst, intType, True)
+        Assert.Equal({"Q12 Mango"}, Texts(lst))
+        Assert.Equal(intMango, CInt(lst.SelectedValue))
+        clsPopulate.PopulateSTACompanyList(mdl, lst, intType, False)
+        Assert.Equal({"Q12 Kiwi", "Q12 Mango"}, Texts(lst))
+
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTACompanyCombo(mdl, cbo, intType, False, True, True, "Grower", "Growers")
+        Assert.Equal({"<Select Grower>", "<All Growers>", "Q12 Kiwi", "Q12 Mango"}, Texts(cbo))
+        Assert.Equal(0, cbo.SelectedIndex)
+        clsPopulate.PopulateSTACompanyCombo(mdl, cbo, intType, True, True, False)
+        Assert.Equal({"<Select Company>", "Q12 Mango"}, Texts(cbo))
+        Assert.Equal(intMango, CInt(cbo.SelectedValue))
+        clsPopulate.PopulateSTACompanyCombo(mdl, cbo, intType, False, False, False)
+        Assert.Equal({"Q12 Kiwi", "Q12 Mango"}, Texts(cbo))
+
+        Dim dt = clsPopulate.GetSTACompanyDatatable(mdl, intType)
+        Assert.Equal({"", "Q12 Kiwi", "Q12 Mango"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DESCRIPTION"))))
+        Assert.Null(clsPopulate.GetSTACompanyDatatable(mdl, 812998))
+
+        clsPopulate.PopulateSTACompanyTypeCombo(mdl, cbo, True)
+        Assert.Equal("<Select Company Type>", Texts(cbo)(0))
+        Assert.Contains("Q12 Grower", Texts(cbo))
+        Assert.DoesNotContain("Q12 Retired type", Texts(cbo))
+        clsPopulate.PopulateSTACompanyTypeCombo(mdl, cbo, False)
+        Assert.Contains("Q12 Retired type", Texts(cbo))
+    End Sub
+
+    <Fact>
+    Public Sub CountryPickersFollowActiveAndLedgerFlags()
+        Country("Q12 Awake Land", 1, "Q12A1")
+        Country("Q12 Sleepy Land", 0, "Q12A2")
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "COUNTRY", "Q12A1", "Q12 Awake ledger", "N")
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "COUNTRY", "Q12A2", "Q12 Sleepy ledger", "Y")
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "COUNTRY", "Q12A3", "Q12 Ledger only", "Y")
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "BANK", "Q12A4", "Q12 Other ledger", "Y")
+
+        Dim lst = Bound(Of ListBox)()
+        Dim mine = Function(ctl As ListControl) Texts(ctl).Where(Function(t) t.StartsWith("Q12") AndAlso Not t.EndsWith("land")).ToArray()
+        clsPopulate.PopulateSTACountryList(mdl, lst, True, False, False)
+        Assert.Equal({"Q12 Awake Land"}, mine(lst))
+        clsPopulate.PopulateSTACountryList(mdl, lst, False, False, False)
+        Assert.Equal({"Q12 Awake Land", "Q12 Sleepy Land"}, mine(lst))
+        clsPopulate.PopulateSTACountryList(mdl, lst, True, True, True)
+        Assert.Equal({"Q12 Ledger only"}, mine(lst))
+        lst.SelectedIndex = Texts(lst).ToList().IndexOf("Q12 Ledger only")
+        Assert.Equal("Q12A3", CStr(lst.SelectedValue))
+        clsPopulate.PopulateSTACountryList(mdl, lst, False, False, True)
+        Assert.Equal({"Q12 Awake Land"}, mine(lst))
+
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTACountryCombo(mdl, cbo, True, True)
+        Assert.Equal("<All Countries>", Texts(cbo)(0))
+        Assert.Equal({"Q12 Awake Land"}, mine(cbo))
+        clsPopulate.PopulateSTACountryCombo(mdl, cbo, False, False)
+        Assert.Equal("<Select Country>", Texts(cbo)(0))
+        Assert.Equal({"Q12 Awake Land", "Q12 Sleepy Land"}, mine(cbo))
+
+        Dim dt = clsPopulate.GetSTACountryDatatable(mdl)
+        Assert.Equal({"Q12 Awake Land", "Q12 Sleepy Land"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DESCRIPTION"))).Where(Function(t) t.EndsWith(" Land")))
+    End Sub
+
+    <Fact>
+    Public Sub ProductPickersListCommoditiesAndLayers()
+        Row("PCSDBA.STA_PROD_COMMODITY", "Code,Description,Active,ACCOUNT", "Q12FISH", "Q12 Fish", 1, "Q12P1")
+        Row("PCSDBA.STA_PROD_COMMODITY", "Code,Description,Active,ACCOUNT", "Q12OLD", "Q12 Old", 0, "Q12P2")
+        Row("PCSDBA.STA_PROD_DESCRIPTION_1", "Code,Description,Active", "Q12LG", "Q12 Large", 1)
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "COMMODITY", "Q12P1", "Q12 Fish ledger", "N")
+        Row("SQSDBA.M_ACCOUNT_GBP", "LEDGER,ACCOUNT,TITLE,INPUTALLOWED", "COMMODITY", "Q12P9", "Q12 Unlisted", "Y")
+
+        Dim lst = Bound(Of ListBox)()
+        Dim mine = Function(ctl As ListControl) Texts(ctl).Where(Function(t) t.StartsWith("Q12")).ToArray()
+        clsPopulate.PopulateSTAProductList(mdl, lst, True, False, False)
+        Assert.Equal({"Q12 Fish"}, mine(lst))
+        clsPopulate.PopulateSTAProductList(mdl, lst, False, False, False)
+        Assert.Equal({"Q12 Fish", "Q12 Old"}, mine(lst))
+        clsPopulate.PopulateSTAProductList(mdl, lst, False, True, False)
+        Assert.Equal({"Q12 Unlisted"}, mine(lst))
+        clsPopulate.PopulateSTAProductList(mdl, lst, False, False, True)
+        Assert.Equal({"Q12 Fish"}, mine(lst))
+        lst.SelectedIndex = Texts(lst).ToList().IndexOf("Q12 Fish")
+        Assert.Equal("Q12FISH", CStr(lst.SelectedValue))
+
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTAProductCombo(mdl, cbo, 1)
+        Assert.Equal("<Select Item>", Texts(cbo)(0))
+        Assert.Equal("XXX", CStr(CType(cbo.Items(0), DataRowView)("CODE")))
+        Assert.Contains("Q12FISH : Q12 Fish", Texts(cbo))
+        Assert.DoesNotContain("Q12OLD : Q12 Old", Texts(cbo))
+        clsPopulate.PopulateSTAProductCombo(mdl, cbo, 3)
+        Assert.Contains("Q12LG : Q12 Large", Texts(cbo))
+        Assert.ThrowsAny(Of Exception)(Sub() clsPopulate.PopulateSTAProductCombo(mdl, cbo, 0))
+    End Sub
+
+    <Fact>
+    Public Sub BankPickersShowCurrencyAndName()
+        For Each b In {({"USD", "Q12 Yankee Bank", "Y"}), ({"EUR", "Q12 Euro Bank", "N"}), ({"GBP", "Q12 Null Bank", Nothing})}
+            Row("PCSDBA.STA_BANKS", "Company,CurrencyCode,BankName,InputAllowed,Address1,SortCode,AccountName,AccountNo", "Q12X", b(0), b(1), b(2), "1 Quay", "00-00-00", "Q12", "1")
+        Next
+        Dim lst = Bound(Of ListBox)()
+        clsPopulate.PopulateSTABanksList(mdl, lst, "Q12X", True)
+        Assert.Equal({"USD: Q12 Yankee Bank"}, Texts(lst))
+        clsPopulate.PopulateSTABanksList(mdl, lst, "Q12X", False)
+        Assert.Equal({"EUR: Q12 Euro Bank", "GBP: Q12 Null Bank", "USD: Q12 Yankee Bank"}, Texts(lst))
+        clsPopulate.PopulateSTABanksList(mdl, lst, Nothing, False)
+        Assert.Empty(Texts(lst))
+
+        Dim cbo = Bound(Of ComboBox)()
+        Dim mine = Function() Texts(cbo).Where(Function(t) t.Contains("Q12")).ToArray()
+        clsPopulate.PopulateSTABanksCombo(mdl, cbo, True)
+        Assert.Equal("<Select Bank>", Texts(cbo)(0))
+        Assert.Equal(0, cbo.SelectedIndex)
+        Assert.Equal({"USD: Q12 Yankee Bank"}, mine())
+        clsPopulate.PopulateSTABanksCombo(mdl, cbo, False)
+        Assert.Equal({"EUR: Q12 Euro Bank", "GBP: Q12 Null Bank", "USD: Q12 Yankee Bank"}, mine())
+    End Sub
+
+    <Fact>
+    Public Sub BrandsGridShowsACompanysBrands()
+        Dim intCo = Company("Q12 Branded", Nothing)
+        Dim intB1 = Row("PCSDBA.STA_BRANDS", "Brand,CompanyID,Active", "Q12 Sea Star", intCo, 1)
+        Dim intB2 = Row("PCSDBA.STA_BRANDS", "Brand,CompanyID,Active", "Q12 Old Star", intCo, 2)
+        Row("PCSDBA.STA_BRANDS", "Brand,CompanyID,Active", "Q12 Elsewhere", intCo + 1000, 1)
+        Using dgv As New DataGridView
+            dgv.BindingContext = New BindingContext
+            dgv.AllowUserToAddRows = False
+            dgv.Columns.Add("ID", "ID")
+            dgv.Columns.Add("Brand", "Brand")
+            dgv.Columns.Add("Active", "Active")
+            clsPopulate.PopulateSTABrandsGrid(mdl, dgv, intCo)
+            Dim grid = Function() dgv.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join("|", r.Cells(0).Value, r.Cells(1).Value, r.Cells(2).Value)).ToArray()
+            Assert.Equal({intB1 & "|Q12 Sea Star|1", intB2 & "|Q12 Old Star|0"}, grid())
+            clsPopulate.PopulateSTABrandsGrid(mdl, dgv, 812997)
+            Assert.Empty(grid())
+        End Using
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateSTAStandardCombo(mdl, cbo, "Brand", 2, True, intCo)
+        Assert.Equal({"<Select Brand>", "Q12 Sea Star"}, Texts(cbo))
     End Sub
 
 End Class
