@@ -473,4 +473,160 @@ Public Class ScreenDataTests
         Assert.Equal({"<Select Brand>", "Q12 Sea Star"}, Texts(cbo))
     End Sub
 
+    <Fact>
+    Public Sub ContractNumberCombosFilterByStatusInvoicesAndDates()
+        Dim intCust = Company("Q12 Combo Customer", Nothing)
+        Contract("Q12-N-1", "NC", #8/9/2093#, intCust:=intCust)
+        Contract("Q12-N-2", "IE", intCust:=intCust)
+        Contract("Q12-N-3", "NU", intCust:=intCust)
+        Contract("Q12-N-4", "NC", intCust:=intCust, dtClosed:=#2/1/2030#)
+        Doc("SFSO812301", "SO", "Q12-N-1", dtDate:=#7/10/2030#, strRef:="Q12REF-A")
+        Doc("SFSO812302", "SO", "Q12-N-1", dtDate:=#6/10/2030#)
+        Doc("SFSO812303", "SO", "Q12-N-1", "ZZ")
+        Doc("SFSI812304", "SI", "Q12-N-2", strInvStatus:="IV")
+        Doc("SFSO812305", "SO", "Q12-N-4", strRef:="Q12REF-D")
+
+        Dim cbo = Bound(Of ComboBox)()
+        Assert.Equal(4, clsPopulate.PopulateContractNumberCombo(mdl, cbo, "'NC','IE'", False, intCustomer:=intCust))
+        Assert.Equal({"<Select>", "Q12-N-1", "Q12-N-2", "Q12-N-4"}, Texts(cbo))
+        Assert.Equal("XXXXX", CStr(cbo.SelectedValue))
+        clsPopulate.PopulateContractNumberCombo(mdl, cbo, "", True, intCustomer:=intCust)
+        Assert.Equal({"<Select>", "Q12-N-1", "Q12-N-2"}, Texts(cbo))
+        clsPopulate.PopulateContractNumberCombo(mdl, cbo, "", False, "'NU'", intCustomer:=intCust, blnLockIfNone:=True)
+        Assert.Equal({"<Select>", "Q12-N-1", "Q12-N-2", "Q12-N-4"}, Texts(cbo))
+        Assert.True(cbo.Enabled)
+        ' A single contract is preselected and the combo stays locked.
+        Assert.Equal(2, clsPopulate.PopulateContractNumberCombo(mdl, cbo, "", True, "", True, "'IV'", intCustomer:=intCust, blnLockIfNone:=True))
+        Assert.Equal("Q12-N-2", CStr(cbo.SelectedValue))
+        Assert.False(cbo.Enabled)
+        Assert.Equal(2, clsPopulate.PopulateContractNumberCombo(mdl, cbo, "'NC'", False, strDocType:="SO", dtStartDate:=#7/1/2030#, dtEndDate:=#7/10/2030#, intCustomer:=intCust))
+        Assert.Equal("Q12-N-1", CStr(cbo.SelectedValue))
+        Assert.Equal(1, clsPopulate.PopulateContractNumberCombo(mdl, cbo, "'NC'", False, intCustomer:=intCust, intSupplier:=812996, blnLockIfNone:=True))
+        Assert.False(cbo.Enabled)
+
+        clsPopulate.PopulateContractDateCombo(mdl, cbo)
+        Dim dates = Texts(cbo)
+        Assert.Equal("<Select Date>", dates(0))
+        Assert.Contains("09/08/2093", dates)
+        Assert.Equal(dates.Skip(1).OrderByDescending(Function(d) Date.ParseExact(d, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)), dates.Skip(1))
+
+        clsPopulate.PopulateContractCustRefCombo(mdl, cbo, "'NC'", False)
+        Assert.Equal("<Select Reference>", Texts(cbo)(0))
+        Assert.Equal({"Q12REF-A", "Q12REF-D"}, Texts(cbo).Where(Function(t) t.StartsWith("Q12")))
+        cbo.SelectedIndex = Texts(cbo).ToList().IndexOf("Q12REF-A")
+        Assert.Equal("Q12-N-1", CStr(cbo.SelectedValue))
+        clsPopulate.PopulateContractCustRefCombo(mdl, cbo, "", True)
+        Assert.Equal({"Q12REF-A"}, Texts(cbo).Where(Function(t) t.StartsWith("Q12")))
+
+        Dim dt = clsPopulate.GetContractDocumentsDatatable(mdl, "Q12-N-1", "SO")
+        Assert.Equal({"SFSO812301", "SFSO812302"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Null(clsPopulate.GetContractDocumentsDatatable(mdl, "Q12-N-1", "PO"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceAndContainerListsOfAContract()
+        Contract("Q12-V", "IV")
+        Contract("Q12-V-SHUT", "IV", dtClosed:=#2/1/2030#)
+        Dim intC1 = Container("Q12C-V1", "Q12-V", 1)
+        Dim intC2 = Container("Q12C-V2", "Q12-V")
+        Dim intC3 = Container("Q12C-V3", "Q12-V-SHUT", 1)
+        Dim intPay = Payment("Q12-V", "SFSI812410", 300, #5/1/2030#)
+        Dim intI10 = Invoice("SFSI812410", "Q12-V", intC1, intPay)
+        Dim intI9 = Invoice("SFSI81249", "Q12-V", intC1)
+        Dim intI11 = Invoice("SFSI812411", "Q12-V", intC2)
+        Dim intI12 = Invoice("SFSI812412", "Q12-V-SHUT", intC3)
+        Doc("SFSI812410", "SI", "Q12-V", strInvStatus:="IV", dblNet:=1000, intExt:=intI10)
+        Item("SFSI812410", "COD", 1, 0, 4, 400)
+        Item("SFSI812410", "HAKE", 1, 0, 6, 600)
+        Surcharge("SFSI", 812410, "IVALP", 2.5, Nothing)
+        Surcharge("SFSI", 812410, "IVALV", Nothing, 40)
+        Doc("SFSI81249", "SI", "Q12-V", strInvStatus:="AV", dblNet:=200, intExt:=intI9, dtDate:=#2/1/2030#)
+        Doc("SFSI812411", "SI", "Q12-V", "ZZ", "ZZ", intExt:=intI11)
+        Doc("SFSI812412", "SI", "Q12-V-SHUT", strInvStatus:="IV", intExt:=intI12)
+
+        Dim lst = Bound(Of ListBox)()
+        clsPopulate.PopulateContractInvoiceList(mdl, lst, "Q12-V")
+        Assert.Equal({"SFSI81249", "SFSI812410"}, Texts(lst))
+        Assert.Equal(intI9, CInt(lst.SelectedValue))
+        clsPopulate.PopulateContractContainerList(mdl, lst, "Q12-V")
+        Assert.Equal({"Q12C-V1", "Q12C-V2"}, Texts(lst))
+
+        Using lvw As New ListView
+            Assert.True(clsPopulate.PopulateContractInvoiceListView(mdl, lvw, "Q12-V"))
+            Assert.Equal({intI9 & "|SFSI81249|01/02/2030|Advanced|0|200.00|0.00|Y", intI10 & "|SFSI812410|01/03/2030|Normal|10|1065.00|300.00|Y",
+                          intI11 & "|SFSI812411|01/03/2030|Cancelled|0|0.00|0.00|N"}, Rows(lvw))
+
+            Assert.True(clsPopulate.PopulateAllInvoicesListView(mdl, lvw, 1000))
+            Assert.Equal({intI12 & "|SFSI812412|N|Q12-V-SHUT|01/03/2030|||||1|" & intC3, intI11 & "|SFSI812411|C|Q12-V|01/03/2030|||||0|" & intC2,
+                          intI10 & "|SFSI812410|N|Q12-V|01/03/2030|||||1|" & intC1, intI9 & "|SFSI81249|A|Q12-V|01/02/2030|||||1|" & intC1},
+                         Rows(lvw).Where(Function(r) r.Contains("|Q12-V")))
+            Assert.True(clsPopulate.PopulateAllInvoicesListView(mdl, lvw, 1))
+            Assert.Equal(1, lvw.Items.Count)
+
+            clsPopulate.PopulateColdStoreListView(mdl, lvw)
+            Assert.Equal({intI10 & "|" & intC1 & "|Q12-V|Q12C-V1|SFSI812410|Normal", intI9 & "|" & intC1 & "|Q12-V|Q12C-V1|SFSI81249|Advance"},
+                         Rows(lvw).Where(Function(r) r.Contains("|Q12-V")))
+            clsPopulate.PopulateColdStoreListView(mdl, lvw, "AV")
+            Assert.Equal({intI9 & "|" & intC1 & "|Q12-V|Q12C-V1|SFSI81249|Advance"}, Rows(lvw).Where(Function(r) r.Contains("|Q12-V")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ContactsListShowsACompanysContacts()
+        Dim intCo = Company("Q12 Contacted", Nothing)
+        Dim intK1 = Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Ms", "Ann", "Lee", "0123", "buyer", intCo)
+        Dim intK2 = Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Mr", "Bo", "Ray", "0456", "", intCo)
+        Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Mr", "Cy", "Elsewhere", "0", "", intCo + 1000)
+        Using lvw As New ListView
+            clsPopulate.PopulateSTAContactsList(mdl, lvw, intCo)
+            Assert.Equal({intK1 & "|Ms|Ann|Lee|0123|buyer", intK2 & "|Mr|Bo|Ray|0456|"}, Rows(lvw))
+            clsPopulate.PopulateSTAContactsList(mdl, lvw, 812995)
+            Assert.Empty(Rows(lvw))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EstimatesListShowsContractsAndTraders()
+        Dim intCust = Company("Q12 Est Customer", Nothing)
+        Dim intSupp = Company("Q12 Est Supplier", Nothing)
+        Contract("Q12-E1", "NC", intDocNo:=812501)
+        For Each e In {({"812501", "A", "", "2/1/2030", "Q12TRADER"}), ({"812502", "QS", "QS-1", "2/2/2030", "Q12trader"}),
+                       ({"812503", "ZZ", "", "2/3/2030", "Q12TRADER"}), ({"812504", "A", "", "2/4/2030", "Q12DUPER"})}
+            Doc("SFES" & e(0), "SO", e(4), e(1), dtDate:=CDate(e(3)), intExt:=intCust, strRef:=e(2))
+            Doc("SFEP" & e(0), "PO", e(4), e(1), dtDate:=CDate(e(3)), intExt:=intSupp)
+        Next
+        Doc("SFSO812501", "SO", "Q12-E1")
+        Doc("SFSO812514", "SO", "Q12-E4")
+        Doc("SFSO812524", "SO", "Q12-E5")
+        For Each x In {({"SFES812501", "812501", "SO"}), ({"SFSO812501", "812501", "CT"}),
+                       ({"SFES812504", "812504", "SO"}), ({"SFSO812514", "812504", "CT"}), ({"SFSO812524", "812504", "CT"})}
+            Row("DSDBA.DOCUMENT_XREF", "DOCUMENT_NO,MATCH_NO,DOCUMENT_TYPE", x(0), CInt(x(1)), x(2))
+        Next
+
+        Using lvw As New ListView
+            Assert.Equal(2, clsPopulate.PopulateEstimatesList(mdl, lvw, False, "", "Q12TRADER", Nothing, intSupp, intCust))
+            Assert.Equal({"SFES812502|QS-1|Q12 Est Customer|Q12 Est Supplier|02/02/2030|Q12TRADER|Quick Saved",
+                          "SFES812501|Q12-E1|Q12 Est Customer|Q12 Est Supplier|01/02/2030|Q12TRADER|Authorised"}, Rows(lvw))
+            Assert.Equal(1, clsPopulate.PopulateEstimatesList(mdl, lvw, True, "Q12TRADER", "", #2/2/2030#, 0, 0))
+            Assert.Equal(0, clsPopulate.PopulateEstimatesList(mdl, lvw, False, "", "Q12TRADER", Nothing, intCust, 0))
+
+            ' An estimate with no QS reference gets one row per contract.
+            Assert.Equal(1, clsPopulate.PopulateEstimatesListWithDupes(mdl, lvw, False, False, "", "Q12DUPER", Nothing, 0, 0))
+            Assert.Equal({"SFES812504|Q12-E4|Saved normally", "SFES812504|Q12-E5|Saved normally"},
+                         Rows(lvw).Select(Function(r) String.Join("|", r.Split("|"c)(0), r.Split("|"c)(1), r.Split("|"c)(6))))
+            Assert.Equal(2, clsPopulate.PopulateEstimatesListWithDupes(mdl, lvw, True, False, "", "Q12TRADER", Nothing, 0, 0))
+            Assert.Equal({"SFES812502|QS-1|Quick Saved", "SFES812501|Q12-E1|Saved normally"},
+                         Rows(lvw).Select(Function(r) String.Join("|", r.Split("|"c)(0), r.Split("|"c)(1), r.Split("|"c)(6))))
+            Assert.Equal(1, clsPopulate.PopulateEstimatesListWithDupes(mdl, lvw, False, False, "", "", Nothing, 0, 0, "QS-1"))
+        End Using
+        Assert.Equal({"Q12-E4", "Q12-E5"}, clsPopulate.GetContractNumbersForEstimate(mdl, "SFES812504").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).OrderBy(Function(c) c))
+        Assert.Equal({"Q12-E1"}, clsPopulate.GetContractNumbersForEstimate(mdl, "SFES812501").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Null(clsPopulate.GetContractNumbersForEstimate(mdl, "SFES812502"))
+
+        Dim cbo = Bound(Of ComboBox)()
+        clsPopulate.PopulateTraderCombo(mdl, cbo)
+        Assert.Equal("<All Traders>", cbo.Text)
+        Assert.Equal({"Q12DUPER", "Q12TRADER"}, Texts(cbo).Where(Function(t) t.ToUpper.StartsWith("Q12")).Select(Function(t) t.ToUpper))
+    End Sub
+
 End Class
