@@ -142,6 +142,8 @@ Public Class ScreenDataTests
         Assert.Equal({"SFSI812004", "Advanced", "1000", "1200", "0"}, {rows(1)("INV_NUM"), rows(1)("DOC_STATUS"), rows(1)("NET_ADVANCED"), rows(1)("ADVANCED"), rows(1)("INVOICED")}.Select(Function(o) CStr(o)))
         Assert.Equal({"SFSI812005", "Normal", "500", "530", "0"}, {rows(2)("INV_NUM"), rows(2)("DOC_STATUS"), rows(2)("NET_INVOICED"), rows(2)("INVOICED"), rows(2)("ADVANCED")}.Select(Function(o) CStr(o)))
         Assert.Equal({"SFSI812005", "700"}, {rows(3)("INV_NUM"), rows(3)("PAID")}.Select(Function(o) CStr(o)))
+        ' A contract number typed in another case or with trailing spaces finds the same rows.
+        Assert.Equal(4, clsDatasets.GetContractHistory(mdl, "q12-h1 ").Tables(0).Rows.Count)
         Assert.Null(clsDatasets.GetContractHistory(mdl, "Q12-NONE"))
     End Sub
 
