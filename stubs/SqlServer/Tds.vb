@@ -345,6 +345,9 @@ Public Class Session
                 cmd.Parameters.AddWithValue(n, v)
             Next
             Dim rows As New List(Of Object()), cols As List(Of ResultCol) = Nothing, affected As Integer
+            If tr.FirstWord = "UPDATE" Then
+                affected = UpdateWithKeysAtEnd(cmd)
+            Else
             Using rd = cmd.ExecuteReader()
                 If rd.FieldCount > 0 Then
                     Dim st = rd.GetSchemaTable()
@@ -356,6 +359,7 @@ Public Class Session
                 End If
                 affected = rd.RecordsAffected
             End Using
+            End If
             If {"CREATE", "DROP", "ALTER"}.Contains(tr.FirstWord) Then Db.ClearCache()
             If cols Is Nothing Then
                 Dim cur = If(tr.FirstWord = "INSERT", &HC3, If(tr.FirstWord = "UPDATE", &HC5, If(tr.FirstWord = "DELETE", &HC4, 0)))
@@ -370,6 +374,35 @@ Public Class Session
             Done(doneTok, &H11, &HC1, If(mFmtOnly, 0, rows.Count))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Runs an UPDATE. SQL Server checks unique keys when the statement ends, SQLite row by row, so an UPDATE that
+    ''' moves keys over each other (two sub-items swapping SUBITEM_SEQ) fails in SQLite alone: it is then run on a
+    ''' copy of the table without keys, and the copy is written back, which checks the keys once, at the end.
+    ''' </summary>
+    Private Function UpdateWithKeysAtEnd(cmd As SqliteCommand) As Integer
+        Try
+            Return cmd.ExecuteNonQuery()
+        Catch ex As SqliteException When ex.SqliteErrorCode = 19 AndAlso ex.Message.Contains("UNIQUE")
+            Dim p = Regex.Match(cmd.CommandText, "^\s*UPDATE\s+(?:\[?(\w+)\]?\.)?\[?(\w+)\]?", RegexOptions.IgnoreCase).Groups
+            Dim sch = If(p(1).Success, "[" & p(1).Value & "].", ""), tbl = sch & "[" & p(2).Value & "]", keep = "[" & p(2).Value & "__keys]"
+            Db.Exec(mConn, "SAVEPOINT keys_at_end")
+            Try
+                Db.Exec(mConn, $"ALTER TABLE {tbl} RENAME TO {keep}")
+                Db.Exec(mConn, $"CREATE TABLE {tbl} AS SELECT * FROM {sch}{keep}")
+                Dim n = cmd.ExecuteNonQuery()
+                Db.Exec(mConn, $"DELETE FROM {sch}{keep}")
+                Db.Exec(mConn, $"INSERT INTO {sch}{keep} SELECT * FROM {tbl}")
+                Db.Exec(mConn, $"DROP TABLE {tbl}")
+                Db.Exec(mConn, $"ALTER TABLE {sch}{keep} RENAME TO [{p(2).Value}]")
+                Db.Exec(mConn, "RELEASE keys_at_end")
+                Return n
+            Catch
+                Db.Exec(mConn, "ROLLBACK TO keys_at_end") : Db.Exec(mConn, "RELEASE keys_at_end")
+                Throw
+            End Try
+        End Try
+    End Function
 
     ''' <summary>Result column types from the declared column (PRAGMA table_info) or, for expressions, from the values.</summary>
     Private Function Columns(rd As SqliteDataReader, st As DataTable, rows As List(Of Object())) As List(Of ResultCol)
