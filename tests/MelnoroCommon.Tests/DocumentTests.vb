@@ -43,11 +43,12 @@ Friend Module DocumentData
     Public Sub NewLine(ByVal dl As PEx.Common.clsDatabaseLogon, ByVal strDocNo As String, ByVal strItem As String, ByVal intRIS As Integer,
                        ByVal dblQty As Double, Optional ByVal intContractItemID As Integer = 0, Optional ByVal dblInnerQty As Double = 1,
                        Optional ByVal strUom As String = "0003", Optional ByVal strPricePer As String = "0003",
-                       Optional ByVal strOuterUom As String = "0005", Optional ByVal dblOuterQty As Double = 0)
+                       Optional ByVal strOuterUom As String = "0005", Optional ByVal dblOuterQty As Double = 0,
+                       Optional ByVal strParent As String = Nothing)
         Dim pdi As New PEx.Common.clsProactisDocumentItem With {.ConnectString = dl.ConnectString, .Company = dl.CompanyCode,
             .DocumentNo = strDocNo, .ItemId = strItem, .ReplicaItemSeq = intRIS, .Description = strItem & " line", .Quantity = dblQty,
             .UomCode = strUom, .PricePerUomCode = strPricePer, .OuterUoM = strOuterUom, .OuterQty = dblOuterQty, .InnerQty = dblInnerQty,
-            .InnerConvFactor = 1, .ContractItemID = intContractItemID}
+            .InnerConvFactor = 1, .ContractItemID = intContractItemID, .ParentDocumentNo = strParent}
         Assert.True(pdi.Save(""), pdi.ErrorMessage)
     End Sub
 
