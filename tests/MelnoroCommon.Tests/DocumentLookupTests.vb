@@ -11,7 +11,7 @@ Public Class DocumentLookupTests
         mdl = TestSetup.Logon(fixture)
     End Sub
 
-    ''' <summary>What the document system itself sets on an invoice: its INVOICE_STATUS (or STATUS, header net value, title).</summary>
+    ''' <summary>A header column the document system sets itself (invoice status, net value, title, parent).</summary>
     Private Sub SetDoc(ByVal strDocNo As String, ByVal strColumn As String, ByVal objValue As Object)
         Sql(mdl, "UPDATE DSDBA.DOCUMENTS SET " & strColumn & " = @p0 WHERE DOCUMENT_NO = @p1", objValue, strDocNo)
     End Sub
@@ -196,9 +196,7 @@ Public Class DocumentLookupTests
 
         ' Shipments give delivered quantity unless the original is asked for.
         Dim strDS = NewDoc(mdl, "SFDS", NextNo(), strContract)
-        Dim pdi As New PEx.Common.clsProactisDocumentItem With {.ConnectString = mdl.ConnectString, .Company = mdl.CompanyCode,
-            .DocumentNo = strDS, .ItemId = "A", .ReplicaItemSeq = 1, .Quantity = 10, .DeliveredQuantity = 8, .PricePerUomCode = "0003"}
-        Assert.True(pdi.Save(""), pdi.ErrorMessage)
+        NewLine(mdl, strDS, "A", 1, 10, dblDelivered:=8)
         Assert.Equal(8.0, clsLookups.GetQuantityOnDocument(mdl, strDS, False, False))
         Assert.Equal(10.0, clsLookups.GetQuantityOnDocument(mdl, strDS, False, True))
         Assert.True(clsLookups.ItemExistsOnInvoice(mdl, strContract, True, "A", 1))

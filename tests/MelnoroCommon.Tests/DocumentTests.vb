@@ -1,7 +1,6 @@
 ''' <summary>
-''' Test helper: contracts, containers, invoices and the host system's documents, lines and sub-items,
-''' made through the library's record classes and the PEx stand-in as a caller's programs make them.
-''' Numbers come from a range of this file's own (97000000 up), so they meet no other test's rows.
+''' Test helper: contracts, containers, invoices (record classes) and documents, lines, sub-items (PEx stand-in).
+''' Numbers come from a range of its own (97000000 up), apart from other tests' rows.
 ''' </summary>
 Friend Module DocumentData
 
@@ -44,9 +43,9 @@ Friend Module DocumentData
                        ByVal dblQty As Double, Optional ByVal intContractItemID As Integer = 0, Optional ByVal dblInnerQty As Double = 1,
                        Optional ByVal strUom As String = "0003", Optional ByVal strPricePer As String = "0003",
                        Optional ByVal strOuterUom As String = "0005", Optional ByVal dblOuterQty As Double = 0,
-                       Optional ByVal strParent As String = Nothing)
+                       Optional ByVal strParent As String = Nothing, Optional ByVal dblDelivered As Double = 0)
         Dim pdi As New PEx.Common.clsProactisDocumentItem With {.ConnectString = dl.ConnectString, .Company = dl.CompanyCode,
-            .DocumentNo = strDocNo, .ItemId = strItem, .ReplicaItemSeq = intRIS, .Description = strItem & " line", .Quantity = dblQty,
+            .DocumentNo = strDocNo, .ItemId = strItem, .ReplicaItemSeq = intRIS, .Description = strItem & " line", .Quantity = dblQty, .DeliveredQuantity = dblDelivered,
             .UomCode = strUom, .PricePerUomCode = strPricePer, .OuterUoM = strOuterUom, .OuterQty = dblOuterQty, .InnerQty = dblInnerQty,
             .InnerConvFactor = 1, .ContractItemID = intContractItemID, .ParentDocumentNo = strParent}
         Assert.True(pdi.Save(""), pdi.ErrorMessage)
@@ -89,7 +88,7 @@ Friend Module DocumentData
         Return intID
     End Function
 
-    ''' <summary>Runs host-system SQL (what the document system does itself, e.g. invoice status) with @p0, @p1 ...</summary>
+    ''' <summary>Runs SQL with parameters @p0, @p1 ... (reads, and what the host system sets itself).</summary>
     Public Function Sql(ByVal dl As PEx.Common.clsDatabaseLogon, ByVal strSQL As String, ParamArray args() As Object) As DataTable
         Using cn As New SqlConnection(dl.ConnectString)
             cn.Open()
