@@ -1,19 +1,18 @@
 ''' <summary>
 ''' Look-ups over documents, invoices and containers (jobs F1-F9 of clsLookups and clsDatasets) against the SQL
-''' Server stand-in, on rows made with DocumentData (DocumentTests.vb).
+''' Server stand-in, on rows made with DocumentTestData (DocumentTests.vb).
 ''' </summary>
 <Collection("Database")>
 Public Class DocumentLookupTests
-
-    Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
+    Inherits DocumentTestData
 
     Public Sub New(ByVal fixture As SqlServerFixture)
-        mdl = TestSetup.Logon(fixture)
+        MyBase.New(fixture)
     End Sub
 
     ''' <summary>A header column the document system sets itself (invoice status, net value, title, parent).</summary>
     Private Sub SetDoc(ByVal strDocNo As String, ByVal strColumn As String, ByVal objValue As Object)
-        Sql(mdl, "UPDATE DSDBA.DOCUMENTS SET " & strColumn & " = @p0 WHERE DOCUMENT_NO = @p1", objValue, strDocNo)
+        Sql("UPDATE DSDBA.DOCUMENTS SET " & strColumn & " = @p0 WHERE DOCUMENT_NO = @p1", objValue, strDocNo)
     End Sub
 
     Private Sub Cancel(ByVal strDocNo As String)
@@ -24,37 +23,37 @@ Public Class DocumentLookupTests
     <Fact>
     Public Sub DocumentInvoiceAndContainerCounts()
         Dim intNo = NextNo()
-        Dim strContract = NewContract(mdl)
+        Dim strContract = NewContract()
         Assert.True(clsLookups.TestContractOrderCount(mdl, strContract, True))
-        NewDoc(mdl, "SFSO", intNo, strContract)
-        NewDoc(mdl, "SFPO", intNo, strContract)
+        NewDoc("SFSO", intNo, strContract)
+        NewDoc("SFPO", intNo, strContract)
         Assert.False(clsLookups.TestContractOrderCount(mdl, strContract, True))
         Assert.True(clsLookups.TestContractOrderCount(mdl, strContract, False))
-        Dim strSO2 = NewDoc(mdl, "SFSO", NextNo(), strContract)
+        Dim strSO2 = NewDoc("SFSO", NextNo(), strContract)
         Assert.Equal(2S, clsLookups.GetDocCountForRef1(mdl, strContract, "SO"))
         Assert.False(clsLookups.TestContractOrderCount(mdl, strContract, False))
         Cancel(strSO2)
         Assert.True(clsLookups.TestContractOrderCount(mdl, strContract, False))
 
         ' Shipment documents and invoices of a container.
-        Dim intCont = NewContainer(mdl, strContract)
+        Dim intCont = NewContainer(strContract)
         Assert.Equal(1, clsLookups.GetContainerCountForContract(mdl, strContract))
         Assert.True(clsLookups.TestShipmentDocsCount(mdl, intCont, True))
-        Dim intInv = NewInvoice(mdl, strContract, intCont)
-        NewDoc(mdl, "SFDS", intInv, strContract, intCont)
-        NewDoc(mdl, "SFGR", intInv, strContract, intCont)
+        Dim intInv = NewInvoice(strContract, intCont)
+        NewDoc("SFDS", intInv, strContract, intCont)
+        NewDoc("SFGR", intInv, strContract, intCont)
         Assert.False(clsLookups.TestShipmentDocsCount(mdl, intCont, True))
         Assert.True(clsLookups.TestShipmentDocsCount(mdl, intCont, False))
-        NewDoc(mdl, "SFDS", NextNo(), strContract, intCont)
+        NewDoc("SFDS", NextNo(), strContract, intCont)
         Assert.Equal(2S, clsLookups.GetDocCountForExtRecID(mdl, intCont, "DS"))
         Assert.False(clsLookups.TestShipmentDocsCount(mdl, intCont, False))
 
         Assert.True(clsLookups.TestInvoiceDocsCount(mdl, intInv, True))
-        Dim strSI = NewDoc(mdl, "SFSI", intInv, strContract, intInv)
+        Dim strSI = NewDoc("SFSI", intInv, strContract, intInv)
         Assert.False(clsLookups.TestInvoiceDocsCount(mdl, intInv, True))
         Assert.True(clsLookups.TestInvoiceDocsCount(mdl, intInv, False))
         Assert.True(clsLookups.TestInvoiceCount(mdl, intCont, False))
-        NewInvoice(mdl, strContract, intCont)
+        NewInvoice(strContract, intCont)
         Assert.Equal(2S, clsLookups.GetInvoiceCountForContainer(mdl, intCont))
         Assert.False(clsLookups.TestInvoiceCount(mdl, intCont, False))
 
@@ -66,7 +65,7 @@ Public Class DocumentLookupTests
         Assert.Equal(2, clsLookups.GetNumberOfInvoicesForContract(mdl, strContract, True))
 
         ' Customer orders are SORD<n>, supplier orders PORD<n>.
-        NewDoc(mdl, "SORD", intNo, "")
+        NewDoc("SORD", intNo, "")
         Assert.True(clsLookups.CheckOrderExists(mdl, intNo.ToString, "SA"))
         Assert.False(clsLookups.CheckOrderExists(mdl, intNo.ToString, "PU"))
     End Sub
@@ -74,16 +73,16 @@ Public Class DocumentLookupTests
     <Fact>
     Public Sub DocumentNumberDateAndStatus()
         Dim intNo = NextNo()
-        Dim strContract = NewContract(mdl, intNo)
+        Dim strContract = NewContract(intNo)
         ' No document yet: SO and PO numbers are built from the header; other types have none.
         Assert.Equal("SFSO" & intNo, clsLookups.GetDocumentNumberForContract(mdl, strContract, "SO"))
         Assert.Equal("", clsLookups.GetDocumentNumberForContract(mdl, strContract, "DS"))
-        Dim strSO = NewDoc(mdl, "SFSO", NextNo(), strContract)
-        Dim strPO = NewDoc(mdl, "SFPO", NextNo(), strContract)
+        Dim strSO = NewDoc("SFSO", NextNo(), strContract)
+        Dim strPO = NewDoc("SFPO", NextNo(), strContract)
         Assert.Equal(strSO, clsLookups.GetDocumentNumberForContract(mdl, strContract, "SO"))
-        Dim strSI = NewDoc(mdl, "SFSI", NextNo(), strContract)
+        Dim strSI = NewDoc("SFSI", NextNo(), strContract)
         Assert.Equal(strPO, clsLookups.GetDocumentRelatedToInvoice(mdl, strSI, "PO"))
-        NewDoc(mdl, "SFSO", NextNo(), strContract)
+        NewDoc("SFSO", NextNo(), strContract)
         Assert.Equal("SFSO" & intNo, clsLookups.GetDocumentNumberForContract(mdl, strContract, "SO"))
         Assert.Equal("", clsLookups.GetDocumentRelatedToInvoice(mdl, strSI, "SO"))
 
@@ -99,37 +98,37 @@ Public Class DocumentLookupTests
 
         ' Shipment documents by label and invoice id.
         Dim intInv = NextNo()
-        Dim doc As New PEx.Common.clsDocument(Nothing, "") With {.DatabaseLogon = mdl, .DocumentNumber = NewDoc(mdl, "SFGR", intInv, strContract)}
+        Dim doc As New PEx.Common.clsDocument(Nothing, "") With {.DatabaseLogon = mdl, .DocumentNumber = NewDoc("SFGR", intInv, strContract)}
         Assert.Equal("UA", clsLookups.GetGoodsDocumentStatus(mdl, "SFGR", intInv))
         Assert.True(doc.AuthoriseDocument(True, Date.Today, False, True, False))
         Assert.Equal("A", clsLookups.GetGoodsDocumentStatus(mdl, "SFGR", intInv))
         Assert.Equal("", clsLookups.GetGoodsDocumentStatus(mdl, "SFDS", intInv))
 
         ' The purchase invoice whose lines come from goods received note PGRN<id>: one, or none.
-        Dim strPI = NewDoc(mdl, "PINV", NextNo(), strContract)
-        NewLine(mdl, strPI, "COD", 1, 1, strParent:="PGRN" & intInv)
-        NewLine(mdl, strPI, "COD", 2, 1, strParent:="PGRN" & intInv)
+        Dim strPI = NewDoc("PINV", NextNo(), strContract)
+        NewLine(strPI, "COD", 1, 1, strParent:="PGRN" & intInv)
+        NewLine(strPI, "COD", 2, 1, strParent:="PGRN" & intInv)
         Assert.Equal(strPI, clsLookups.GetPurchaseInvoiceFromGRN(mdl, intInv))
-        NewLine(mdl, NewDoc(mdl, "PINV", NextNo(), strContract), "COD", 1, 1, strParent:="PGRN" & intInv)
+        NewLine(NewDoc("PINV", NextNo(), strContract), "COD", 1, 1, strParent:="PGRN" & intInv)
         Assert.Equal("", clsLookups.GetPurchaseInvoiceFromGRN(mdl, intInv))
 
         ' A document found by title and trader, cancelled ones left out.
         Dim strTrader = "TR" & NextNo()
-        Dim strCancelled = NewDoc(mdl, "SFES", NextNo(), strTrader)
+        Dim strCancelled = NewDoc("SFES", NextNo(), strTrader)
         SetDoc(strCancelled, "DOCUMENT_TITLE", "Cod loins")
         Cancel(strCancelled)
         Assert.Equal("", clsLookups.GetPrototypeFromTitle(mdl, "Cod loins", strTrader))
-        Dim strProto = NewDoc(mdl, "SFES", NextNo(), strTrader)
+        Dim strProto = NewDoc("SFES", NextNo(), strTrader)
         SetDoc(strProto, "DOCUMENT_TITLE", "Cod loins")
         Assert.Equal(strProto, clsLookups.GetPrototypeFromTitle(mdl, "Cod loins", strTrader))
     End Sub
 
     <Fact>
     Public Sub InvoicesToContainersAndDocuments()
-        Dim strContract = NewContract(mdl)
-        Dim intCont = NewContainer(mdl, strContract, datDocsIn:=#3/1/2026#, dblInsValue:=1234.5)
-        Dim intInv1 = NewInvoice(mdl, strContract, intCont, datSupplierPaid:=#2/2/2026#, bytEstimateApplied:=1)
-        Dim strInv1 = NewDoc(mdl, "SFSI", intInv1, strContract, intInv1)
+        Dim strContract = NewContract()
+        Dim intCont = NewContainer(strContract, datDocsIn:=#3/1/2026#, dblInsValue:=1234.5)
+        Dim intInv1 = NewInvoice(strContract, intCont, datSupplierPaid:=#2/2/2026#, bytEstimateApplied:=1)
+        Dim strInv1 = NewDoc("SFSI", intInv1, strContract, intInv1)
         SetDoc(strInv1, "INVOICE_STATUS", "AV")
 
         Assert.Equal(intInv1 & "|" & strInv1, clsLookups.GetOnlyInvoiceForContract(mdl, strContract))
@@ -141,7 +140,7 @@ Public Class DocumentLookupTests
         Assert.True(clsLookups.HasEstimateBeenApplied(mdl, strInv1))
         Assert.Equal(#2/2/2026#, clsLookups.GetSupplierPaidDateForContainer(mdl, strContract, intCont))
         Assert.Equal(#3/1/2026#, clsLookups.GetDoxInDateForContainer(mdl, intCont))
-        Assert.Equal(Date.MinValue, clsLookups.GetDoxInDateForContainer(mdl, NewContainer(mdl, strContract)))
+        Assert.Equal(Date.MinValue, clsLookups.GetDoxInDateForContainer(mdl, NewContainer(strContract)))
         Assert.Equal(1234.5, clsLookups.GetInsuranceValue(mdl, strInv1))
 
         ' Cold-store charges add up; none gives 0.
@@ -156,15 +155,15 @@ Public Class DocumentLookupTests
         ' The first payment (not adjustment) of the invoice.
         Assert.Equal(Date.MinValue, clsLookups.GetPaymentDate(mdl, strInv1))
         For Each p In {Tuple.Create("Payment", #4/10/2026#), Tuple.Create("Payment", #4/5/2026#), Tuple.Create("Adjustment", #4/1/2026#)}
-            Sql(mdl, "INSERT INTO PCSDBA.STA_PAYMENTS (ContractNumber, InvoiceNumber, Currency, PaymentValue, PaymentType, PaymentDate, EntryDate)" &
+            Sql("INSERT INTO PCSDBA.STA_PAYMENTS (ContractNumber, InvoiceNumber, Currency, PaymentValue, PaymentType, PaymentDate, EntryDate)" &
                 " VALUES (@p0, @p1, 'USD', 100, @p2, @p3, @p3)", strContract, strInv1, p.Item1, p.Item2)
         Next
         Assert.Equal(#4/5/2026#, clsLookups.GetPaymentDate(mdl, strInv1))
 
         ' More invoices: one without a document, then one whose document is cancelled.
-        Dim intInv2 = NewInvoice(mdl, strContract, intCont)
-        Dim intInv3 = NewInvoice(mdl, strContract, intCont)
-        SetDoc(NewDoc(mdl, "SFSI", intInv3, strContract, intInv3), "INVOICE_STATUS", "ZZ")
+        Dim intInv2 = NewInvoice(strContract, intCont)
+        Dim intInv3 = NewInvoice(strContract, intCont)
+        SetDoc(NewDoc("SFSI", intInv3, strContract, intInv3), "INVOICE_STATUS", "ZZ")
         Assert.Equal("", clsLookups.GetOnlyInvoiceForContract(mdl, strContract))
         Assert.Equal(intInv1, clsLookups.GetInvoiceIDForContainer(mdl, intCont))
         Assert.Equal(intInv2, clsLookups.GetInvoiceIDForContainer(mdl, intCont, False, True))
@@ -176,13 +175,13 @@ Public Class DocumentLookupTests
 
     <Fact>
     Public Sub QuantitiesMassAndValuesOnDocuments()
-        Dim strContract = NewContract(mdl)
-        Dim strSO = NewDoc(mdl, "SFSO", NextNo(), strContract)
-        NewLine(mdl, strSO, "A", 1, 10, dblInnerQty:=2, dblOuterQty:=3)
-        NewLine(mdl, strSO, "B", 1, 5, dblInnerQty:=10, strUom:="0004", dblOuterQty:=2)
-        NewSub(mdl, strSO, "A", 1, 1, "x", 3)
-        NewSub(mdl, strSO, "B", 1, 1, "x", 2)
-        Sql(mdl, "UPDATE DSDBA.DOCUMENT_ITEMS SET DOCUMENT_NET_VALUE = 100 WHERE DOCUMENT_NO = @p0 AND ITEM_ID = 'A'", strSO)
+        Dim strContract = NewContract()
+        Dim strSO = NewDoc("SFSO", NextNo(), strContract)
+        NewLine(strSO, "A", 1, 10, dblInnerQty:=2, dblOuterQty:=3)
+        NewLine(strSO, "B", 1, 5, dblInnerQty:=10, strUom:="0004", dblOuterQty:=2)
+        NewSub(strSO, "A", 1, 1, "x", 3)
+        NewSub(strSO, "B", 1, 1, "x", 2)
+        Sql("UPDATE DSDBA.DOCUMENT_ITEMS SET DOCUMENT_NET_VALUE = 100 WHERE DOCUMENT_NO = @p0 AND ITEM_ID = 'A'", strSO)
 
         Assert.Equal(15.0, clsLookups.GetTotalQtyForDocument(mdl, strSO))
         Assert.Equal(100.0, clsLookups.GetDocumentNetValue(mdl, strSO))
@@ -195,17 +194,17 @@ Public Class DocumentLookupTests
         Assert.True(clsLookups.IsReplicaSeqAvailable(mdl, strSO, "A", 2))
 
         ' Shipments give delivered quantity unless the original is asked for.
-        Dim strDS = NewDoc(mdl, "SFDS", NextNo(), strContract)
-        NewLine(mdl, strDS, "A", 1, 10, dblDelivered:=8)
+        Dim strDS = NewDoc("SFDS", NextNo(), strContract)
+        NewLine(strDS, "A", 1, 10, dblDelivered:=8)
         Assert.Equal(8.0, clsLookups.GetQuantityOnDocument(mdl, strDS, False, False))
         Assert.Equal(10.0, clsLookups.GetQuantityOnDocument(mdl, strDS, False, True))
         Assert.True(clsLookups.ItemExistsOnInvoice(mdl, strContract, True, "A", 1))
         Assert.False(clsLookups.ItemExistsOnInvoice(mdl, strContract, True, "B", 1))
 
         ' Invoiced quantity by invoice status: advanced or invoiced.
-        Dim strAV = NewDoc(mdl, "SFSI", NextNo(), strContract), strIV = NewDoc(mdl, "SFSI", NextNo(), strContract)
-        NewLine(mdl, strAV, "A", 1, 7, dblOuterQty:=1)
-        NewLine(mdl, strIV, "B", 1, 4, strUom:="0004", strPricePer:="0004", strOuterUom:="0004", dblOuterQty:=2)
+        Dim strAV = NewDoc("SFSI", NextNo(), strContract), strIV = NewDoc("SFSI", NextNo(), strContract)
+        NewLine(strAV, "A", 1, 7, dblOuterQty:=1)
+        NewLine(strIV, "B", 1, 4, strUom:="0004", strPricePer:="0004", strOuterUom:="0004", dblOuterQty:=2)
         SetDoc(strAV, "INVOICE_STATUS", "AV")
         SetDoc(strIV, "INVOICE_STATUS", "IV")
         Assert.Equal(7.0, clsLookups.GetInvoicedQuantityOnContract(mdl, strContract, False, True))
@@ -219,21 +218,21 @@ Public Class DocumentLookupTests
     <Fact>
     Public Sub InvoiceProfitInputsAndCommissions()
         Dim intOrder = NextNo(), intItem = NextNo()
-        Dim strContract = NewContract(mdl, intOrder)
-        Dim intInv = NewInvoice(mdl, strContract, NewContainer(mdl, strContract), dblSupplierPaid:=40000)
-        Dim strSI = NewDoc(mdl, "SFSI", intInv, strContract, intInv)
-        Dim strGR = NewDoc(mdl, "SFGR", intInv, strContract)
-        Dim strSO = NewDoc(mdl, "SFSO", intOrder, strContract), strPO = NewDoc(mdl, "SFPO", intOrder, strContract)
+        Dim strContract = NewContract(intOrder)
+        Dim intInv = NewInvoice(strContract, NewContainer(strContract), dblSupplierPaid:=40000)
+        Dim strSI = NewDoc("SFSI", intInv, strContract, intInv)
+        Dim strGR = NewDoc("SFGR", intInv, strContract)
+        Dim strSO = NewDoc("SFSO", intOrder, strContract), strPO = NewDoc("SFPO", intOrder, strContract)
         ' Invoice: 10 cartons of 20 kg, from shipment SFDS<id>; the goods received note and both orders hold the same item.
-        NewLine(mdl, strSI, "SOLE", 1, 200, intItem, 20)
+        NewLine(strSI, "SOLE", 1, 200, intItem, 20)
         SetDoc(strSI, "PARENT_DOCUMENT_NO", "SFDS" & intInv)
-        NewSub(mdl, strSI, "SOLE", 1, 1, "x", 10, 10, 5, 0, 0.05)
+        NewSub(strSI, "SOLE", 1, 1, "x", 10, 10, 5, 0, 0.05)
         For Each strDoc In {strGR, strSO, strPO}
-            NewLine(mdl, strDoc, "SOLE", 1, 200, intItem, 20)
+            NewLine(strDoc, "SOLE", 1, 200, intItem, 20)
         Next
-        NewSub(mdl, strGR, "SOLE", 1, 1, "x", 10, 10, 4)
-        NewSub(mdl, strPO, "SOLE", 1, 1, "x", 10, 10, 4, 0.3, 0.1)
-        NewSub(mdl, strSO, "SOLE", 1, 1, "x", 10, 10, 5, 0.2, 0.4)
+        NewSub(strGR, "SOLE", 1, 1, "x", 10, 10, 4)
+        NewSub(strPO, "SOLE", 1, 1, "x", 10, 10, 4, 0.3, 0.1)
+        NewSub(strSO, "SOLE", 1, 1, "x", 10, 10, 5, 0.2, 0.4)
         SetDoc(strSI, "DOCUMENT_NET_VALUE", 1000)
         SetDoc(strPO, "DOCUMENT_NET_VALUE", 30000)
         SetDoc(strSO, "DOCUMENT_NET_VALUE", 50000)
@@ -272,18 +271,18 @@ Public Class DocumentLookupTests
             .AccountName = "Melnoro Seafood", .CurrencyCode = "USD", .AccountNo = "12345678", .Iban = "GB00FISH", .SortCode = "00-00-00"}
         Dim intBank = b.Save()
         Assert.True(intBank > 0, b.ErrorMessage)
-        Dim strContract = NewContract(mdl)
-        Dim intInv = NewInvoice(mdl, strContract, 0, intBank)
+        Dim strContract = NewContract()
+        Dim intInv = NewInvoice(strContract, 0, intBank)
         Assert.Equal("PLEASE PAY THIS INVOICE TO:|Fish Bank, 1 Quay, Dock 3|Hull HU1 1AA|SWIFT/BIC: FISHGB2L||" &
                      "FOR ACCOUNT OF Melnoro Seafood,|USD ACCOUNT NUMBER 12345678|IBAN NO: GB00FISH|QUOTING REFERENCE: " & strContract,
                      clsLookups.GetBankClauseForInvoice(mdl, "SFSI" & intInv))
-        Assert.Equal("", clsLookups.GetBankClauseForInvoice(mdl, "SFSI" & NewInvoice(mdl, strContract, 0)))
+        Assert.Equal("", clsLookups.GetBankClauseForInvoice(mdl, "SFSI" & NewInvoice(strContract, 0)))
     End Sub
 
     <Fact>
     Public Sub DocumentNumberRangeIsReadAndAdvanced()
         Dim strLabel = "R" & (NextNo() Mod 1000).ToString("000")
-        Sql(mdl, "INSERT INTO DSDBA.DOCUMENT_RANGES (DOCUMENT_LABEL, START_RANGE, END_RANGE, DOCUMENT_NO_SEQ) VALUES (@p0, 1000, 1007, 1005)", strLabel)
+        Sql("INSERT INTO DSDBA.DOCUMENT_RANGES (DOCUMENT_LABEL, START_RANGE, END_RANGE, DOCUMENT_NO_SEQ) VALUES (@p0, 1000, 1007, 1005)", strLabel)
         Assert.Equal(strLabel & "1006", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
         Assert.Equal(strLabel & "1006", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
         Assert.True(clsLookups.SetNextDocumentNumber(mdl, strLabel))
@@ -294,29 +293,29 @@ Public Class DocumentLookupTests
         Assert.False(clsLookups.SetNextDocumentNumber(mdl, strLabel))
         Assert.Equal("", clsLookups.GetNextPExDocumentNo(mdl, "NONE"))
         ' A fresh range starts at its start.
-        Sql(mdl, "UPDATE DSDBA.DOCUMENT_RANGES SET DOCUMENT_NO_SEQ = 0 WHERE DOCUMENT_LABEL = @p0", strLabel)
+        Sql("UPDATE DSDBA.DOCUMENT_RANGES SET DOCUMENT_NO_SEQ = 0 WHERE DOCUMENT_LABEL = @p0", strLabel)
         Assert.Equal(strLabel & "1000", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
     End Sub
 
     <Fact>
     Public Sub LateShipmentsAndTraderAlerts()
-        Dim strOpen = NewContract(mdl), strClosed = NewContract(mdl)
+        Dim strOpen = NewContract(), strClosed = NewContract()
         Dim ch As New clsSTAContractHeader With {.ConnectString = mdl.ConnectString, .ContractNumber = strClosed}
         Assert.True(ch.Retrieve())
         ch.Closed = Date.Today
         Assert.Equal(strClosed, ch.SaveToDatabase())
         Dim strLate = "LATE" & NextNo(), strOnTime = "ONTIME" & NextNo(), strOfClosed = "CLOSED" & NextNo()
-        NewContainer(mdl, strOpen, strLate, Date.Today.AddDays(3))
-        NewContainer(mdl, strOpen, strOnTime, Date.Today.AddDays(30))
-        NewContainer(mdl, strClosed, strOfClosed, Date.Today.AddDays(-3))
+        NewContainer(strOpen, strLate, Date.Today.AddDays(3))
+        NewContainer(strOpen, strOnTime, Date.Today.AddDays(30))
+        NewContainer(strClosed, strOfClosed, Date.Today.AddDays(-3))
         Dim lstLate = clsLookups.GetLateShipments(mdl).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("CONTAINERNUMBER"))).ToList()
         Assert.Contains(strLate, lstLate)
         Assert.DoesNotContain(strOnTime, lstLate)
         Assert.DoesNotContain(strOfClosed, lstLate)
 
         ' Contracts due to ship within their alert days, with no container sailed.
-        Dim strDue = NewContract(mdl, 0, 5, Date.Today.AddDays(3)), strLater = NewContract(mdl, 0, 5, Date.Today.AddDays(10))
-        Dim strNoAlert = NewContract(mdl, 0, 0, Date.Today.AddDays(-3))
+        Dim strDue = NewContract(0, 5, Date.Today.AddDays(3)), strLater = NewContract(0, 5, Date.Today.AddDays(10))
+        Dim strNoAlert = NewContract(0, 0, Date.Today.AddDays(-3))
         Dim lstAlerts = clsDatasets.GetTraderAlertList(mdl).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContractNumber"))).ToList()
         Assert.Contains(strDue, lstAlerts)
         Assert.DoesNotContain(strLater, lstAlerts)
@@ -334,12 +333,12 @@ Public Class DocumentLookupTests
 
     <Fact>
     Public Sub ContainerIsLinkedToItsShipmentPair()
-        Dim strContract = NewContract(mdl), strContNo = "CK" & NextNo()
-        Dim intCont = NewContainer(mdl, strContract, strContNo)
-        Dim intInv1 = NewInvoice(mdl, strContract, intCont), intInv2 = NewInvoice(mdl, strContract, intCont)
+        Dim strContract = NewContract(), strContNo = "CK" & NextNo()
+        Dim intCont = NewContainer(strContract, strContNo)
+        Dim intInv1 = NewInvoice(strContract, intCont), intInv2 = NewInvoice(strContract, intCont)
         For Each intID In {intInv1, intInv2}
-            NewDoc(mdl, "SFDS", intID, strContract, intCont)
-            NewDoc(mdl, "SFGR", intID, strContract, intCont)
+            NewDoc("SFDS", intID, strContract, intCont)
+            NewDoc("SFGR", intID, strContract, intCont)
         Next
         Dim blnCancelled As Boolean, strDocs As String = ""
         Dim strLog = IO.Path.GetTempFileName()
@@ -368,7 +367,7 @@ Public Class DocumentLookupTests
         ' By container id: the surplus pair is deleted and logged, the survivor reported.
         Assert.True(clsLookups.CheckShipmentDocs(blnCancelled, mdl, "", 0, strDocs, strLog, False, intCont))
         Assert.True(blnCancelled)
-        Dim lstLeft = Sql(mdl, "SELECT DOCUMENT_NO FROM DSDBA.DOCUMENTS WHERE EXTRECID = @p0 AND DOCUMENT_TYPE IN ('DS','GR') ORDER BY DOCUMENT_TYPE", intCont).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))
+        Dim lstLeft = Sql("SELECT DOCUMENT_NO FROM DSDBA.DOCUMENTS WHERE EXTRECID = @p0 AND DOCUMENT_TYPE IN ('DS','GR') ORDER BY DOCUMENT_TYPE", intCont).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))
         Assert.Equal(String.Join("|", lstLeft), strDocs)
         Dim strLogText = IO.File.ReadAllText(strLog)
         IO.File.Delete(strLog)
