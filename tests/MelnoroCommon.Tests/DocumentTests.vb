@@ -133,15 +133,16 @@ Public Class DocumentTests
         MyBase.New(fixture)
     End Sub
 
-    ''' <summary>A contract with SO/PO estimates, DS/GR shipment pair and SI invoice numbered by one invoice id.</summary>
+    ''' <summary>A contract with SO/PO estimates, a DS/GR shipment pair of its container and an SI invoice, numbered by one invoice id.</summary>
     Private Function NewShippedContract(ByRef intInvoiceID As Integer, ByRef intOrderNo As Integer) As String
         intOrderNo = NextNo()
         Dim strContract = NewContract(intOrderNo)
-        intInvoiceID = NewInvoice(strContract, NewContainer(strContract))
+        Dim intContainerID = NewContainer(strContract)
+        intInvoiceID = NewInvoice(strContract, intContainerID)
         NewDoc("SFSO", intOrderNo, strContract)
         NewDoc("SFPO", intOrderNo, strContract)
         For Each strLabel In {"SFDS", "SFGR", "SFSI"}
-            NewDoc(strLabel, intInvoiceID, strContract, intInvoiceID)
+            NewDoc(strLabel, intInvoiceID, strContract, If(strLabel = "SFSI", intInvoiceID, intContainerID))
         Next
         Return strContract
     End Function
