@@ -372,7 +372,7 @@ Public Module Translator
             ElseIf ty = "MONEY" OrElse ty = "SMALLMONEY" Then
                 sb.Append(ty & " REAL")
             Else
-                sb.Append(w(1).Text & targs)
+                sb.Append(w(1).Text & targs & If(ty.Contains("CHAR"), " COLLATE TSQL", ""))
             End If
             Dim ri = rest.FindIndex(Function(x) x.U = "REFERENCES")
             If ri >= 0 Then rest.RemoveRange(ri, rest.Count - ri)
