@@ -456,7 +456,7 @@ Public Class ReferenceDataTests
 
         Dim dt As DataTable = clsDatasets.GetProactisCurrencyDataTable(mdl)
         Dim codes As String() = dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("CODE"))).ToArray()
-        Assert.Equal(codes.OrderBy(Function(c) c, StringComparer.Ordinal).ToArray(), codes)
+        Assert.Equal(codes.OrderBy(Function(c) c, StringComparer.OrdinalIgnoreCase).ToArray(), codes)
         Assert.Equal("R7 Dollar", dt.Rows(Array.IndexOf(codes, "R7U"))("DESCRIPTION"))
     End Sub
 
