@@ -27,6 +27,8 @@ Public Class Db
         Dim cn As New SqliteConnection("Data Source=" & Path.Combine(Folder, "main.db") & ";Pooling=False;Default Timeout=60")
         cn.Open()
         cn.CreateCollation("BINARY", Function(a As String, b As String) String.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), StringComparison.OrdinalIgnoreCase))
+        ' Text columns are declared with this one (Translate), so lookups through a key's index compare the same way.
+        cn.CreateCollation("TSQL", Function(a As String, b As String) String.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), StringComparison.OrdinalIgnoreCase))
         cn.CreateFunction(Of Object, Object)("LEN", Function(x) If(IsNull(x), Nothing, CObj(CLng(Str(x).TrimEnd(" "c).Length))))
         cn.CreateFunction(Of Object, Object, Object)("LEFT", Function(x, n) If(IsNull(x) OrElse IsNull(n), Nothing, CObj(Str(x).Substring(0, Math.Max(0, Math.Min(CInt(n), Str(x).Length))))))
         cn.CreateFunction(Of Object, Object, Object)("RIGHT", Function(x, n) If(IsNull(x) OrElse IsNull(n), Nothing, CObj(Str(x).Substring(Str(x).Length - Math.Max(0, Math.Min(CInt(n), Str(x).Length))))))

@@ -374,6 +374,7 @@ Public Module Translator
             Else
                 sb.Append(w(1).Text & targs)
             End If
+            If ty.Contains("CHAR") OrElse ty.EndsWith("TEXT") Then sb.Append(" COLLATE TSQL")
             Dim ri = rest.FindIndex(Function(x) x.U = "REFERENCES")
             If ri >= 0 Then rest.RemoveRange(ri, rest.Count - ri)
             Dim df = rest.FindIndex(Function(x) x.U = "DEFAULT")
