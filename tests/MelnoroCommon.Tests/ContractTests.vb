@@ -2,13 +2,14 @@
 ''' Contract headers, numbers, status, closing, cancelling, copying and contract items (jobs C1-C10, D1),
 ''' through the library against the SQL Server stand-in. Contracts of this file are numbered "0K..."
 ''' (below every lettered prefix, so they never lead the contract numbering); its own documents are
-''' numbered from 880000. Contracts that must lead the numbering are removed again by the test.
+''' numbered from 28801 (below 32768: CopyContract reads a document number back as Int16). Contracts
+''' that must lead the numbering are removed again by their test.
 ''' </summary>
 <Collection("Database")>
 Public Class ContractTests
 
     Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
-    Private Shared mintDocNo As Integer = 880000
+    Private Shared mintDocNo As Integer = 28800
 
     Public Sub New(ByVal fixture As SqlServerFixture)
         mdl = TestSetup.Logon(fixture)
@@ -403,14 +404,29 @@ Public Class ContractTests
             Dim intItems() As Integer = clsLookups.GetContractItemArray(mdl, strNew)
             Assert.Equal(2, intItems.Length)
             Assert.Equal({"71", "72"}, Values("SELECT ProductID FROM PCSDBA.STA_CONTRACT_ITEMS WHERE ContractNumber = @C ORDER BY ContractItemID", "@C", strNew))
-            For Each strDoc In {"SFSO" & intNo, "SFPO" & intNo}
-                Assert.Equal({"K8COD|B|100|" & intItems(0), "K8HAKE|B|20|" & intItems(1)},
-                             Values("SELECT ITEM_ID + '|' + STATUS + '|' + CAST(OUTER_QTY AS VARCHAR) + '|' + CAST(CONTRACT_ITEMID AS VARCHAR)" &
+            For Each strDoc In {"SFSO" & intNo, "SFPO" & intNo} ' line quantities rebuilt from the sub-items
+                Assert.Equal({"K8COD|B|100|80|" & intItems(0), "K8HAKE|B|20|20|" & intItems(1)},
+                             Values("SELECT ITEM_ID + '|' + STATUS + '|' + CAST(OUTER_QTY AS VARCHAR) + '|' + CAST(QUANTITY AS VARCHAR) + '|' + CAST(CONTRACT_ITEMID AS VARCHAR)" &
                                     " FROM DSDBA.DOCUMENT_ITEMS WHERE DOCUMENT_NO = @D ORDER BY ITEM_ID", "@D", strDoc))
                 Assert.Equal({"K8COD|1|30|0|" & intItems(0), "K8COD|2|50|0|" & intItems(0), "K8HAKE|1|20|0|" & intItems(1)},
                              Values("SELECT ITEM_ID + '|' + CAST(SUBITEM_SEQ AS VARCHAR) + '|' + CAST(QUANTITY AS VARCHAR) + '|' + CAST(DELIVERED_QUANTITY AS VARCHAR)" &
                                     " + '|' + CAST(CONTRACT_ITEMID AS VARCHAR) FROM PCSDBA.D_DOCUMENT_SUBITEMS WHERE DOCUMENT_NO = @D ORDER BY ITEM_ID, SUBITEM_SEQ", "@D", strDoc))
             Next
+
+            ' Onto an existing contract: it keeps its document number and status, its items are replaced
+            Dim intDoc2 As Integer = NextDocNo()
+            NewHeader("0K7002", "IE", intDoc2)
+            NewItem("0K7002", 79)
+            Using da As New DialogAnswerer()
+                Dim strTarget As String = clsUpdates.CopyContract(mdl, C, "0K7002", True)
+                Assert.Empty(da.Seen)
+                Assert.Equal("0K7002", strTarget)
+            End Using
+            Assert.Equal("SR", Header("0K7002").Progress)
+            Assert.Equal({"71", "72"}, Values("SELECT ProductID FROM PCSDBA.STA_CONTRACT_ITEMS WHERE ContractNumber = '0K7002' ORDER BY ContractItemID"))
+            Assert.Equal({"SFPO" & intDoc2 & "|3", "SFSO" & intDoc2 & "|3"},
+                         Values("SELECT D.DOCUMENT_NO + '|' + CAST((SELECT COUNT(*) FROM PCSDBA.D_DOCUMENT_SUBITEMS S WHERE S.DOCUMENT_NO = D.DOCUMENT_NO) AS VARCHAR)" &
+                                " FROM DSDBA.DOCUMENTS D WHERE D.REFERENCE_1 = '0K7002' ORDER BY D.DOCUMENT_NO"))
 
             Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
                 Assert.Equal("", clsUpdates.CopyContract(mdl, "0K7999", , True))
