@@ -168,34 +168,35 @@ Public Class ContractTests
 
     <Fact>
     Public Sub ContractNumbersFollowTheHighestAndBackFillUnusedOnes()
+        ' The highest suffix leads (999, so the next wraps to 001); 999 before 001 is unused, 998 is not
         Try
-            NewHeader("ZZK8998")
-            NewHeader("CC997")
-            NewHeader("CC998", "NU")
-            Assert.Equal("CC999", clsSTAContractHeader.GetNewContractNumber(mdl, #3/15/2023#))
-            Assert.Equal("AA999", clsSTAContractHeader.GetNewContractNumber(mdl, #10/1/2021#))
+            NewHeader("ZZK8999")
+            NewHeader("CC998")
+            NewHeader("CC999", "NU")
+            Assert.Equal("CC001", clsSTAContractHeader.GetNewContractNumber(mdl, #3/15/2023#))
+            Assert.Equal("AA001", clsSTAContractHeader.GetNewContractNumber(mdl, #10/1/2021#))
 
             Dim strNo As String = ""
             Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
                 Assert.True(clsSTAContractHeader.NextContractNumberValid(mdl, strNo, #3/15/2023#))
-                Assert.Contains("The next contract number is CC998.", da.Seen.Single())
+                Assert.Contains("The next contract number is CC999.", da.Seen.Single())
             End Using
-            Assert.Equal("CC998", strNo)
+            Assert.Equal("CC999", strNo)
             strNo = ""
             Using da As New DialogAnswerer(DialogAnswerer.Click("Cancel"))
                 Assert.False(clsSTAContractHeader.NextContractNumberValid(mdl, strNo, #3/15/2023#))
             End Using
-            Assert.Equal("CC998", strNo)
+            Assert.Equal("CC999", strNo)
 
-            Assert.True(clsSTAContractHeader.ContractExists(mdl, "CC997"))
-            Assert.False(clsSTAContractHeader.ContractExists(mdl, "CC996"))
-            Assert.Equal("ZZK8998", clsSTAContractHeader.IsValidContract(mdl, "998"))
-            Assert.Equal("CC997", clsSTAContractHeader.IsValidContract(mdl, "C997"))
+            Assert.True(clsSTAContractHeader.ContractExists(mdl, "CC998"))
+            Assert.False(clsSTAContractHeader.ContractExists(mdl, "CC997"))
+            Assert.Equal("ZZK8999", clsSTAContractHeader.IsValidContract(mdl, "999"))
+            Assert.Equal("CC998", clsSTAContractHeader.IsValidContract(mdl, "C998"))
             Assert.Equal("", clsSTAContractHeader.IsValidContract(mdl, "K8X"))
-            Assert.Equal("ZZK8998", clsSTAContractHeader.GetValidContract(mdl, "K8998"))
+            Assert.Equal("ZZK8999", clsSTAContractHeader.GetValidContract(mdl, "K8999"))
             Assert.Equal("", clsSTAContractHeader.GetValidContract(mdl, "K8X"))
         Finally
-            DropContracts("ZZK8998", "CC997", "CC998")
+            DropContracts("ZZK8999", "CC998", "CC999")
         End Try
     End Sub
 
@@ -382,9 +383,9 @@ Public Class ContractTests
         Next
         Dim strNew As String = ""
         Try
-            NewHeader("ZZK8500")
+            NewHeader("ZZK8999")
             Dim strExpected As String = clsSTAContractHeader.GetNewContractNumber(mdl, Date.Today)
-            Assert.EndsWith("501", strExpected)
+            Assert.EndsWith("001", strExpected)
             Using da As New DialogAnswerer()
                 strNew = clsUpdates.CopyContract(mdl, C, , True)
                 Assert.Empty(da.Seen)
@@ -433,7 +434,7 @@ Public Class ContractTests
                 Assert.Contains("Could not retrieve contract to copy from.", da.Seen.Single())
             End Using
         Finally
-            DropContracts("ZZK8500", strNew)
+            DropContracts("ZZK8999", strNew)
         End Try
     End Sub
 
