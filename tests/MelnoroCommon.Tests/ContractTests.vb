@@ -545,8 +545,9 @@ Public Class ContractTests
         Assert.Equal(intID1, ci.Save())
         Dim ci2 As New clsSTAContractItem With {.ConnectString = mdl.ConnectString, .ContractItemID = intID1}
         Assert.True(ci2.Retrieve(), ci2.ErrorMessage)
-        Assert.Equal({C, "91", "10x1kg", "1.5", "1", "About", "120", "USD", "3"},
-                     {ci2.ContractNumber, CStr(ci2.ProductID), ci2.PackingAdditional, CStr(ci2.F1), CStr(ci2.AsPercent), ci2.About, CStr(ci2.ItemQty), ci2.SalePriceBase, CStr(ci2.SalePricePer)})
+        Assert.Equal({C, "91", "10x1kg", "1", "About", "120", "USD", "3"},
+                     {ci2.ContractNumber, CStr(ci2.ProductID), ci2.PackingAdditional, CStr(ci2.AsPercent), ci2.About, CStr(ci2.ItemQty), ci2.SalePriceBase, CStr(ci2.SalePricePer)})
+        Assert.Equal(1.5, ci2.F1)
         Dim intID2 As Integer = NewItem(C, 92)
         Dim intID3 As Integer = NewItem(C, 91)
         Assert.Equal({intID1, intID2, intID3}, clsLookups.GetContractItemArray(mdl, C))
