@@ -372,8 +372,9 @@ Public Module Translator
             ElseIf ty = "MONEY" OrElse ty = "SMALLMONEY" Then
                 sb.Append(ty & " REAL")
             Else
-                sb.Append(w(1).Text & targs & If(ty.Contains("CHAR"), " COLLATE TSQL", ""))
+                sb.Append(w(1).Text & targs)
             End If
+            If ty.Contains("CHAR") OrElse ty.EndsWith("TEXT") Then sb.Append(" COLLATE TSQL")
             Dim ri = rest.FindIndex(Function(x) x.U = "REFERENCES")
             If ri >= 0 Then rest.RemoveRange(ri, rest.Count - ri)
             Dim df = rest.FindIndex(Function(x) x.U = "DEFAULT")
