@@ -41,7 +41,9 @@ Public Class DialogAnswerer
                 mDone.Add(frm)
                 Seen.Add(frm.Text & "|" & MessageText(frm))
                 If mAnswers.Count > 0 Then
-                    mAnswers.Dequeue().Invoke(frm)
+                    ' Applied after this tick returns: Mono fires no tick while one runs, so a dialog
+                    ' that the answer opens would never be answered.
+                    frm.BeginInvoke(mAnswers.Dequeue(), frm)
                 Else
                     frm.DialogResult = DialogResult.Cancel
                 End If
