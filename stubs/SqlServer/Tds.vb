@@ -199,7 +199,6 @@ Public Class Session
         Catch ex As TdsError
             err = ex
         Catch ex As SqliteException
-            If Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") IsNot Nothing Then Console.Error.WriteLine(ex.Message & vbLf & Translate(st).Sql & vbLf & "----")
             err = New TdsError(If(ex.SqliteErrorCode = 19 AndAlso ex.Message.Contains("UNIQUE"), 2627, 50000), ex.Message)
         Catch ex As Exception
             err = New TdsError(50000, ex.Message)
@@ -331,7 +330,6 @@ Public Class Session
     ' ---- statements ----
     Private Sub Statement(tsql As String, prms As Dictionary(Of String, Object), doneTok As Byte)
         Dim tr = Translate(tsql)
-        If Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") = "2" Then Console.Error.WriteLine(tr.Sql & vbLf & "  " & String.Join(", ", tr.Params.Select(Function(n) n & "=" & If(prms.ContainsKey(n), Convert.ToString(prms(n)), "?"))) & If(mFmtOnly, " FMTONLY", ""))
         Dim isQuery = tr.FirstWord = "SELECT" OrElse tr.FirstWord = "WITH" OrElse tr.FirstWord = "PRAGMA"
         If mFmtOnly AndAlso Not isQuery Then Return
         If tr.FirstWord = "SET" Then Done(doneTok, 1, 0, 0) : Return
