@@ -95,16 +95,7 @@ Public MustInherit Class DocumentTestData
 
     ''' <summary>Runs SQL with parameters @p0, @p1 ... (reads, and what the host system sets itself).</summary>
     Protected Function Sql(ByVal strSQL As String, ParamArray args() As Object) As DataTable
-        Using cn As New SqlConnection(mdl.ConnectString)
-            cn.Open()
-            Dim cmd As New SqlCommand(strSQL, cn)
-            For i As Integer = 0 To args.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, args(i))
-            Next
-            Dim dt As New DataTable
-            dt.Load(cmd.ExecuteReader())
-            Return dt
-        End Using
+        Return TestSetup.Query(mdl, strSQL, args)
     End Function
 
     ''' <summary>One line's columns, as "QUANTITY|DELIVERED_QUANTITY|..." of the names given.</summary>

@@ -13,14 +13,7 @@ Public Class EstimateXrefTests
     End Sub
 
     Private Function Scalar(strSql As String, ParamArray values() As Object) As Object
-        Using cn As New SqlConnection(mdl.ConnectString)
-            cn.Open()
-            Dim cmd As New SqlCommand(strSql, cn)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-            Next
-            Return cmd.ExecuteScalar()
-        End Using
+        Return TestSetup.Scalar(mdl, strSql, values)
     End Function
 
     ''' <summary>A document of the contract: label + a number of this file's own, returned as its number.</summary>

@@ -18,15 +18,7 @@ Public Class InvoiceStockTests
 
     ''' <summary>Runs SQL with @p0, @p1 ... bound to the values; returns the first column of the first row.</summary>
     Private Function Sql(ByVal strSQL As String, ParamArray values() As Object) As Object
-        Using cn As New SqlConnection(mdl.ConnectString)
-            cn.Open()
-            Using cmd As New SqlCommand(strSQL, cn)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
+        Return TestSetup.Scalar(mdl, strSQL, values)
     End Function
 
     Private Function NewContainer(ByVal strContainer As String, ByVal strContract As String) As clsSTAContainer

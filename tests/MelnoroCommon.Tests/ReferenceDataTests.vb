@@ -14,14 +14,7 @@ Public Class ReferenceDataTests
 
     ''' <summary>Runs SQL for rows no library class writes (document system, currencies); values as @p0, @p1, ...</summary>
     Private Sub Exec(ByVal strSQL As String, ParamArray values() As Object)
-        Using cn As New SqlConnection(mdl.ConnectString)
-            cn.Open()
-            Dim cmd As New SqlCommand(strSQL, cn)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
+        TestSetup.Query(mdl, strSQL, values)
     End Sub
 
     Private Function NewCountry(ByVal strName As String, Optional ByVal dblCreditInsurance As Double = 0) As Integer

@@ -15,26 +15,13 @@ Public Class SurchargeTests
         mdl = TestSetup.Logon(fixture)
     End Sub
 
-    Private Function Command(strSql As String, values() As Object) As SqlCommand
-        Dim cmd As New SqlCommand(strSql, New SqlConnection(mdl.ConnectString))
-        For i As Integer = 0 To values.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-        Next
-        Return cmd
-    End Function
-
     Private Function Scalar(strSql As String, ParamArray values() As Object) As Object
-        Using cmd As SqlCommand = Command(strSql, values)
-            cmd.Connection.Open()
-            Scalar = cmd.ExecuteScalar()
-            cmd.Connection.Close()
-        End Using
+        Return TestSetup.Scalar(mdl, strSql, values)
     End Function
 
     ''' <summary>The rows of a query as "a:b|c:d" (numbers in invariant form).</summary>
     Private Function Rows(strSql As String, ParamArray values() As Object) As String
-        Dim dt As New DataTable
-        Call New SqlDataAdapter(Command(strSql, values)).Fill(dt)
+        Dim dt As DataTable = TestSetup.Query(mdl, strSql, values)
         Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))))
     End Function
 
