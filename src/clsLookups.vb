@@ -1,4 +1,4 @@
-Imports PEx.Common
+﻿Imports PEx.Common
 Imports System.Data
 Imports PEx.Net
 Imports System.Math
@@ -742,7 +742,38 @@ Public Class clsLookups
         ' To tell us whether or not there are active containers on a contract that are not currently part of the present contract...
         Dim blnSpurious As Boolean = False
 
+        ' Setup the connection to the database.
+        Dim objConnection As New SqlConnection
+        objConnection.ConnectionString = dl.ConnectString
+        objConnection.Open()
 
+        ' Setup the command object: live DS/GR documents of the contract naming another contract's container
+        Dim strSQL As String = "SELECT COUNT(D.DOCUMENT_NO)" & vbCrLf
+        strSQL = strSQL & " FROM DSDBA.DOCUMENTS D" & vbCrLf
+        strSQL = strSQL & " INNER JOIN PCSDBA.STA_CONTAINERS C ON C.ContainerID = D.EXTRECID" & vbCrLf
+        strSQL = strSQL & " WHERE D.REFERENCE_1 = @ContractNo" & vbCrLf
+        strSQL = strSQL & " AND D.DOCUMENT_TYPE IN ('DS','GR')" & vbCrLf
+        strSQL = strSQL & " AND D.STATUS <> 'ZZ'" & vbCrLf
+        strSQL = strSQL & " AND C.ContractNumber <> @ContractNo"
+        Dim objcommand As New SqlCommand(strSQL, objConnection)
+        AddStringParameter(objcommand, "@ContractNo", strContractNo)
+
+        ' Setup the data adapter and dataset
+        Dim daLookup As New SqlDataAdapter
+        Dim dsLookup As New DataSet("dsLookup")
+        daLookup.SelectCommand = objcommand
+
+        ' Get the data...
+        daLookup.Fill(dsLookup, "Lookup")
+
+        If dsLookup.Tables(0).Rows.Count = 1 Then
+            blnSpurious = (dsLookup.Tables(0).Rows(0).Item(0) > 0)
+        End If
+
+        ' Clean up our resources...
+        daLookup = Nothing
+        dsLookup = Nothing
+        objConnection.Close()
         Return blnSpurious
 
     End Function

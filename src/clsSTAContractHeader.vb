@@ -2203,10 +2203,10 @@ ContractShipped:
     End Function
 
     ''' <summary>
-    ''' Returns 1 unless the contract is at "IE" and has an item whose sub-item quantities do not
-    ''' add up to its outer quantity. For the first such row the result is ((outer - sub total) /
-    ''' sub total) * item total. Example: outer 100, sub total 80 and item total 160 give (20 / 80)
-    ''' * 160 = 40.
+    ''' Returns 1 unless the contract is at "IE" and has a document line whose sub-item quantities do
+    ''' not add up to its outer quantity. For the first such line the result is ((outer - sub total) /
+    ''' sub total) * line quantity. Example: outer 100, sub total 80 and line quantity 1000 give
+    ''' (20 / 80) * 1000 = 250.
     ''' </summary>
     Public Shared Function GetValueItemsNotEntered(ByVal dl As clsDatabaseLogon, ByVal strContractNo As String) As Double
 
@@ -2221,9 +2221,7 @@ ContractShipped:
         Dim strSearch As String = "SELECT D.REFERENCE_1," & vbCrLf
         strSearch = strSearch & " DI.OUTER_QTY," & vbCrLf
         strSearch = strSearch & " SUM(DSI.QUANTITY)," & vbCrLf
-        ' The item quantity is summed once per joined sub-item row, so an item with two sub-items
-        ' counts its quantity twice.
-        strSearch = strSearch & " SUM(DI.QUANTITY)" & vbCrLf
+        strSearch = strSearch & " MAX(DI.QUANTITY)" & vbCrLf
         strSearch = strSearch & " FROM DSDBA.DOCUMENTS D" & vbCrLf
         strSearch = strSearch & " INNER JOIN DSDBA.DOCUMENT_ITEMS DI" & vbCrLf
         strSearch = strSearch & " ON D.DOCUMENT_NO = DI.DOCUMENT_NO" & vbCrLf
@@ -2235,6 +2233,7 @@ ContractShipped:
         strSearch = strSearch & " ON D.REFERENCE_1 = CH.CONTRACTNUMBER" & vbCrLf
         strSearch = strSearch & " GROUP BY D.REFERENCE_1," & vbCrLf
         strSearch = strSearch & " DI.OUTER_QTY," & vbCrLf
+        strSearch = strSearch & " D.DOCUMENT_NO, DI.ITEM_ID, DI.REPLICA_ITEM_SEQ," & vbCrLf
         strSearch = strSearch & " CH.Progress" & vbCrLf
         strSearch = strSearch & " HAVING D.REFERENCE_1 = @ContractNumber" & vbCrLf
         strSearch = strSearch & " AND SUM(DSI.QUANTITY) <> DI.OUTER_QTY" & vbCrLf

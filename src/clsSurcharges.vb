@@ -859,6 +859,7 @@ ExitSub:
         Dim intOutlayCount As Short
         Dim strOutlayCode As String
         Dim dblOutlayValue As Double
+        Dim blnGroupLocked As Boolean
 
         For intOutlayCount = 1 To 6
             objActualSurcharge = New clsSTASurchargeActual
@@ -918,12 +919,14 @@ ExitSub:
                     objActualSurcharge.InvoiceNumber = mstrInvoiceNo
                     strMainKey = drNewSurcharge("SURCHARGE_GROUP_CODE")
                     objActualSurcharge.SurchargeCode = strMainKey
-                    If objActualSurcharge.Retrieve() Then
-                        If objActualSurcharge.SurchargeLocked Then
-                            Continue For
-                        End If
-                    End If
                     dblOutlayValue = 0
+                    blnGroupLocked = False
+                    If objActualSurcharge.Retrieve() Then
+                        blnGroupLocked = objActualSurcharge.SurchargeLocked
+                    End If
+                End If
+                If blnGroupLocked Then
+                    Continue For
                 End If
                 strSurchargeCode = drNewSurcharge("SURCHARGE_CODE")
                 If dtContractSurcharges IsNot Nothing Then

@@ -165,7 +165,26 @@ Public Class ucSurcharges
                 End If
             Case "Estimate"
                 If Me.mstrEstimateNo = "" Then
+                    Me.mdblSalesValue = 0
+                    Me.mdblPurchaseValue = 0
+                    Me.mdblFXR = 1
                 Else
+                    'get sales value and rate from the estimate, purchase value from its paired purchase estimate
+                    Dim oIH As New clsProactisDocument
+                    oIH.ConnectString = Me.mdl.ConnectString
+                    oIH.Company = Me.mdl.CompanyCode
+                    oIH.DocumentNo = Me.mstrEstimateNo
+                    oIH.Retrieve(False, "")
+                    Me.mdblSalesValue = CDbl(oIH.DocumentNetValue)
+                    Me.mdblFXR = CDbl(oIH.DocumentExchRate)
+                    If Me.mdblFXR = 0 Then Me.mdblFXR = 1
+                    oIH = New clsProactisDocument
+                    oIH.ConnectString = Me.mdl.ConnectString
+                    oIH.Company = Me.mdl.CompanyCode
+                    oIH.DocumentNo = Replace(Me.mstrEstimateNo, "SFES", "SFEP")
+                    oIH.Retrieve(False, "")
+                    Me.mdblPurchaseValue = CDbl(oIH.DocumentNetValue)
+                    oIH = Nothing
                 End If
                 Me.colLSValue.Visible = True
                 Me.colPercentage.Visible = True

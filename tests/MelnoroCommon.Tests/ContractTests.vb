@@ -230,15 +230,17 @@ Public Class ContractTests
         Assert.Equal("IE", fnStatus("NC", False))
         Assert.Equal("AD", fnStatus("NC", True))
         Dim strSO As String = NewDocument(2, "SFSO", intDoc, C)
-        NewDocument(1, "SFPO", intDoc, C)
+        Dim strPO As String = NewDocument(1, "SFPO", intDoc, C)
         Assert.False(h.ContractIsPrinted())
         Query("UPDATE DSDBA.DOCUMENTS SET COPIES_PRINTED = 1 WHERE DOCUMENT_NO = @D", "@D", strSO)
         Assert.True(h.ContractIsPrinted())
         Assert.Equal("AD", fnStatus("IE", False))
 
-        ' Value of items not entered: outer 100, sub-items 30 + 50, line quantity 80 counted twice
+        ' Value of items not entered, per document line: the SO line (outer 100, sub-items 30 + 50,
+        ' quantity 80) lacks 20 / 80 of its quantity; the PO line of the same item is complete
         NewLine(strSO, "K8COD", intItem, 100, 30, 50)
-        Assert.Equal(40.0, clsSTAContractHeader.GetValueItemsNotEntered(mdl, C))
+        NewLine(strPO, "K8COD", intItem, 100, 60, 40)
+        Assert.Equal(20.0, clsSTAContractHeader.GetValueItemsNotEntered(mdl, C))
         h.Progress = "AD" : h.SaveToDatabase()
         Assert.Equal(1.0, clsSTAContractHeader.GetValueItemsNotEntered(mdl, C))
 

@@ -71,6 +71,20 @@ Public Class DocumentLookupTests
     End Sub
 
     <Fact>
+    Public Sub SpuriousContainersAreLiveShipmentsOfAnotherContractsContainer()
+        Dim strContract1 = NewContract()
+        Dim strContract2 = NewContract()
+        Dim intCont1 = NewContainer(strContract1)
+        Dim intCont2 = NewContainer(strContract2)
+        NewDoc("SFDS", NextNo(), strContract1, intCont1)
+        Assert.False(clsLookups.ContractHasSpuriousContainers(mdl, strContract1))
+        Cancel(NewDoc("SFDS", NextNo(), strContract2, intCont1))
+        Assert.False(clsLookups.ContractHasSpuriousContainers(mdl, strContract2))
+        NewDoc("SFGR", NextNo(), strContract1, intCont2)
+        Assert.True(clsLookups.ContractHasSpuriousContainers(mdl, strContract1))
+    End Sub
+
+    <Fact>
     Public Sub DocumentNumberDateAndStatus()
         Dim intNo = NextNo()
         Dim strContract = NewContract(intNo)

@@ -577,11 +577,11 @@ Public Class ScreenDataTests
     Public Sub ContactsListShowsACompanysContacts()
         Dim intCo = Company("Q12 Contacted", Nothing)
         Dim intK1 = Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Ms", "Ann", "Lee", "0123", "buyer", intCo)
-        Dim intK2 = Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Mr", "Bo", "Ray", "0456", "", intCo)
+        Dim intK2 = Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,CompanyID", "Mr", "Bo", "Ray", intCo) ' no phone, no notes
         Row("PCSDBA.STA_CONTACTS", "Salutation,Forename,Surname,Phone,Notes,CompanyID", "Mr", "Cy", "Elsewhere", "0", "", intCo + 1000)
         Using lvw As New ListView
             clsPopulate.PopulateSTAContactsList(mdl, lvw, intCo)
-            Assert.Equal({intK1 & "|Ms|Ann|Lee|0123|buyer", intK2 & "|Mr|Bo|Ray|0456|"}, Rows(lvw))
+            Assert.Equal({intK1 & "|Ms|Ann|Lee|0123|buyer", intK2 & "|Mr|Bo|Ray||"}, Rows(lvw))
             clsPopulate.PopulateSTAContactsList(mdl, lvw, 812995)
             Assert.Empty(Rows(lvw))
         End Using

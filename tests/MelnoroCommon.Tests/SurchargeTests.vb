@@ -297,6 +297,12 @@ Public Class SurchargeTests
         Assert.Equal({"USD", "USD"}, {pd.ProfitCurrency, pd.SupplierCurrency})
         Assert.Equal("MARI::", Rows("SELECT SURCHARGE_CODE, SURCHARGE_PERCENTAGE, SURCHARGE_VALUE FROM PCSDBA.STA_SURCHARGES_CONTRACT WHERE ContractNumber = @p0 AND SURCHARGE_CODE = 'MARI'", strContract))
 
+        ' A locked group keeps its value when one of its rows changes.
+        Scalar("UPDATE PCSDBA.STA_SURCHARGES_ACTUAL SET SURCHARGE_LOCKED = 1 WHERE ContractNumber = @p0 AND SURCHARGE_CODE = 'GINS'", strContract)
+        Scalar("UPDATE PCSDBA.STA_SURCHARGES_CONTRACT SET SURCHARGE_PERCENTAGE = 2 WHERE ContractNumber = @p0 AND SURCHARGE_CODE = 'CRED'", strContract)
+        Assert.True(s.CalculatePandLData(False, blnApplied))
+        Assert.Equal("GINS:75", Rows(strSql.Replace("ORDER BY", "AND SURCHARGE_CODE = 'GINS' ORDER BY"), strContract))
+
         ' DeleteActualSurcharges keeps the P&L-only outlays.
         Assert.True(s.DeleteActualSurcharges())
         Assert.Equal("CCLM:-200|CUP:50|GINS:75", Rows(strSql, strContract))
@@ -515,8 +521,9 @@ Public Class SurchargeTests
             frm.Show()
             Dim uc As ucSurcharges = Control(frm, "Estimate", strContract, "", False, strES, True)
             Assert.Equal("CREDI:0.00|LCI:0.00|INT:0.00", GridText(uc, 2, 8))
+            ' The estimate's own: CREDI 2% of its sales value 1000, INT 10 at its rate 1.25.
             uc = Control(frm, "Estimate", strContract, "", False, strES)
-            Assert.Equal("CREDI|INT", GridText(uc, 2))
+            Assert.Equal("CREDI:20.00|INT:8.00", GridText(uc, 2, 8))
             ' From the invoice: the estimate's invoice-level surcharges on the estimate's sales value (2% of 1000).
             uc = Control(frm, "EstimateFromInvoice", strContract, strInvoice, False)
             Assert.Equal("CREDI:20.00", GridText(uc, 2, 8))
