@@ -1,4 +1,4 @@
-﻿Imports PEx.Common
+Imports PEx.Common
 Imports System.Data
 Imports PEx.Net
 Imports System.Math
