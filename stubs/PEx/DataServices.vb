@@ -107,6 +107,17 @@ Namespace PEx.Common
         End Function
 
         ''' <summary>
+        ''' Length of a document number's label, the text before its trailing digits ("SFSI12" gives 4).
+        ''' </summary>
+        Friend Function LabelLength(ByVal strDocNo As String) As Integer
+            Dim intLength As Integer = strDocNo.Length
+            While intLength > 0 AndAlso Char.IsDigit(strDocNo(intLength - 1))
+                intLength -= 1
+            End While
+            Return intLength
+        End Function
+
+        ''' <summary>
         ''' Builds a name/value map from pairs.
         ''' </summary>
         Friend Function Map(ByVal ParamArray pairs() As Object) As Dictionary(Of String, Object)

@@ -283,14 +283,11 @@ Namespace PEx.Common
         Public Function DeleteSeafoodDocument(ByVal blnFlag1 As Boolean, ByVal blnFlag2 As Boolean) As Boolean
             Try
                 Dim strDocNo As String = If(DocumentNumber, "")
-                Dim intDigits As Integer = strDocNo.Length
-                While intDigits > 0 AndAlso Char.IsDigit(strDocNo(intDigits - 1))
-                    intDigits -= 1
-                End While
+                Dim intLabelLength As Integer = LabelLength(strDocNo)
                 Dim intNo As Integer
-                If Integer.TryParse(strDocNo.Substring(intDigits), intNo) Then
+                If Integer.TryParse(strDocNo.Substring(intLabelLength), intNo) Then
                     Execute(ConnectString, "DELETE FROM PCSDBA.D_DOCUMENT_SURCHARGES WHERE COMPANY = @Company AND DOCUMENT_LABEL = @Label AND DOCUMENT_NO = @No",
-                            "@Company", Company, "@Label", strDocNo.Substring(0, intDigits), "@No", intNo)
+                            "@Company", Company, "@Label", strDocNo.Substring(0, intLabelLength), "@No", intNo)
                 End If
                 Execute(ConnectString, "DELETE FROM PCSDBA.D_DOCUMENT_SUBITEMS WHERE COMPANY = @Company AND DOCUMENT_NO = @DocNo", "@Company", Company, "@DocNo", strDocNo)
                 Execute(ConnectString, "DELETE FROM DSDBA.DOCUMENT_ITEMS WHERE COMPANY = @Company AND DOCUMENT_NO = @DocNo", "@Company", Company, "@DocNo", strDocNo)

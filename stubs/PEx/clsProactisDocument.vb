@@ -75,12 +75,8 @@ Namespace PEx.Common
         ''' The number at the end of a document number ("SFSI12" gives 12); 0 when there is none.
         ''' </summary>
         Private Shared Function NumberOf(ByVal strDocNo As String) As Long
-            Dim intStart As Integer = strDocNo.Length
-            While intStart > 0 AndAlso Char.IsDigit(strDocNo(intStart - 1))
-                intStart -= 1
-            End While
             Dim lngNo As Long
-            Long.TryParse(strDocNo.Substring(intStart), lngNo)
+            Long.TryParse(strDocNo.Substring(LabelLength(strDocNo)), lngNo)
             Return lngNo
         End Function
 
