@@ -44,9 +44,9 @@ Public Class clsDatasets
             ' Orders are grouped by date only, so every SO document of the contract dated the same
             ' day becomes one row with an empty INV_NUM.
             strSQL &= " GROUP BY D.DOCUMENT_DATE" & vbCrLf
-            ' UNION rather than UNION ALL drops rows that are identical in every column, so two
-            ' payments on the same date for the same invoice and amount show once. All three
-            ' branches must keep the same ten columns in the same order.
+            ' UNION rather than UNION ALL drops rows that are identical in every column. Payments
+            ' are added with UNION ALL, so two payments on the same date for the same invoice and
+            ' amount both show. All three branches must keep the same ten columns in the same order.
             strSQL &= " UNION " & vbCrLf
             strSQL &= " SELECT D.DOCUMENT_DATE AS DOC_DATE," & vbCrLf
             strSQL &= " 0 AS ORDERED," & vbCrLf
@@ -102,7 +102,7 @@ Public Class clsDatasets
             ' The surcharge subqueries read D.DOCUMENT_NET_VALUE outside any aggregate, so this
             ' expression has to appear in the GROUP BY for SQL Server to accept the query.
             strSQL &= " ISNULL(D.DOCUMENT_NET_VALUE,0)" & vbCrLf
-            strSQL &= " UNION" & vbCrLf
+            strSQL &= " UNION ALL" & vbCrLf
             ' Payments are matched on CONTRACTNUMBER directly, so they appear even when the
             ' contract has no SI document.
             strSQL &= " SELECT PAYMENTDATE AS DOC_DATE," & vbCrLf
@@ -134,10 +134,9 @@ Public Class clsDatasets
             End If
             sdaAdapter = Nothing
             ds = Nothing
-        Catch ex As Exception
-
+        Finally
+            dbCN.Close()
         End Try
-        dbCN.Close()
         Return dsLookup
     End Function
 
@@ -196,10 +195,9 @@ Public Class clsDatasets
             End If
             sdaAdapter = Nothing
             ds = Nothing
-        Catch ex As Exception
-
+        Finally
+            dbCN.Close()
         End Try
-        dbCN.Close()
         Return dsLookup
     End Function
 
@@ -270,16 +268,15 @@ Public Class clsDatasets
             End If
             sdaAdapter = Nothing
             ds = Nothing
-        Catch ex As Exception
-
+        Finally
+            dbCN.Close()
         End Try
-        dbCN.Close()
         Return dsLookup
     End Function
 
     ''' <summary>
-    ''' Item keys of one document in the logon's company, ordered by contract item. Unlike the
-    ''' overload above, no Try surrounds the query, so database errors reach the caller.
+    ''' Item keys of one document in the logon's company, ordered by contract item. As in the
+    ''' overload above, database errors reach the caller.
     ''' </summary>
     Public Shared Function GetDocumentItems(ByVal dl As clsDatabaseLogon, _
                                             ByVal strDocumentNo As String) As DataSet
@@ -288,6 +285,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT ITEM_ID," & vbCrLf
         strSQL &= " REPLICA_ITEM_SEQ," & vbCrLf
@@ -308,7 +306,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -324,6 +324,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT *" & vbCrLf
         strSQL &= " FROM PCSDBA.D_DOCUMENT_SUBITEMS" & vbCrLf
@@ -347,7 +348,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -367,6 +370,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT DS.REFERENCE_1 AS CONTRACT_NO," & vbCrLf
         If blnUseOrders Then
@@ -473,8 +477,8 @@ Public Class clsDatasets
             strSQL &= " AND DP.DOCUMENT_TYPE = 'GR'" & vbCrLf
         End If
         strSQL &= " ORDER BY DIS.CONTRACT_ITEMID, ISNULL(DSIS.LINE_NO,0), DSIS.SUBITEM_SEQ"
-        ' Unlike GetContractHistory, errors here, including a clipboard failure in test mode, are
-        ' not caught and reach the caller.
+        ' As in GetContractHistory, errors here, including a clipboard failure in test mode,
+        ' reach the caller.
         If dl.TestMode Then Clipboard.SetText(strSQL)
         Dim cmmCommand As New SqlCommand(strSQL, dbCN)
         cmmCommand.Parameters.AddWithValue("@ContractNo", If(strContractNo, ""))
@@ -487,7 +491,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
-        dbCN.Close()
+        Finally
+            dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -499,6 +505,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT DSI.*" & vbCrLf
         strSQL &= " FROM DSDBA.DOCUMENTS D" & vbCrLf
@@ -524,7 +531,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -538,6 +547,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT D.DOCUMENT_NO," & vbCrLf
         strSQL &= " D.DOCUMENT_TYPE," & vbCrLf
@@ -560,7 +570,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -582,6 +594,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT CH.ContractNumber," & vbCrLf
         strSQL &= " CH.ContractDate," & vbCrLf
@@ -656,6 +669,7 @@ Public Class clsDatasets
                 Case "SH"
                     strSQL &= " WHERE CH.PROGRESS IN ('SR','AV','IV')" & vbCrLf
                 Case Else
+                    strSQL &= " WHERE 1 = 1" & vbCrLf
             End Select
         End If
         ' Nothing here is the default Date, 1 January of year 1, so that date cannot serve as a
@@ -690,7 +704,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
-        dbCN.Close()
+        Finally
+            dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -705,6 +721,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT CH.ContractNumber," & vbCrLf
         strSQL &= " CH.ShipmentDate," & vbCrLf
@@ -717,12 +734,13 @@ Public Class clsDatasets
         strSQL &= " ON Cust.CompanyID = CH.SupplierID" & vbCrLf
         strSQL &= " LEFT JOIN PCSDBA.STA_CONTAINERS Cont" & vbCrLf
         strSQL &= " ON Cont.ContractNumber = CH.ContractNumber" & vbCrLf
+        strSQL &= " AND Cont.ETD IS NOT NULL" & vbCrLf
         strSQL &= " WHERE CH.Alert <> 0" & vbCrLf
         strSQL &= " AND CH.ShipmentDate <= DATEADD(day,CH.Alert,GETDATE())" & vbCrLf
         strSQL &= " AND CH.WasCancelled = 0" & vbCrLf
         strSQL &= " AND CH.CLOSED IS NULL" & vbCrLf
-        ' With the left join, this keeps contracts with no container. It also keeps contracts
-        ' where any one container lacks an ETD, and returns one row per such container.
+        ' The left join matches only containers with an ETD, so this keeps each contract that has
+        ' no such container, once.
         strSQL &= " AND Cont.ETD IS NULL" & vbCrLf
         strSQL &= " ORDER BY CH.ContractNumber DESC"
         Dim cmmCommand As New SqlCommand(strSQL, dbCN)
@@ -735,7 +753,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -751,6 +771,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT CT.ContainerID," & vbCrLf
         strSQL &= " CH.ContractNumber," & vbCrLf
@@ -807,7 +828,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -821,6 +844,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT CT.ContainerID," & vbCrLf
         strSQL &= " CT.ContainerNumber" & vbCrLf
@@ -837,7 +861,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -853,6 +879,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         If blnShort Then
             strSQL = "SELECT CO.CompanyID," & vbCrLf
@@ -920,7 +947,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -940,6 +969,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT *" & vbCrLf
         strSQL &= " FROM " & strTable & vbCrLf
@@ -966,7 +996,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dsLookup
     End Function
 
@@ -980,6 +1012,7 @@ Public Class clsDatasets
         dbCN = New SqlConnection
         dbCN.ConnectionString = dl.ConnectString
         dbCN.Open()
+        Try
         Dim strSQL As String
         strSQL = "SELECT CURRENCY AS CODE," & vbCrLf
         strSQL &= " TITLE AS DESCRIPTION" & vbCrLf
@@ -995,7 +1028,9 @@ Public Class clsDatasets
         End If
         sdaAdapter = Nothing
         ds = Nothing
+        Finally
         dbCN.Close()
+        End Try
         Return dtLookup
     End Function
 

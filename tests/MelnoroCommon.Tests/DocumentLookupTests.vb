@@ -334,6 +334,13 @@ Public Class DocumentLookupTests
         Assert.Contains(strDue, lstAlerts)
         Assert.DoesNotContain(strLater, lstAlerts)
         Assert.DoesNotContain(strNoAlert, lstAlerts)
+        ' One sailed container keeps a contract off the list; two unsailed ones list it once.
+        Dim strPart = NewContract(0, 5, Date.Today.AddDays(3)), strTwo = NewContract(0, 5, Date.Today.AddDays(3))
+        Sql("UPDATE PCSDBA.STA_CONTAINERS SET ETD = @p0 WHERE ContainerID = @p1", Date.Today, NewContainer(strPart))
+        NewContainer(strPart) : NewContainer(strTwo) : NewContainer(strTwo)
+        lstAlerts = clsDatasets.GetTraderAlertList(mdl).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContractNumber"))).ToList()
+        Assert.DoesNotContain(strPart, lstAlerts)
+        Assert.Single(lstAlerts.Where(Function(c) c = strTwo))
     End Sub
 
     ''' <summary>An answer for the choose-invoice dialog: selects the item shown as strText and clicks Select.</summary>

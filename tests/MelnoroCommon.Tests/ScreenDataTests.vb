@@ -145,6 +145,9 @@ Public Class ScreenDataTests
         ' A contract number typed in another case or with trailing spaces finds the same rows.
         Assert.Equal(4, clsDatasets.GetContractHistory(mdl, "q12-h1 ").Tables(0).Rows.Count)
         Assert.Null(clsDatasets.GetContractHistory(mdl, "Q12-NONE"))
+        ' A second payment of the same amount on the same day is a row of its own.
+        Payment("Q12-H1", "SFSI812005", 700, #5/1/2030#)
+        Assert.Equal(5, clsDatasets.GetContractHistory(mdl, "Q12-H1").Tables(0).Rows.Count)
     End Sub
 
     <Fact>
@@ -215,6 +218,8 @@ Public Class ScreenDataTests
         Assert.Equal("SR", lst("SH", False))
         Assert.Equal("ZZ,NU,NI,NC,IE", lst("*", True))
         Assert.Equal("SR", lst("SR", True))
+        ' Any other choice lists every contract, and still takes the filters.
+        Assert.Equal("ZZ,SR,NU,NI,NC,IE", lst("*", False))
 
         Dim dsList = clsDatasets.GetContractList(mdl, "AC", False, #6/1/2030#, #6/1/2030#, intSupp)
         Assert.Equal({"Q12-L-SR"}, Col(dsList, "ContractNumber"))
