@@ -5,8 +5,7 @@ Public Class clsInterest
 
     ''' <summary>
     ''' Returns the latest rate dated before the server's current time, as a fraction. For example,
-    ''' a stored 5.25 gives 0.0525. No row or any error gives 0, so the caller cannot tell a failure
-    ''' from a zero rate.
+    ''' a stored 5.25 gives 0.0525. No row gives 0; any error is passed on to the caller.
     ''' </summary>
     Public Shared Function GetInterestRate(ByVal dl As PEx.Common.clsDatabaseLogon, ByVal strCurr As String) As Double
 
@@ -40,10 +39,9 @@ Public Class clsInterest
             sqlReader = Nothing
             dsLookup = Nothing
 
-        Catch e As Exception
-
+        Finally
+            sqlConn.Close()
         End Try
-        sqlConn.Close()
 
         Return dblRate
 
