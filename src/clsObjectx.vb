@@ -119,13 +119,15 @@ Public Class clsSTAProduct
             dsLookup = Nothing
             sqlConnect.Close()
         Catch ex As Exception
+        Finally
+            If sqlConnect IsNot Nothing Then sqlConnect.Close()
         End Try
 
     End Function
 
     ''' <summary>
     ''' Until a commodity row is found, the result is "Code " followed by what ssLeftOfChar
-    ''' gives for the separator. There is no Try here, so database errors reach the caller.
+    ''' gives for the separator. Database errors reach the caller.
     ''' </summary>
     Public Shared Function GetCommodityFromProduct(ByVal dl As clsDatabaseLogon, _
                                                    ByVal strProductCode As String) As String
@@ -143,6 +145,7 @@ Public Class clsSTAProduct
         sqlConnect.ConnectionString = dl.ConnectString
         sqlConnect.Open()
 
+        Try
         strSQL = "SELECT Description"
         strSQL += " FROM PCSDBA.STA_PROD_COMMODITY"
         strSQL += " WHERE Code = @Code"
@@ -161,7 +164,9 @@ Public Class clsSTAProduct
 
         sqlDataAdapter = Nothing
         dsLookup = Nothing
+        Finally
         sqlConnect.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -199,6 +204,7 @@ Public Class clsSTAProduct
 
         sqlConnect.ConnectionString = dl.ConnectString
         sqlConnect.Open()
+        Using sqlConnect
 
         strSQL = "SELECT *"
         strSQL += " FROM PCSDBA.STA_PRODUCTS"
@@ -213,7 +219,6 @@ Public Class clsSTAProduct
         ' must keep returning the key column for Update to work.
         sqlCommandBuilder = New SqlCommandBuilder(sqlDataAdapter)
 
-        Using sqlConnect
             If dsLookup.Tables(0).Rows.Count > 0 Then
                 drLookup = dsLookup.Tables(0).Rows(0)
                 ' The comparison ignores case, so a change of case alone is not treated as a
@@ -411,6 +416,7 @@ Public Class clsSTAProduct
         Dim strCode() As String = strProductCode.Split(CChar(clsGlobals.gstrProductCodeSeparator))
         For intIndex = 0 To CShort(strCode.GetUpperBound(0))
             If strCode(intIndex) <> "" Then
+                If intIndex > 4 Then Return False
                 strTest = ProductElementExists(dl, strCode(intIndex), intIndex + 1, True)
                 If strTest = "" Then
                     Return False
@@ -442,6 +448,7 @@ Public Class clsSTAProduct
         sqlConnect.ConnectionString = dl.ConnectString
         sqlConnect.Open()
 
+        Try
         strSQL = "SELECT Description" & vbNewLine
         Select Case intWhich
             Case 1
@@ -474,7 +481,9 @@ Public Class clsSTAProduct
 
         sqlDataAdapter = Nothing
         dsLookup = Nothing
+        Finally
         sqlConnect.Close()
+        End Try
 
     End Function
 
@@ -578,6 +587,7 @@ Public Class clsSTAProduct
         Dim dsInsert As DataSet
         Dim drInsert As DataRow
         Dim intRows As Integer
+        Dim blnNewRow As Boolean = False
 
         Save = 0
 
@@ -600,6 +610,7 @@ Public Class clsSTAProduct
                 If dsInsert.Tables(0).Rows.Count = 0 Then
                     drInsert = dsInsert.Tables(0).NewRow()
                     dsInsert.Tables(0).Rows.Add(drInsert)
+                    blnNewRow = True
                 Else
                     drInsert = dsInsert.Tables(0).Rows(0)
                 End If
@@ -620,7 +631,7 @@ Public Class clsSTAProduct
                 drInsert.Item("Active") = mbytActive
                 intRows = sqlDataAdapter.Update(dsInsert, "Insert")
                 If intRows = 1 Then
-                    If mintProductID = 0 Then
+                    If blnNewRow Then
                         Dim sqlCommand2 As New SqlCommand
                         sqlCommand2.Connection = sqlConnect
                         ' Must run on this connection right after Update, because @@IDENTITY
@@ -829,6 +840,7 @@ Public Class clsSTABrand
         Dim dsInsert As DataSet
         Dim drInsert As DataRow
         Dim intRows As Integer
+        Dim blnNewRow As Boolean = False
 
         Save = 0
 
@@ -852,6 +864,7 @@ Public Class clsSTABrand
                 If dsInsert.Tables(0).Rows.Count = 0 Then
                     drInsert = dsInsert.Tables(0).NewRow()
                     dsInsert.Tables(0).Rows.Add(drInsert)
+                    blnNewRow = True
                 Else
                     drInsert = dsInsert.Tables(0).Rows(0)
                 End If
@@ -865,7 +878,7 @@ Public Class clsSTABrand
                 drInsert.Item("Active") = mbytActive
                 intRows = sqlDataAdapter.Update(dsInsert, "Insert")
                 If intRows = 1 Then
-                    If mintBrandID = 0 Then
+                    If blnNewRow Then
                         Dim sqlCommand2 As New SqlCommand
                         sqlCommand2.Connection = sqlConnect
                         sqlCommand2.CommandText = "SELECT @@IDENTITY"
@@ -882,6 +895,8 @@ Public Class clsSTABrand
             sqlConnect.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            If sqlConnect IsNot Nothing Then sqlConnect.Close()
         End Try
 
     End Function
@@ -932,6 +947,8 @@ Public Class clsSTABrand
             sqlConnect.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            If sqlConnect IsNot Nothing Then sqlConnect.Close()
         End Try
 
     End Function
