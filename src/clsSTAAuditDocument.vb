@@ -37,6 +37,7 @@ Public Class clsSTAAuditDocument
 		Dim objDS As DataSet
 		Dim objDR As DataRow
 		Dim objCB As SqlCommandBuilder
+		Dim blnNewRow As Boolean
 		
 		Save = 0
 		
@@ -62,6 +63,7 @@ Public Class clsSTAAuditDocument
 				If objDS.Tables(0).Rows.Count = 0 Then
 					objDR = objDS.Tables(0).NewRow
 					objDS.Tables(0).Rows.Add(objDR)
+					blnNewRow = True
 				Else
 					objDR = objDS.Tables(0).Rows(0)
 				End If
@@ -133,9 +135,9 @@ Public Class clsSTAAuditDocument
 				
 				intRowCount = objDA.Update(objDS, "Insert")
 				If intRowCount = 1 Then
-					' Only a record that started with ID 0 needs its new identity read back. An
+					' Only a newly inserted record needs its new identity read back. An
 					' existing ID is kept as is.
-					If mintAuditDocsID = 0 Then
+					If blnNewRow Then
 						objCmd = New SqlCommand
 						objCmd.Connection = objConnection
 						' @@IDENTITY is scoped to the connection, so it is read on the same open
@@ -196,10 +198,12 @@ Public Class clsSTAAuditDocument
 				mstrContractNumber = CStr(objDR.Item("ContractNumber"))
 				mstrDocumentNumber = CStr(objDR.Item("DocumentNumber"))
 				mstrEventType = CStr(objDR.Item("EventType"))
-				' A NULL EventDate or Error leaves the field's earlier value in place rather than
-				' clearing it. A NULL in any other column makes CStr throw and the load fail.
+				' A NULL EventDate or Error clears the field. A NULL in any other column makes CStr
+				' throw and the load fail.
 				If Not objDR.IsNull("EventDate") Then
 					mdtEventDate = CDate(objDR.Item("EventDate"))
+				Else
+					mdtEventDate = Nothing
 				End If
 				mstrEventUserName = CStr(objDR.Item("EventUserName"))
 				mstrEventWinUserName = CStr(objDR.Item("EventWinUserName"))
@@ -207,6 +211,8 @@ Public Class clsSTAAuditDocument
 				mstrResult = CStr(objDR.Item("Result"))
 				If Not objDR.IsNull("Error") Then
 					mstrError = CStr(objDR.Item("Error"))
+				Else
+					mstrError = Nothing
 				End If
 				Retrieve = True
 			End If
