@@ -51,6 +51,7 @@ Public Class clsSTAAuditEvent
             ' the select must keep returning the table's key column.
             Dim objCB As New SqlCommandBuilder(objDA)
             Dim cmdIdentity As SqlCommand
+            Dim blnNewRow As Boolean = False
 
             ' Ending the Using block disposes the connection. This also happens on each early
             ' Return below.
@@ -60,6 +61,7 @@ Public Class clsSTAAuditEvent
                 If objDS.Tables(0).Rows.Count = 0 Then
                     objDR = objDS.Tables(0).NewRow
                     objDS.Tables(0).Rows.Add(objDR)
+                    blnNewRow = True
                 Else
                     objDR = objDS.Tables(0).Rows(0)
                 End If
@@ -120,7 +122,7 @@ Public Class clsSTAAuditEvent
                 If intCount = 1 Then
                     ' Only an insert needs the new ID. @@IDENTITY is per session, so it must be
                     ' read on this same connection before the connection closes.
-                    If mintAuditTrailID = 0 Then
+                    If blnNewRow Then
                         cmdIdentity = New SqlCommand
                         cmdIdentity.Connection = objConn
                         cmdIdentity.CommandText = "SELECT @@IDENTITY"
@@ -146,8 +148,7 @@ Public Class clsSTAAuditEvent
 
     ''' <summary>
     ''' Loads the row for AuditTrailID and returns True only when exactly one row matches. On no
-    ''' match, the fields keep their previous values. A NULL EventDate leaves the current date
-    ''' unchanged.
+    ''' match, the fields keep their previous values. A NULL EventDate clears the date.
     ''' </summary>
     Public Function Retrieve() As Boolean
 
@@ -175,6 +176,8 @@ Public Class clsSTAAuditEvent
                 mstrEventType = objDR("EventType")
                 If Not objDR.IsNull("EventDate") Then
                     mdtEventDate = objDR("EventDate")
+                Else
+                    mdtEventDate = Nothing
                 End If
                 mstrEventUserName = objDR("EventUserName")
                 mstrEventWinUserName = objDR("EventWinUserName")
