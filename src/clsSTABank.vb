@@ -76,6 +76,7 @@ Public Class clsSTABank
       ' column on the table.
       Dim oPCSSCB As New SqlCommandBuilder(oDaPCSSelect)
       Dim rowsAffected As Integer
+      Dim blnNewRow As Boolean = False
 
       ' The Using block disposes the connection on every exit, including the Exit Function paths
       ' below, which skip the Close at the end.
@@ -83,6 +84,7 @@ Public Class clsSTABank
         If oDs.Tables(0).Rows.Count = 0 Then
           ' No existing record, add a blank row.
           odrPCS = oDs.Tables(0).NewRow
+          blnNewRow = True
           oDs.Tables(0).Rows.Add(odrPCS)
         Else
           ' Existing record, update the contents.
@@ -185,8 +187,7 @@ Public Class clsSTABank
           odrPCS("IBAN") = DBNull.Value
         End If
         ' Zero is stored as NULL, so a zero balance and an unset one look alike in the table.
-        ' Example: a Balance of 0.0 saves as NULL, and Retrieve then leaves the field as it was,
-        ' which is 0 only on a fresh instance.
+        ' Example: a Balance of 0.0 saves as NULL, and Retrieve then reads it back as 0.
         If mdblBalance <> 0 Then
           odrPCS("Balance") = mdblBalance
         Else
@@ -209,7 +210,7 @@ Public Class clsSTABank
 
         If rowsAffected = 1 Then
           ' Row inserted. Get new identity.
-          If mintBankID = 0 Then
+          If blnNewRow Then
             ocmd = New SqlCommand
             ocmd.Connection = oconPCS
             ocmd.CommandText = "SELECT @@IDENTITY"
@@ -282,27 +283,26 @@ Public Class clsSTABank
           ' Required columns are read without a NULL check. A NULL there makes CStr throw, the
           ' catch records the message, and fields set before it keep their new values.
           mstrCompany = CStr(.Item("Company"))
-          ' Nullable columns are copied only when not NULL, so a NULL leaves the field holding its
-          ' current value.
-          If Not .IsNull("Nominal") Then mstrNominal = CStr(.Item("Nominal"))
-          If Not .IsNull("Account") Then mstrAccount = CStr(.Item("Account"))
+          ' A NULL in a nullable column clears its field.
+          If Not .IsNull("Nominal") Then mstrNominal = CStr(.Item("Nominal")) Else mstrNominal = Nothing
+          If Not .IsNull("Account") Then mstrAccount = CStr(.Item("Account")) Else mstrAccount = Nothing
           mstrBankName = CStr(.Item("BankName"))
           mstrAddress1 = CStr(.Item("Address1"))
-          If Not .IsNull("Address2") Then mstrAddress2 = CStr(.Item("Address2"))
-          If Not .IsNull("Address3") Then mstrAddress3 = CStr(.Item("Address3"))
-          If Not .IsNull("County") Then mstrCounty = CStr(.Item("County"))
-          If Not .IsNull("PostTown") Then mstrPostTown = CStr(.Item("PostTown"))
-          If Not .IsNull("Postcode") Then mstrPostcode = CStr(.Item("Postcode"))
-          If Not .IsNull("Country") Then mstrCountry = CStr(.Item("Country"))
-          If Not .IsNull("CurrencyCode") Then mstrCurrencyCode = CStr(.Item("CurrencyCode"))
+          If Not .IsNull("Address2") Then mstrAddress2 = CStr(.Item("Address2")) Else mstrAddress2 = Nothing
+          If Not .IsNull("Address3") Then mstrAddress3 = CStr(.Item("Address3")) Else mstrAddress3 = Nothing
+          If Not .IsNull("County") Then mstrCounty = CStr(.Item("County")) Else mstrCounty = Nothing
+          If Not .IsNull("PostTown") Then mstrPostTown = CStr(.Item("PostTown")) Else mstrPostTown = Nothing
+          If Not .IsNull("Postcode") Then mstrPostcode = CStr(.Item("Postcode")) Else mstrPostcode = Nothing
+          If Not .IsNull("Country") Then mstrCountry = CStr(.Item("Country")) Else mstrCountry = Nothing
+          If Not .IsNull("CurrencyCode") Then mstrCurrencyCode = CStr(.Item("CurrencyCode")) Else mstrCurrencyCode = Nothing
           mstrSortCode = CStr(.Item("SortCode"))
           mstrAccountName = CStr(.Item("AccountName"))
           mstrAccountNo = CStr(.Item("AccountNo"))
-          If Not .IsNull("BIC") Then mstrBic = CStr(.Item("BIC"))
-          If Not .IsNull("IBAN") Then mstrIban = CStr(.Item("IBAN"))
-          If Not .IsNull("Balance") Then mdblBalance = CDbl(.Item("Balance"))
-          If Not .IsNull("LastSheet") Then mintLastSheet = CInt(.Item("LastSheet"))
-          If Not .IsNull("InputAllowed") Then mstrInputAllowed = CStr(.Item("InputAllowed"))
+          If Not .IsNull("BIC") Then mstrBic = CStr(.Item("BIC")) Else mstrBic = Nothing
+          If Not .IsNull("IBAN") Then mstrIban = CStr(.Item("IBAN")) Else mstrIban = Nothing
+          If Not .IsNull("Balance") Then mdblBalance = CDbl(.Item("Balance")) Else mdblBalance = 0
+          If Not .IsNull("LastSheet") Then mintLastSheet = CInt(.Item("LastSheet")) Else mintLastSheet = 0
+          If Not .IsNull("InputAllowed") Then mstrInputAllowed = CStr(.Item("InputAllowed")) Else mstrInputAllowed = Nothing
         End With
 
         ' Function return value
