@@ -33,8 +33,8 @@ Public Class clsSTAColdStoreCharge
 	Public Function Save() As Integer
 		Dim strSQL As String
 		Dim cmdSTAColdStoreCharge As SqlCommand
+		Dim cndSTAColdStoreCharge As SqlConnection = New SqlConnection
 		Try
-			Dim cndSTAColdStoreCharge As SqlConnection = New SqlConnection
 			cndSTAColdStoreCharge.ConnectionString = mstrConnection
 			cndSTAColdStoreCharge.Open()
 
@@ -54,9 +54,11 @@ Public Class clsSTAColdStoreCharge
 			Dim cmbInsert As SqlCommandBuilder = New SqlCommandBuilder(adpInsert)
 			Dim drNew As DataRow
 			Dim intResult As Integer
+			Dim blnNewRow As Boolean = False
 
 			Using cndSTAColdStoreCharge
 				If dstInsert.Tables(0).Rows.Count = 0 Then
+					blnNewRow = True
 					drNew = dstInsert.Tables(0).NewRow
 					dstInsert.Tables(0).Rows.Add(drNew)
 				Else
@@ -96,7 +98,7 @@ Public Class clsSTAColdStoreCharge
 				If intResult = 1 Then
 					' The identity is read back only for a new record. It runs on the same open
 					' connection because @@IDENTITY is scoped to the session.
-					If mintColdStoreChargeID = 0 Then
+					If blnNewRow Then
 						Dim objCommand As SqlCommand = New SqlCommand
 						objCommand.Connection = cndSTAColdStoreCharge
 						objCommand.CommandText = "SELECT @@IDENTITY"
@@ -115,6 +117,8 @@ Public Class clsSTAColdStoreCharge
 
 		Catch ex As Exception
 			mstrErrorMessage = ex.Message
+		Finally
+			cndSTAColdStoreCharge.Dispose()
 		End Try
 	End Function
 
@@ -125,8 +129,8 @@ Public Class clsSTAColdStoreCharge
 	Public Function Retrieve() As Boolean
 		Dim strSQL As String
 		Retrieve = False
+		Dim cndSTAColdStoreCharge As SqlConnection = New SqlConnection
 		Try
-			Dim cndSTAColdStoreCharge As SqlConnection = New SqlConnection
 			cndSTAColdStoreCharge.ConnectionString = mstrConnection
 			cndSTAColdStoreCharge.Open()
 
@@ -148,13 +152,16 @@ Public Class clsSTAColdStoreCharge
 				mintColdStoreChargeID = drNew.Item("ColdStoreChargeID")
 				mstrContractNumber = drNew.Item("ContractNumber")
 				mstrInvoiceNumber = drNew.Item("InvoiceNumber")
-				' A NULL column leaves the field holding its previous value instead of clearing
-				' it.
+				' A NULL column clears the field.
 				If Not drNew.IsNull("ChargeDate") Then
 					mdtChargeDate = drNew.Item("ChargeDate")
+				Else
+					mdtChargeDate = Nothing
 				End If
 				If Not drNew.IsNull("ChargeValue") Then
 					mdblChargeValue = drNew.Item("ChargeValue")
+				Else
+					mdblChargeValue = 0
 				End If
 				Retrieve = True
 
@@ -167,6 +174,8 @@ Public Class clsSTAColdStoreCharge
 
 		Catch ex As Exception
 			mstrErrorMessage = ex.Message
+		Finally
+			cndSTAColdStoreCharge.Dispose()
 		End Try
 
 	End Function
