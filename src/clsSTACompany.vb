@@ -23,8 +23,8 @@ Public Class clsSTACompany
     Private mstrFax As String
     Private mstrEmail As String
     ''' <summary>
-    ''' Numeric and ID fields default to 0, and Save writes 0 as NULL. Retrieve leaves a field
-    ''' untouched when its column is NULL, so 0 and NULL round-trip to each other.
+    ''' Numeric and ID fields default to 0, and Save writes 0 as NULL. Retrieve sets a field to
+    ''' 0 when its column is NULL, so 0 and NULL round-trip to each other.
     ''' </summary>
     Private mdblCreditInsuranceLimit As Double = 0
     Private mstrCurrency As String
@@ -52,16 +52,17 @@ Public Class clsSTACompany
 
     ''' <summary>
     ''' Loads only the address fields and the country name for CompanyID. Returns True only when
-    ''' exactly one row matches. A NULL column leaves its field as it was, so values from a
-    ''' company loaded earlier can remain. Returns False with ErrorMessage set on any exception.
+    ''' exactly one row matches. A NULL column clears its field. Returns False with ErrorMessage
+    ''' set on any exception.
     ''' </summary>
     Public Function GetAddress() As Boolean
 
         Dim blnExists As Boolean = False
 
+        Dim cnDB As New SqlClient.SqlConnection
+
         Try
             Dim strSQL As String
-            Dim cnDB As New SqlClient.SqlConnection
 
             cnDB.ConnectionString = mstrConnection
             cnDB.Open()
@@ -71,7 +72,7 @@ Public Class clsSTACompany
             strSQL += " FROM PCSDBA.STA_COMPANIES CO" & vbNewLine
             ' LEFT JOIN so a company with no country, or with a country ID missing from
             ' STA_COUNTRIES, is still found. CountryName is then NULL and mstrCountryName
-            ' keeps its old value.
+            ' is cleared.
             strSQL += " LEFT JOIN PCSDBA.STA_COUNTRIES CT" & vbNewLine
             strSQL += " ON CO.COUNTRY = CT.CountryID" & vbNewLine
             strSQL += " WHERE CO.CompanyID = " & mintCompanyID & vbNewLine
@@ -86,13 +87,13 @@ Public Class clsSTACompany
             If dstCompanies.Tables(0).Rows.Count = 1 Then
                 Dim rowData As DataRow
                 rowData = dstCompanies.Tables(0).Rows(0)
-                If Not rowData.IsNull("Address") Then mstrAddress = CStr(rowData("Address"))
-                If Not rowData.IsNull("City") Then mstrCity = CStr(rowData("City"))
-                If Not rowData.IsNull("Region") Then mstrRegion = CStr(rowData("Region"))
-                If Not rowData.IsNull("PostCode") Then mstrPostCode = CStr(rowData("PostCode"))
+                If Not rowData.IsNull("Address") Then mstrAddress = CStr(rowData("Address")) Else mstrAddress = Nothing
+                If Not rowData.IsNull("City") Then mstrCity = CStr(rowData("City")) Else mstrCity = Nothing
+                If Not rowData.IsNull("Region") Then mstrRegion = CStr(rowData("Region")) Else mstrRegion = Nothing
+                If Not rowData.IsNull("PostCode") Then mstrPostCode = CStr(rowData("PostCode")) Else mstrPostCode = Nothing
                 ' DataRow column lookup falls back to a case-insensitive match, so
                 ' "Countryname" finds the CountryName column.
-                If Not rowData.IsNull("Countryname") Then mstrCountryName = CStr(rowData("Countryname"))
+                If Not rowData.IsNull("Countryname") Then mstrCountryName = CStr(rowData("Countryname")) Else mstrCountryName = Nothing
                 blnExists = True
             End If
             adpCompanies = Nothing
@@ -100,6 +101,8 @@ Public Class clsSTACompany
             cnDB.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cnDB.Close()
         End Try
 
         Return blnExists
@@ -177,6 +180,7 @@ Public Class clsSTACompany
 
         cnDB.ConnectionString = dl.ConnectString
         cnDB.Open()
+        Try
 
         strSQL = "SELECT ct.CountryName" & vbNewLine
         strSQL += " FROM PCSDBA.STA_COUNTRIES ct" & vbNewLine
@@ -200,7 +204,9 @@ Public Class clsSTACompany
         adpCompanies = Nothing
         dstCompanies = Nothing
 
-        cnDB.Close()
+        Finally
+            cnDB.Close()
+        End Try
         Return strCountry
     End Function
 
@@ -217,6 +223,7 @@ Public Class clsSTACompany
 
         cnDB.ConnectionString = dl.ConnectString
         cnDB.Open()
+        Try
 
         strSQL = "SELECT 'Account' AS DataType," & vbNewLine
         ' The Account row carries the company ID as text in ContractNo so it can share that
@@ -318,7 +325,9 @@ Public Class clsSTACompany
         adpCompanies = Nothing
         dstCompanies = Nothing
 
-        cnDB.Close()
+        Finally
+            cnDB.Close()
+        End Try
         Return tblCreditInfo
     End Function
 
@@ -331,15 +340,17 @@ Public Class clsSTACompany
 
         Dim intRecordsAffected As Integer = 0
 
+        Dim cnDB As New SqlClient.SqlConnection
+
         Try
             Dim strSQL As String
             Dim rowData As DataRow
-            Dim cnDB As New SqlClient.SqlConnection
             Dim cmdToExecute As SqlClient.SqlCommand
             Dim adpCompany As SqlClient.SqlDataAdapter
             Dim dstCompany As DataSet
             Dim cmdCommandBuilder As SqlClient.SqlCommandBuilder
             Dim intResult As Int32
+            Dim blnNewRow As Boolean = False
 
             cnDB.ConnectionString = mstrConnection
             cnDB.Open()
@@ -367,6 +378,7 @@ Public Class clsSTACompany
                     ' added and Update performs an INSERT.
                     rowData = dstCompany.Tables(0).NewRow
                     dstCompany.Tables(0).Rows.Add(rowData)
+                    blnNewRow = True
                 Else
                     'Else get the existing record
                     rowData = dstCompany.Tables(0).Rows(0)
@@ -552,7 +564,7 @@ Public Class clsSTACompany
                 intResult = adpCompany.Update(dstCompany, "Insert")
 
                 If intResult = 1 Then
-                    If mintCompanyID = 0 Then
+                    If blnNewRow Then
                         'Need to get the newly created id
                         Dim cmdGetID As New SqlClient.SqlCommand
                         cmdGetID.Connection = cnDB
@@ -574,6 +586,8 @@ Public Class clsSTACompany
             cnDB.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cnDB.Close()
         End Try
 
         Return intRecordsAffected
@@ -582,7 +596,7 @@ Public Class clsSTACompany
 
     ''' <summary>
     ''' Loads every field for CompanyID and returns True only when exactly one row matches. A
-    ''' NULL column leaves its field as it was. CompanyName, BankCollection, Active and
+    ''' NULL column clears its field. CompanyName, BankCollection, Active and
     ''' AlwaysCreditInsure are read without a NULL test. A NULL in one of them throws, the
     ''' method returns False with ErrorMessage set, and the fields read before it have already
     ''' been overwritten.
@@ -591,9 +605,10 @@ Public Class clsSTACompany
 
         Dim blnExists As Boolean = False
 
+        Dim cnDB As New SqlClient.SqlConnection
+
         Try
             Dim strSQL As String
-            Dim cnDB As New SqlClient.SqlConnection
 
             cnDB.ConnectionString = mstrConnection
             cnDB.Open()
@@ -613,39 +628,39 @@ Public Class clsSTACompany
                 Dim rowData As DataRow
                 rowData = dstCompanies.Tables(0).Rows(0)
                 mintCompanyID = CInt(rowData("CompanyID"))
-                If Not rowData.IsNull("CompanyType") Then mintCompanyType = CInt(rowData("CompanyType"))
+                If Not rowData.IsNull("CompanyType") Then mintCompanyType = CInt(rowData("CompanyType")) Else mintCompanyType = 0
                 mstrCompanyName = CStr(rowData("CompanyName"))
-                If Not rowData.IsNull("Address") Then mstrAddress = CStr(rowData("Address"))
-                If Not rowData.IsNull("City") Then mstrCity = CStr(rowData("City"))
-                If Not rowData.IsNull("Region") Then mstrRegion = CStr(rowData("Region"))
-                If Not rowData.IsNull("PostCode") Then mstrPostCode = CStr(rowData("PostCode"))
-                If Not rowData.IsNull("Country") Then mintCountry = CInt(rowData("Country"))
-                If Not rowData.IsNull("Port") Then mintPort = CInt(rowData("Port"))
-                If Not rowData.IsNull("Phone") Then mstrPhone = CStr(rowData("Phone"))
-                If Not rowData.IsNull("Fax") Then mstrFax = CStr(rowData("Fax"))
-                If Not rowData.IsNull("Email") Then mstrEmail = CStr(rowData("Email"))
-                If Not rowData.IsNull("CreditInsuranceLimit") Then mdblCreditInsuranceLimit = CDbl(rowData("CreditInsuranceLimit"))
-                If Not rowData.IsNull("Currency") Then mstrCurrency = CStr(rowData("Currency"))
-                If Not rowData.IsNull("PercentOfSalesInvoice") Then mdblPercentOfSalesInvoice = CDbl(rowData("PercentOfSalesInvoice"))
-                If Not rowData.IsNull("CompanyStatus") Then mintCompanyStatus = CInt(rowData("CompanyStatus"))
-                If Not rowData.IsNull("VATnumber") Then mstrVATnumber = CStr(rowData("VATnumber"))
-                If Not rowData.IsNull("AgentID") Then mintAgentID = CInt(rowData("AgentID"))
-                If Not rowData.IsNull("BulkLC") Then mdblBulkLC = CDbl(rowData("BulkLC"))
-                If Not rowData.IsNull("Commission") Then mdblCommission = CDbl(rowData("Commission"))
-                If Not rowData.IsNull("CostsNotes") Then mstrCostsNotes = CStr(rowData("CostsNotes"))
-                If Not rowData.IsNull("Inits") Then mstrInits = CStr(rowData("Inits"))
+                If Not rowData.IsNull("Address") Then mstrAddress = CStr(rowData("Address")) Else mstrAddress = Nothing
+                If Not rowData.IsNull("City") Then mstrCity = CStr(rowData("City")) Else mstrCity = Nothing
+                If Not rowData.IsNull("Region") Then mstrRegion = CStr(rowData("Region")) Else mstrRegion = Nothing
+                If Not rowData.IsNull("PostCode") Then mstrPostCode = CStr(rowData("PostCode")) Else mstrPostCode = Nothing
+                If Not rowData.IsNull("Country") Then mintCountry = CInt(rowData("Country")) Else mintCountry = 0
+                If Not rowData.IsNull("Port") Then mintPort = CInt(rowData("Port")) Else mintPort = 0
+                If Not rowData.IsNull("Phone") Then mstrPhone = CStr(rowData("Phone")) Else mstrPhone = Nothing
+                If Not rowData.IsNull("Fax") Then mstrFax = CStr(rowData("Fax")) Else mstrFax = Nothing
+                If Not rowData.IsNull("Email") Then mstrEmail = CStr(rowData("Email")) Else mstrEmail = Nothing
+                If Not rowData.IsNull("CreditInsuranceLimit") Then mdblCreditInsuranceLimit = CDbl(rowData("CreditInsuranceLimit")) Else mdblCreditInsuranceLimit = 0
+                If Not rowData.IsNull("Currency") Then mstrCurrency = CStr(rowData("Currency")) Else mstrCurrency = Nothing
+                If Not rowData.IsNull("PercentOfSalesInvoice") Then mdblPercentOfSalesInvoice = CDbl(rowData("PercentOfSalesInvoice")) Else mdblPercentOfSalesInvoice = 0
+                If Not rowData.IsNull("CompanyStatus") Then mintCompanyStatus = CInt(rowData("CompanyStatus")) Else mintCompanyStatus = 0
+                If Not rowData.IsNull("VATnumber") Then mstrVATnumber = CStr(rowData("VATnumber")) Else mstrVATnumber = Nothing
+                If Not rowData.IsNull("AgentID") Then mintAgentID = CInt(rowData("AgentID")) Else mintAgentID = 0
+                If Not rowData.IsNull("BulkLC") Then mdblBulkLC = CDbl(rowData("BulkLC")) Else mdblBulkLC = 0
+                If Not rowData.IsNull("Commission") Then mdblCommission = CDbl(rowData("Commission")) Else mdblCommission = 0
+                If Not rowData.IsNull("CostsNotes") Then mstrCostsNotes = CStr(rowData("CostsNotes")) Else mstrCostsNotes = Nothing
+                If Not rowData.IsNull("Inits") Then mstrInits = CStr(rowData("Inits")) Else mstrInits = Nothing
                 mbytBankCollection = CByte(rowData("BankCollection"))
-                If Not rowData.IsNull("CompanyNotes") Then mstrCompanyNotes = CStr(rowData("CompanyNotes"))
+                If Not rowData.IsNull("CompanyNotes") Then mstrCompanyNotes = CStr(rowData("CompanyNotes")) Else mstrCompanyNotes = Nothing
                 mbytActive = CByte(rowData("Active"))
-                If Not rowData.IsNull("FDARegNo") Then mstrFDARegNo = CStr(rowData("FDARegNo"))
-                If Not rowData.IsNull("ParentCompanyID") Then mintParentCompanyID = CInt(rowData("ParentCompanyID"))
-                If Not rowData.IsNull("InsuranceNotes") Then mstrInsuranceNotes = CStr(rowData("InsuranceNotes"))
+                If Not rowData.IsNull("FDARegNo") Then mstrFDARegNo = CStr(rowData("FDARegNo")) Else mstrFDARegNo = Nothing
+                If Not rowData.IsNull("ParentCompanyID") Then mintParentCompanyID = CInt(rowData("ParentCompanyID")) Else mintParentCompanyID = 0
+                If Not rowData.IsNull("InsuranceNotes") Then mstrInsuranceNotes = CStr(rowData("InsuranceNotes")) Else mstrInsuranceNotes = Nothing
                 mbytAlwaysCreditInsure = CByte(rowData("AlwaysCreditInsure"))
-                If Not rowData.IsNull("BankID") Then mintBankID = CInt(rowData("BankID"))
-                If Not rowData.IsNull("PrintSupplierName") Then mstrPrintSupplierName = CStr(rowData("PrintSupplierName"))
-                If Not rowData.IsNull("PrintShippingMarks") Then mstrPrintShippingMarks = CStr(rowData("PrintShippingMarks"))
-                If Not rowData.IsNull("LanguageCode") Then mstrLanguageCode = CStr(rowData("LanguageCode"))
-                If Not rowData.IsNull("CreditInsuranceCurrency") Then mstrCreditInsuranceCurrency = CStr(rowData("CreditInsuranceCurrency"))
+                If Not rowData.IsNull("BankID") Then mintBankID = CInt(rowData("BankID")) Else mintBankID = 0
+                If Not rowData.IsNull("PrintSupplierName") Then mstrPrintSupplierName = CStr(rowData("PrintSupplierName")) Else mstrPrintSupplierName = Nothing
+                If Not rowData.IsNull("PrintShippingMarks") Then mstrPrintShippingMarks = CStr(rowData("PrintShippingMarks")) Else mstrPrintShippingMarks = Nothing
+                If Not rowData.IsNull("LanguageCode") Then mstrLanguageCode = CStr(rowData("LanguageCode")) Else mstrLanguageCode = Nothing
+                If Not rowData.IsNull("CreditInsuranceCurrency") Then mstrCreditInsuranceCurrency = CStr(rowData("CreditInsuranceCurrency")) Else mstrCreditInsuranceCurrency = Nothing
                 blnExists = True
             End If
             adpCompanies = Nothing
@@ -653,6 +668,8 @@ Public Class clsSTACompany
             cnDB.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cnDB.Close()
         End Try
 
         Return blnExists
