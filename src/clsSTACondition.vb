@@ -31,8 +31,9 @@ Public Class clsSTACondition
 	Public Function Save() As Integer
 		Dim strSQL As String
 		Dim cmdSTACondition As SqlCommand
+		Dim cndSTACondition As SqlConnection = Nothing
 		Try
-			Dim cndSTACondition As SqlConnection = New SqlConnection
+			cndSTACondition = New SqlConnection
 			cndSTACondition.ConnectionString = mstrConnection
 			cndSTACondition.Open()
 
@@ -50,11 +51,13 @@ Public Class clsSTACondition
 			Dim cmbInsert As SqlCommandBuilder = New SqlCommandBuilder(adpInsert)
 			Dim drNew As DataRow
 			Dim intResult As Integer
+			Dim blnNewRow As Boolean = False
 
 			Using cndSTACondition
 				If dstInsert.Tables(0).Rows.Count = 0 Then
 					drNew = dstInsert.Tables(0).NewRow
 					dstInsert.Tables(0).Rows.Add(drNew)
+					blnNewRow = True
 				Else
 					drNew = dstInsert.Tables(0).Rows(0)
 				End If
@@ -76,7 +79,7 @@ Public Class clsSTACondition
 				If intResult = 1 Then
 					' The identity is fetched only for a new record, on the same connection,
 					' because @@IDENTITY is per session.
-					If mintConditionID = 0 Then
+					If blnNewRow Then
 						Dim objCommand As SqlCommand = New SqlCommand
 						objCommand.Connection = cndSTACondition
 						objCommand.CommandText = "SELECT @@IDENTITY"
@@ -95,6 +98,8 @@ Public Class clsSTACondition
 
 		Catch ex As Exception
 			mstrErrorMessage = ex.Message
+		Finally
+			If cndSTACondition IsNot Nothing Then cndSTACondition.Dispose()
 		End Try
 	End Function
 
@@ -104,8 +109,9 @@ Public Class clsSTACondition
 	Public Function Retrieve() As Boolean
 		Dim strSQL As String
 		Retrieve = False
+		Dim cndSTACondition As SqlConnection = Nothing
 		Try
-			Dim cndSTACondition As SqlConnection = New SqlConnection
+			cndSTACondition = New SqlConnection
 			cndSTACondition.ConnectionString = mstrConnection
 			cndSTACondition.Open()
 
@@ -140,6 +146,8 @@ Public Class clsSTACondition
 
 		Catch ex As Exception
 			mstrErrorMessage = ex.Message
+		Finally
+			If cndSTACondition IsNot Nothing Then cndSTACondition.Dispose()
 		End Try
 
 	End Function
