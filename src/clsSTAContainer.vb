@@ -301,9 +301,9 @@ Public Class clsSTAContainer
 
         RetrieveFromNumbersOrID = False
 
+        Dim cnCN As New SqlConnection
         Try
             Dim strSQL As String
-            Dim cnCN As New SqlConnection
             cnCN.ConnectionString = mstrConnection
             cnCN.Open()
 
@@ -341,72 +341,113 @@ Public Class clsSTAContainer
                 mintContainerID = CInt(MyRow.Item("ContainerID"))
                 mstrContainerNumber = CStr(MyRow.Item("ContainerNumber"))
                 mstrContractNumber = CStr(MyRow.Item("ContractNumber"))
-                ' A NULL column leaves its field holding whatever value it had before this call,
-                ' so a reused instance keeps earlier values for those columns. On a fresh instance
-                ' a NULL stays 0, 1/1/0001 or Nothing, and Save writes that back as NULL.
+                ' A NULL column sets its field to 0, 1/1/0001 or Nothing, as on a fresh instance,
+                ' and Save writes that back as NULL.
                 If Not MyRow.IsNull("BOL") Then
                     mstrBol = CStr(MyRow.Item("BOL"))
+                Else
+                    mstrBol = Nothing
                 End If
                 If Not MyRow.IsNull("VesselNames") Then
                     mstrVesselNames = CStr(MyRow.Item("VesselNames"))
+                Else
+                    mstrVesselNames = Nothing
                 End If
                 If Not MyRow.IsNull("ETD") Then
                     mdtEtd = CDate(MyRow.Item("ETD"))
+                Else
+                    mdtEtd = Nothing
                 End If
                 If Not MyRow.IsNull("FinalETA") Then
                     mdtFinalETA = CDate(MyRow.Item("FinalETA"))
+                Else
+                    mdtFinalETA = Nothing
                 End If
                 If Not MyRow.IsNull("DocsIN") Then
                     mdtDocsIN = CDate(MyRow.Item("DocsIN"))
+                Else
+                    mdtDocsIN = Nothing
                 End If
                 If Not MyRow.IsNull("DocsOUT") Then
                     mdtDocsOUT = CDate(MyRow.Item("DocsOUT"))
+                Else
+                    mdtDocsOUT = Nothing
                 End If
                 If Not MyRow.IsNull("ShippingLine") Then
                     mintShippingLine = CInt(MyRow.Item("ShippingLine"))
+                Else
+                    mintShippingLine = 0
                 End If
                 If Not MyRow.IsNull("DocsTo") Then
                     mstrDocsTo = CStr(MyRow.Item("DocsTo"))
+                Else
+                    mstrDocsTo = Nothing
                 End If
                 If Not MyRow.IsNull("ColdStore") Then
                     mintColdStore = CInt(MyRow.Item("ColdStore"))
+                Else
+                    mintColdStore = 0
                 End If
                 If Not MyRow.IsNull("Delivered") Then
                     mdtDelivered = CDate(MyRow.Item("Delivered"))
+                Else
+                    mdtDelivered = Nothing
                 End If
                 If Not MyRow.IsNull("FinalInvoice") Then
                     mdtFinalInvoice = CDate(MyRow.Item("FinalInvoice"))
+                Else
+                    mdtFinalInvoice = Nothing
                 End If
                 mbytSpecial = CByte(MyRow.Item("Special"))
                 If Not MyRow.IsNull("ArriveColdStore") Then
                     mdtArriveColdStore = CDate(MyRow.Item("ArriveColdStore"))
+                Else
+                    mdtArriveColdStore = Nothing
                 End If
                 If Not MyRow.IsNull("Size") Then
                     mstrSize = CStr(MyRow.Item("Size"))
+                Else
+                    mstrSize = Nothing
                 End If
                 If Not MyRow.IsNull("InvoiceNumber") Then
                     mstrInvoiceNumber = CStr(MyRow.Item("InvoiceNumber"))
+                Else
+                    mstrInvoiceNumber = Nothing
                 End If
                 If Not MyRow.IsNull("ShippingID") Then
                     mintShippingID = CInt(MyRow.Item("ShippingID"))
+                Else
+                    mintShippingID = 0
                 End If
                 If Not MyRow.IsNull("ColdStoreRef") Then
                     mstrColdStoreRef = CStr(MyRow.Item("ColdStoreRef"))
+                Else
+                    mstrColdStoreRef = Nothing
                 End If
                 If Not MyRow.IsNull("InsCertNo") Then
                     mstrInsCertNo = CStr(MyRow.Item("InsCertNo"))
+                Else
+                    mstrInsCertNo = Nothing
                 End If
                 If Not MyRow.IsNull("InsCertCurr") Then
                     mstrInsCertCurr = CStr(MyRow.Item("InsCertCurr"))
+                Else
+                    mstrInsCertCurr = Nothing
                 End If
                 If Not MyRow.IsNull("InsValue") Then
                     mdblInsValue = CDbl(MyRow.Item("InsValue"))
+                Else
+                    mdblInsValue = 0
                 End If
                 If Not MyRow.IsNull("CertDate") Then
                     mdtInsCertDate = CDate(MyRow.Item("CertDate"))
+                Else
+                    mdtInsCertDate = Nothing
                 End If
                 If Not MyRow.IsNull("Notes") Then
                     mstrNotes = CStr(MyRow.Item("Notes"))
+                Else
+                    mstrNotes = Nothing
                 End If
 
                 RetrieveFromNumbersOrID = True
@@ -414,9 +455,10 @@ Public Class clsSTAContainer
 
             daAdapt = Nothing
             dsMyData = Nothing
-            cnCN.Close()
         Catch excError As Exception
             mstrErrorMessage = excError.Message
+        Finally
+            cnCN.Close()
         End Try
 
     End Function
@@ -428,9 +470,9 @@ Public Class clsSTAContainer
     ''' </summary>
     Public Function Save() As Integer
         Save = 0
+        Dim cnCN As New SqlConnection
         Try
             Dim strSQL As String
-            Dim cnCN As New SqlConnection
             cnCN.ConnectionString = mstrConnection
             cnCN.Open()
 
@@ -451,6 +493,7 @@ Public Class clsSTAContainer
             Dim MyCommand As SqlCommand
             Dim MyConnection As SqlConnection = cnCN
             Dim intResults As Integer
+            Dim blnNewRow As Boolean
 
             Try
                 ' A ContainerID with no matching row, such as 0 for a new record, gives an empty
@@ -459,6 +502,7 @@ Public Class clsSTAContainer
                 If dsMyData.Tables(0).Rows.Count = 0 Then
                     MyRow = dsMyData.Tables(0).NewRow
                     dsMyData.Tables(0).Rows.Add(MyRow)
+                    blnNewRow = True
                 Else
                     MyRow = dsMyData.Tables(0).Rows(0)
                 End If
@@ -597,11 +641,11 @@ Public Class clsSTAContainer
                 intResults = daAdapt.Update(dsMyData, "Insert")
                 'If Updated successfully
                 If intResults = 1 Then
-                    ' ContainerID 0 means the row was inserted, so the new key is read back with
+                    ' A row added above means the row was inserted, so the new key is read back with
                     ' SELECT @@IDENTITY on this same connection. It must run before the Finally
                     ' below disposes the connection, because @@IDENTITY only reports the last
                     ' identity value produced in that session.
-                    If mintContainerID = Nothing Then
+                    If blnNewRow Then
                         MyCommand = New SqlCommand
                         MyCommand.Connection = cnCN
                         MyCommand.CommandText = "SELECT @@IDENTITY"
@@ -623,9 +667,10 @@ Public Class clsSTAContainer
 
             daAdapt = Nothing
             dsMyData = Nothing
-            cnCN.Close()
         Catch excError As Exception
             mstrErrorMessage = excError.Message
+        Finally
+            cnCN.Close()
         End Try
     End Function
 
@@ -637,9 +682,9 @@ Public Class clsSTAContainer
 
         Retrieve = False
 
+        Dim cnCN As New SqlConnection
         Try
             Dim strSQL As String
-            Dim cnCN As New SqlConnection
             cnCN.ConnectionString = mstrConnection
             cnCN.Open()
 
@@ -661,67 +706,109 @@ Public Class clsSTAContainer
                 mstrContractNumber = CStr(MyRow.Item("ContractNumber"))
                 If Not MyRow.IsNull("BOL") Then
                     mstrBol = CStr(MyRow.Item("BOL"))
+                Else
+                    mstrBol = Nothing
                 End If
                 If Not MyRow.IsNull("VesselNames") Then
                     mstrVesselNames = CStr(MyRow.Item("VesselNames"))
+                Else
+                    mstrVesselNames = Nothing
                 End If
                 If Not MyRow.IsNull("ETD") Then
                     mdtEtd = CDate(MyRow.Item("ETD"))
+                Else
+                    mdtEtd = Nothing
                 End If
                 If Not MyRow.IsNull("FinalETA") Then
                     mdtFinalETA = CDate(MyRow.Item("FinalETA"))
+                Else
+                    mdtFinalETA = Nothing
                 End If
                 If Not MyRow.IsNull("DocsIN") Then
                     mdtDocsIN = CDate(MyRow.Item("DocsIN"))
+                Else
+                    mdtDocsIN = Nothing
                 End If
                 If Not MyRow.IsNull("DocsOUT") Then
                     mdtDocsOUT = CDate(MyRow.Item("DocsOUT"))
+                Else
+                    mdtDocsOUT = Nothing
                 End If
                 If Not MyRow.IsNull("ShippingLine") Then
                     mintShippingLine = CInt(MyRow.Item("ShippingLine"))
+                Else
+                    mintShippingLine = 0
                 End If
                 If Not MyRow.IsNull("DocsTo") Then
                     mstrDocsTo = CStr(MyRow.Item("DocsTo"))
+                Else
+                    mstrDocsTo = Nothing
                 End If
                 If Not MyRow.IsNull("ColdStore") Then
                     mintColdStore = CInt(MyRow.Item("ColdStore"))
+                Else
+                    mintColdStore = 0
                 End If
                 If Not MyRow.IsNull("Delivered") Then
                     mdtDelivered = CDate(MyRow.Item("Delivered"))
+                Else
+                    mdtDelivered = Nothing
                 End If
                 If Not MyRow.IsNull("FinalInvoice") Then
                     mdtFinalInvoice = CDate(MyRow.Item("FinalInvoice"))
+                Else
+                    mdtFinalInvoice = Nothing
                 End If
                 mbytSpecial = CByte(MyRow.Item("Special"))
                 If Not MyRow.IsNull("ArriveColdStore") Then
                     mdtArriveColdStore = CDate(MyRow.Item("ArriveColdStore"))
+                Else
+                    mdtArriveColdStore = Nothing
                 End If
                 If Not MyRow.IsNull("Size") Then
                     mstrSize = CStr(MyRow.Item("Size"))
+                Else
+                    mstrSize = Nothing
                 End If
                 If Not MyRow.IsNull("InvoiceNumber") Then
                     mstrInvoiceNumber = CStr(MyRow.Item("InvoiceNumber"))
+                Else
+                    mstrInvoiceNumber = Nothing
                 End If
                 If Not MyRow.IsNull("ShippingID") Then
                     mintShippingID = CInt(MyRow.Item("ShippingID"))
+                Else
+                    mintShippingID = 0
                 End If
                 If Not MyRow.IsNull("ColdStoreRef") Then
                     mstrColdStoreRef = CStr(MyRow.Item("ColdStoreRef"))
+                Else
+                    mstrColdStoreRef = Nothing
                 End If
                 If Not MyRow.IsNull("InsCertNo") Then
                     mstrInsCertNo = CStr(MyRow.Item("InsCertNo"))
+                Else
+                    mstrInsCertNo = Nothing
                 End If
                 If Not MyRow.IsNull("InsCertCurr") Then
                     mstrInsCertCurr = CStr(MyRow.Item("InsCertCurr"))
+                Else
+                    mstrInsCertCurr = Nothing
                 End If
                 If Not MyRow.IsNull("InsValue") Then
                     mdblInsValue = CDbl(MyRow.Item("InsValue"))
+                Else
+                    mdblInsValue = 0
                 End If
                 If Not MyRow.IsNull("CertDate") Then
                     mdtInsCertDate = CDate(MyRow.Item("CertDate"))
+                Else
+                    mdtInsCertDate = Nothing
                 End If
                 If Not MyRow.IsNull("Notes") Then
                     mstrNotes = CStr(MyRow.Item("Notes"))
+                Else
+                    mstrNotes = Nothing
                 End If
 
                 Retrieve = True
@@ -729,9 +816,10 @@ Public Class clsSTAContainer
 
             daAdapt = Nothing
             dsMyData = Nothing
-            cnCN.Close()
         Catch excError As Exception
             mstrErrorMessage = excError.Message
+        Finally
+            cnCN.Close()
         End Try
 
     End Function
