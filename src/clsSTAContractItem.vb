@@ -79,6 +79,7 @@ Public Class clsSTAContractItem
             Dim myConnection As New SqlConnection
             myConnection.ConnectionString = mstrConnection
             myConnection.Open()
+            Using SqlConnection1 As SqlConnection = myConnection
 
             strSQL = "SELECT *" & vbNewLine
 
@@ -96,8 +97,9 @@ Public Class clsSTAContractItem
             ' SqlDataAdapter1.Update generate the INSERT or UPDATE statement from the SELECT.
             Dim cb As New SqlCommandBuilder(SqlDataAdapter1)
 
-            Using SqlConnection1 As SqlConnection = myConnection
+            Dim blnNewRow As Boolean = False
                 If dsInsert.Tables(0).Rows.Count = 0 Then
+                    blnNewRow = True
                     myRow = dsInsert.Tables(0).NewRow
                     dsInsert.Tables(0).Rows.Add(myRow)
                 Else
@@ -211,9 +213,9 @@ Public Class clsSTAContractItem
 
                 Dim intInsertCount As Integer = SqlDataAdapter1.Update(dsInsert, "Insert")
                 If intInsertCount = 1 Then
-                    ' The identity is read only for a record that started with ID 0. On update
+                    ' The identity is read only for a record that was inserted. On update
                     ' the known ID is kept and returned.
-                    If mintContractItemID = 0 Then
+                    If blnNewRow Then
                         Dim SqlCommand2 As New SqlCommand
                         SqlCommand2.Connection = myConnection
                         ' @@IDENTITY is scoped to the session, so this must run on the same
@@ -225,11 +227,11 @@ Public Class clsSTAContractItem
                         mintContractItemID = SqlCommand2.ExecuteScalar()
                     End If
                 End If
-            End Using
             intNewID = mintContractItemID
             SqlDataAdapter1 = Nothing
             dsInsert = Nothing
             myConnection.Close()
+            End Using
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
@@ -248,6 +250,7 @@ Public Class clsSTAContractItem
             Dim myConnection As New SqlConnection
             myConnection.ConnectionString = mstrConnection
             myConnection.Open()
+            Using SqlConnection1 As SqlConnection = myConnection
             strSQL = "SELECT *" & vbNewLine
 
             strSQL += " FROM PCSDBA.STA_CONTRACT_ITEMS" & vbNewLine
@@ -267,29 +270,29 @@ Public Class clsSTAContractItem
                 ' throws, so the load ends with ErrorMessage set and False returned, while
                 ' fields assigned above keep their new values.
                 mstrContractNumber = myRow("ContractNumber")
-                ' A NULL column skips the assignment, so the field keeps whatever it held
-                ' before and is not reset to 0 or Nothing.
-                If Not myRow.IsNull("ProductID") Then mintProductID = myRow("ProductID")
-                If Not myRow.IsNull("PackingID") Then mintPackingID = myRow("PackingID")
-                If Not myRow.IsNull("PackingAdditional") Then mstrPackingAdditional = myRow("PackingAdditional")
-                If Not myRow.IsNull("F1") Then mdblF1 = myRow("F1")
-                If Not myRow.IsNull("F2") Then mdblF2 = myRow("F2")
-                If Not myRow.IsNull("PackedWeight") Then mintPackedWeight = myRow("PackedWeight")
-                If Not myRow.IsNull("ProductAdditional") Then mstrProductAdditional = myRow("ProductAdditional")
+                ' A NULL column resets the field to 0 or Nothing, as on a new instance.
+                If Not myRow.IsNull("ProductID") Then mintProductID = myRow("ProductID") Else mintProductID = 0
+                If Not myRow.IsNull("PackingID") Then mintPackingID = myRow("PackingID") Else mintPackingID = 0
+                If Not myRow.IsNull("PackingAdditional") Then mstrPackingAdditional = myRow("PackingAdditional") Else mstrPackingAdditional = Nothing
+                If Not myRow.IsNull("F1") Then mdblF1 = myRow("F1") Else mdblF1 = 0
+                If Not myRow.IsNull("F2") Then mdblF2 = myRow("F2") Else mdblF2 = 0
+                If Not myRow.IsNull("PackedWeight") Then mintPackedWeight = myRow("PackedWeight") Else mintPackedWeight = 0
+                If Not myRow.IsNull("ProductAdditional") Then mstrProductAdditional = myRow("ProductAdditional") Else mstrProductAdditional = Nothing
                 mbytAsPercent = myRow("AsPercent")
-                If Not myRow.IsNull("About") Then mstrAbout = myRow("About")
-                If Not myRow.IsNull("Total") Then mdblTotal = myRow("Total")
-                If Not myRow.IsNull("ItemQty") Then mintItemQty = myRow("ItemQty")
-                If Not myRow.IsNull("PurchasePriceBase") Then mstrPurchasePriceBase = myRow("PurchasePriceBase")
-                If Not myRow.IsNull("PurchasePricePer") Then mintPurchasePricePer = myRow("PurchasePricePer")
-                If Not myRow.IsNull("SalePriceBase") Then mstrSalePriceBase = myRow("SalePriceBase")
-                If Not myRow.IsNull("SalePricePer") Then mintSalePricePer = myRow("SalePricePer")
-                If Not myRow.IsNull("BrandID") Then mintBrandID = myRow("BrandID")
+                If Not myRow.IsNull("About") Then mstrAbout = myRow("About") Else mstrAbout = Nothing
+                If Not myRow.IsNull("Total") Then mdblTotal = myRow("Total") Else mdblTotal = 0
+                If Not myRow.IsNull("ItemQty") Then mintItemQty = myRow("ItemQty") Else mintItemQty = 0
+                If Not myRow.IsNull("PurchasePriceBase") Then mstrPurchasePriceBase = myRow("PurchasePriceBase") Else mstrPurchasePriceBase = Nothing
+                If Not myRow.IsNull("PurchasePricePer") Then mintPurchasePricePer = myRow("PurchasePricePer") Else mintPurchasePricePer = 0
+                If Not myRow.IsNull("SalePriceBase") Then mstrSalePriceBase = myRow("SalePriceBase") Else mstrSalePriceBase = Nothing
+                If Not myRow.IsNull("SalePricePer") Then mintSalePricePer = myRow("SalePricePer") Else mintSalePricePer = 0
+                If Not myRow.IsNull("BrandID") Then mintBrandID = myRow("BrandID") Else mintBrandID = 0
                 blnFound = True
             End If
             SqlDataAdapter1 = Nothing
             dsLookup = Nothing
             myConnection.Close()
+            End Using
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
