@@ -19,7 +19,7 @@ Public Class clsSTAContractStatus
         Dim blnFound As Boolean = False
         Try
             Dim strSQL As String
-            Dim myConnection As New SqlConnection
+            Using myConnection As New SqlConnection
             myConnection.ConnectionString = mstrConnection
             myConnection.Open()
             strSQL = "SELECT *" & vbNewLine
@@ -45,6 +45,7 @@ Public Class clsSTAContractStatus
             SqlDataAdapter1 = Nothing
             dsLookup = Nothing
             myConnection.Close()
+            End Using
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
@@ -65,6 +66,7 @@ Public Class clsSTAContractStatus
             Dim myConnection As New SqlConnection
             myConnection.ConnectionString = mstrConnection
             myConnection.Open()
+            Using SqlConnection1 As SqlConnection = myConnection
 
             strSQL = "SELECT *" & vbNewLine
 
@@ -80,10 +82,11 @@ Public Class clsSTAContractStatus
             Dim myRow As DataRow
             Dim cb As New SqlCommandBuilder(SqlDataAdapter1)
 
-            Using SqlConnection1 As SqlConnection = myConnection
+            Dim blnNewRow As Boolean = False
                 If dsInsert.Tables(0).Rows.Count = 0 Then
                     myRow = dsInsert.Tables(0).NewRow
                     dsInsert.Tables(0).Rows.Add(myRow)
+                    blnNewRow = True
                 Else
                     myRow = dsInsert.Tables(0).Rows(0)
                 End If
@@ -106,7 +109,7 @@ Public Class clsSTAContractStatus
 
                 Dim intInsertCount As Integer = SqlDataAdapter1.Update(dsInsert, "Insert")
                 If intInsertCount = 1 Then
-                    If mintContractStatusID = 0 Then
+                    If blnNewRow Then
                         Dim SqlCommand2 As New SqlCommand
                         SqlCommand2.Connection = myConnection
                         ' This must run on the same connection as the insert, because
@@ -117,11 +120,11 @@ Public Class clsSTAContractStatus
                         mintContractStatusID = SqlCommand2.ExecuteScalar()
                     End If
                 End If
-            End Using
             intNewID = mintContractStatusID
             SqlDataAdapter1 = Nothing
             dsInsert = Nothing
             myConnection.Close()
+            End Using
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
@@ -137,7 +140,7 @@ Public Class clsSTAContractStatus
         Dim blnFound As Boolean = False
         Try
             Dim strSQL As String
-            Dim myConnection As New SqlConnection
+            Using myConnection As New SqlConnection
             myConnection.ConnectionString = mstrConnection
             myConnection.Open()
             strSQL = "SELECT *" & vbNewLine
@@ -162,6 +165,7 @@ Public Class clsSTAContractStatus
             SqlDataAdapter1 = Nothing
             dsLookup = Nothing
             myConnection.Close()
+            End Using
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
