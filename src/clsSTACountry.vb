@@ -33,6 +33,7 @@ Public Class clsSTACountry
         Dim objCommand As SqlCommand
         Dim strSQL As String
         Dim intResult As Integer
+        Dim blnNewRow As Boolean
 
         Save = 0
 
@@ -63,6 +64,7 @@ Public Class clsSTACountry
                 If dtsDetail.Tables(0).Rows.Count = 0 Then
                     sdrDetail = dtsDetail.Tables(0).NewRow
                     dtsDetail.Tables(0).Rows.Add(sdrDetail)
+                    blnNewRow = True
                 Else
                     sdrDetail = dtsDetail.Tables(0).Rows(0)
                 End If
@@ -94,9 +96,9 @@ Public Class clsSTACountry
                 intResult = dadDetail.Update(dtsDetail, "Insert")
 
                 If intResult = 1 Then
-                    ' The key is read only for a new record. A non-zero CountryID that matched no
-                    ' row still inserts, and Save returns that ID as it was set.
-                    If mintCountryID = 0 Then
+                    ' The key is read whenever a new record was inserted, including for a non-zero
+                    ' CountryID that matched no row.
+                    If blnNewRow Then
                         objCommand = New SqlCommand
                         objCommand.Connection = cnDetail
                         ' Must run on the same connection as the insert, since @@IDENTITY is
@@ -117,6 +119,8 @@ Public Class clsSTACountry
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If Not cnDetail Is Nothing Then cnDetail.Close()
         End Try
 
     End Function
@@ -164,10 +168,11 @@ Public Class clsSTACountry
                 ' Columns other than Currency are read without a null check. A NULL there throws
                 ' into the Catch, and the fields read so far stay changed.
                 mstrCountryName = sdrDetail("CountryName")
-                ' A NULL Currency leaves the field as it was, so a value from an earlier call can
-                ' remain.
+                ' A NULL Currency clears the field.
                 If Not sdrDetail.IsNull("Currency") Then
                     mstrCurrency = sdrDetail("Currency")
+                Else
+                    mstrCurrency = Nothing
                 End If
                 mdblLc = sdrDetail("LC")
                 mdblDuty = sdrDetail("Duty")
@@ -184,6 +189,8 @@ Public Class clsSTACountry
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If Not cnDetail Is Nothing Then cnDetail.Close()
         End Try
 
     End Function
