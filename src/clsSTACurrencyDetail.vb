@@ -33,6 +33,7 @@ Public Class clsSTACurrencyDetail
         Dim objCommand As SqlCommand
         Dim strSQL As String
         Dim intResult As Integer
+        Dim blnNewRow As Boolean = False
 
         Save = 0
 
@@ -62,6 +63,7 @@ Public Class clsSTACurrencyDetail
                 If dtsDetail.Tables(0).Rows.Count = 0 Then
                     sdrDetail = dtsDetail.Tables(0).NewRow
                     dtsDetail.Tables(0).Rows.Add(sdrDetail)
+                    blnNewRow = True
                 Else
                     sdrDetail = dtsDetail.Tables(0).Rows(0)
                 End If
@@ -122,9 +124,9 @@ Public Class clsSTACurrencyDetail
                 intResult = dadDetail.Update(dtsDetail, "Insert")
 
                 If intResult = 1 Then
-                    ' Only a new record reads the generated key. A non-zero ID that matched no row
-                    ' still inserts and keeps the ID as set.
-                    If mintCurrencyDetailID = 0 Then
+                    ' The key is read whenever a new record was inserted, including for a non-zero
+                    ' ID that matched no row.
+                    If blnNewRow Then
                         objCommand = New SqlCommand
                         objCommand.Connection = cnDetail
                         ' Uses the same connection as the insert, because @@IDENTITY is per
@@ -143,6 +145,8 @@ Public Class clsSTACurrencyDetail
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If Not cnDetail Is Nothing Then cnDetail.Close()
         End Try
 
     End Function
@@ -190,25 +194,36 @@ Public Class clsSTACurrencyDetail
                 ' ContractNumber and Closed are read without a null check. A NULL there throws
                 ' into the Catch, and the fields read so far are already changed.
                 mstrContractNumber = sdrDetail("ContractNumber")
-                ' Each NULL column leaves its field as it was, so values set by the caller or by
-                ' an earlier Retrieve can remain.
+                ' Each NULL column clears its field.
                 If Not sdrDetail.IsNull("Currency") Then
                     mstrCurrency = sdrDetail("Currency")
+                Else
+                    mstrCurrency = Nothing
                 End If
                 If Not sdrDetail.IsNull("ExchangeRate") Then
                     mdblExchangeRate = sdrDetail("ExchangeRate")
+                Else
+                    mdblExchangeRate = 0
                 End If
                 If Not sdrDetail.IsNull("MaturityDate") Then
                     mdtMaturityDate = sdrDetail("MaturityDate")
+                Else
+                    mdtMaturityDate = Nothing
                 End If
                 If Not sdrDetail.IsNull("DealNumber") Then
                     mstrDealNumber = sdrDetail("DealNumber")
+                Else
+                    mstrDealNumber = Nothing
                 End If
                 If Not sdrDetail.IsNull("AmountBooked") Then
                     mdblAmountBooked = sdrDetail("AmountBooked")
+                Else
+                    mdblAmountBooked = 0
                 End If
                 If Not sdrDetail.IsNull("Comments") Then
                     mstrComments = sdrDetail("Comments")
+                Else
+                    mstrComments = Nothing
                 End If
                 mbytClosed = sdrDetail("Closed")
 
@@ -221,6 +236,8 @@ Public Class clsSTACurrencyDetail
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If Not cnDetail Is Nothing Then cnDetail.Close()
         End Try
 
     End Function
