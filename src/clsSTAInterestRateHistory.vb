@@ -19,7 +19,7 @@ Public Class clsSTAInterestRateHistory
     ''' </summary>
     Public Function Save() As Integer
 
-        Dim cnDetail As SqlConnection
+        Dim cnDetail As SqlConnection = Nothing
         Dim dadDetail As SqlDataAdapter
         Dim dtsDetail As DataSet
         Dim dbcDetail As SqlCommandBuilder
@@ -27,6 +27,7 @@ Public Class clsSTAInterestRateHistory
         Dim objCommand As SqlCommand
         Dim strSQL As String
         Dim intResult As Integer
+        Dim blnNewRow As Boolean = False
 
         Save = 0
 
@@ -53,6 +54,7 @@ Public Class clsSTAInterestRateHistory
                 If dtsDetail.Tables(0).Rows.Count = 0 Then
                     sdrDetail = dtsDetail.Tables(0).NewRow
                     dtsDetail.Tables(0).Rows.Add(sdrDetail)
+                    blnNewRow = True
                 Else
                     sdrDetail = dtsDetail.Tables(0).Rows(0)
                 End If
@@ -84,7 +86,7 @@ Public Class clsSTAInterestRateHistory
                 If intResult = 1 Then
                     ' Only a new record reads the generated key, on the same connection as the
                     ' insert, since @@IDENTITY is per session.
-                    If mintChangeID = 0 Then
+                    If blnNewRow Then
                         objCommand = New SqlCommand
                         objCommand.Connection = cnDetail
                         objCommand.CommandText = "SELECT @@IDENTITY"
@@ -103,6 +105,8 @@ Public Class clsSTAInterestRateHistory
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If cnDetail IsNot Nothing Then cnDetail.Dispose()
         End Try
 
     End Function
@@ -114,7 +118,7 @@ Public Class clsSTAInterestRateHistory
     ''' </summary>
     Public Function Retrieve() As Boolean
 
-        Dim cnDetail As SqlConnection
+        Dim cnDetail As SqlConnection = Nothing
         Dim dadDetail As SqlDataAdapter
         Dim dtsDetail As DataSet
         Dim sdrDetail As DataRow
@@ -162,6 +166,8 @@ Public Class clsSTAInterestRateHistory
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If cnDetail IsNot Nothing Then cnDetail.Dispose()
         End Try
 
     End Function
