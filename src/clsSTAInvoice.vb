@@ -92,36 +92,36 @@ Public Class clsSTAInvoice
             objAdapter.SelectCommand = objCommand
             objAdapter.Fill(objDataSet, "Lookup")
             ' Unlike Retrieve, this does not load InvoiceNumber, TotalItems,
-            ' SumOfReceivedContents, the byte flags or the allocation fields. NULL columns keep
-            ' the previous field values.
+            ' SumOfReceivedContents, the byte flags or the allocation fields. NULL columns clear
+            ' their fields.
             If objDataSet.Tables(0).Rows.Count = 1 Then
                 objRow = objDataSet.Tables(0).Rows(0)
 
                 ' InvoiceID is read with no NULL check, since it is the column the row was found
                 ' by.
                 mintInvoiceID = objRow.Item("InvoiceID")
-                If (objRow.IsNull("ContractNumber") = False) Then mstrContractNumber = objRow.Item("ContractNumber")
-                If (objRow.IsNull("ContainerNumber") = False) Then mstrContainerNumber = objRow.Item("ContainerNumber")
-                If (objRow.IsNull("ContainerID") = False) Then mintContainerID = objRow.Item("ContainerID")
-                If (objRow.IsNull("Origin") = False) Then mstrOrigin = objRow.Item("Origin")
-                If (objRow.IsNull("Destination") = False) Then mstrDestination = objRow.Item("Destination")
-                If (objRow.IsNull("VesselName") = False) Then mstrVesselName = objRow.Item("VesselName")
-                If (objRow.IsNull("PaymentID") = False) Then mintPaymentID = objRow.Item("PaymentID")
-                If (objRow.IsNull("DateSupplierPaid") = False) Then mdtDateSupplierPaid = objRow.Item("DateSupplierPaid")
-                If (objRow.IsNull("AmountSupplierPaid") = False) Then mdblAmountSupplierPaid = objRow.Item("AmountSupplierPaid")
-                If (objRow.IsNull("ValAsPercentOfSale") = False) Then mdblValAsPercentOfSale = objRow.Item("ValAsPercentOfSale")
-                If (objRow.IsNull("ValAdditionalCharges") = False) Then mdblValAdditionalCharges = objRow.Item("ValAdditionalCharges")
-                If (objRow.IsNull("TxtAdditionalCharges") = False) Then mstrTxtAdditionalCharges = objRow.Item("TxtAdditionalCharges")
-                If (objRow.IsNull("LastChangeOfStatus") = False) Then mdtLastChangeOfStatus = objRow.Item("LastChangeOfStatus")
-                If (objRow.IsNull("DatePaid") = False) Then mdtDatePaid = objRow.Item("DatePaid")
-                If (objRow.IsNull("Notes") = False) Then mstrNotes = objRow.Item("Notes")
-                If (objRow.IsNull("SalePer") = False) Then mstrSalePer = objRow.Item("SalePer")
-                If (objRow.IsNull("Packer") = False) Then mstrPacker = objRow.Item("Packer")
-                If (objRow.IsNull("AdjComments") = False) Then mstrAdjComments = objRow.Item("AdjComments")
-                If (objRow.IsNull("FDARegNo") = False) Then mstrFDARegNo = objRow.Item("FDARegNo")
-                If (objRow.IsNull("BasedOnInvoice") = False) Then mstrBasedOnInvoice = objRow.Item("BasedOnInvoice")
-                If (objRow.IsNull("CreditControlNotes") = False) Then mstrCreditControlNotes = objRow.Item("CreditControlNotes")
-                If (objRow.IsNull("BankID") = False) Then mintBankID = objRow.Item("BankID")
+                If (objRow.IsNull("ContractNumber") = False) Then mstrContractNumber = objRow.Item("ContractNumber") Else mstrContractNumber = Nothing
+                If (objRow.IsNull("ContainerNumber") = False) Then mstrContainerNumber = objRow.Item("ContainerNumber") Else mstrContainerNumber = Nothing
+                If (objRow.IsNull("ContainerID") = False) Then mintContainerID = objRow.Item("ContainerID") Else mintContainerID = 0
+                If (objRow.IsNull("Origin") = False) Then mstrOrigin = objRow.Item("Origin") Else mstrOrigin = Nothing
+                If (objRow.IsNull("Destination") = False) Then mstrDestination = objRow.Item("Destination") Else mstrDestination = Nothing
+                If (objRow.IsNull("VesselName") = False) Then mstrVesselName = objRow.Item("VesselName") Else mstrVesselName = Nothing
+                If (objRow.IsNull("PaymentID") = False) Then mintPaymentID = objRow.Item("PaymentID") Else mintPaymentID = 0
+                If (objRow.IsNull("DateSupplierPaid") = False) Then mdtDateSupplierPaid = objRow.Item("DateSupplierPaid") Else mdtDateSupplierPaid = Nothing
+                If (objRow.IsNull("AmountSupplierPaid") = False) Then mdblAmountSupplierPaid = objRow.Item("AmountSupplierPaid") Else mdblAmountSupplierPaid = 0
+                If (objRow.IsNull("ValAsPercentOfSale") = False) Then mdblValAsPercentOfSale = objRow.Item("ValAsPercentOfSale") Else mdblValAsPercentOfSale = 0
+                If (objRow.IsNull("ValAdditionalCharges") = False) Then mdblValAdditionalCharges = objRow.Item("ValAdditionalCharges") Else mdblValAdditionalCharges = 0
+                If (objRow.IsNull("TxtAdditionalCharges") = False) Then mstrTxtAdditionalCharges = objRow.Item("TxtAdditionalCharges") Else mstrTxtAdditionalCharges = Nothing
+                If (objRow.IsNull("LastChangeOfStatus") = False) Then mdtLastChangeOfStatus = objRow.Item("LastChangeOfStatus") Else mdtLastChangeOfStatus = Nothing
+                If (objRow.IsNull("DatePaid") = False) Then mdtDatePaid = objRow.Item("DatePaid") Else mdtDatePaid = Nothing
+                If (objRow.IsNull("Notes") = False) Then mstrNotes = objRow.Item("Notes") Else mstrNotes = Nothing
+                If (objRow.IsNull("SalePer") = False) Then mstrSalePer = objRow.Item("SalePer") Else mstrSalePer = Nothing
+                If (objRow.IsNull("Packer") = False) Then mstrPacker = objRow.Item("Packer") Else mstrPacker = Nothing
+                If (objRow.IsNull("AdjComments") = False) Then mstrAdjComments = objRow.Item("AdjComments") Else mstrAdjComments = Nothing
+                If (objRow.IsNull("FDARegNo") = False) Then mstrFDARegNo = objRow.Item("FDARegNo") Else mstrFDARegNo = Nothing
+                If (objRow.IsNull("BasedOnInvoice") = False) Then mstrBasedOnInvoice = objRow.Item("BasedOnInvoice") Else mstrBasedOnInvoice = Nothing
+                If (objRow.IsNull("CreditControlNotes") = False) Then mstrCreditControlNotes = objRow.Item("CreditControlNotes") Else mstrCreditControlNotes = Nothing
+                If (objRow.IsNull("BankID") = False) Then mintBankID = objRow.Item("BankID") Else mintBankID = 0
 
                 RetrieveByInvoiceNoOrID = True
             End If
@@ -130,6 +130,7 @@ Public Class clsSTAInvoice
             objConnection.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.message
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
     End Function
 
@@ -147,6 +148,7 @@ Public Class clsSTAInvoice
         Dim objRow As DataRow
         Dim strSQL As String
 
+        Dim objTransaction As SqlTransaction
         Dim intInvoiceNumber As Integer = 0
         Dim intAffected As Integer = 0
         Dim blnResult As Boolean = False
@@ -155,14 +157,15 @@ Public Class clsSTAInvoice
             objConnection = New SqlConnection
             objConnection.ConnectionString = mstrConnection
             objConnection.Open()
+            objTransaction = objConnection.BeginTransaction()
 
             ' first get the next sequence number
 
             strSQL = "SELECT DOCUMENT_NO_SEQ" & vbNewLine
-            strSQL = strSQL & " FROM DSDBA.DOCUMENT_RANGES" & vbNewLine
+            strSQL = strSQL & " FROM DSDBA.DOCUMENT_RANGES WITH (UPDLOCK)" & vbNewLine
             strSQL = strSQL & " WHERE DOCUMENT_LABEL = 'SFSI'" & vbNewLine
 
-            objCommand = New SqlCommand(strSQL, objConnection)
+            objCommand = New SqlCommand(strSQL, objConnection, objTransaction)
             objAdapter = New SqlDataAdapter
             objDataSet = New DataSet("dsLookup")
             objAdapter.SelectCommand = objCommand
@@ -188,9 +191,10 @@ Public Class clsSTAInvoice
             strSQL = strSQL & " SET DOCUMENT_NO_SEQ = " & intInvoiceNumber & vbNewLine
             strSQL = strSQL & " WHERE DOCUMENT_LABEL = 'SFSI'" & vbNewLine
 
-            objCommand = New SqlCommand(strSQL, objConnection)
+            objCommand = New SqlCommand(strSQL, objConnection, objTransaction)
 
             intAffected = objCommand.ExecuteNonQuery
+            objTransaction.Commit()
 
             ' More than one 'SFSI' row also gives False, since the update then reports every row
             ' it changed.
@@ -202,6 +206,7 @@ Public Class clsSTAInvoice
 
         Catch ex As Exception
             mstrErrorMessage = ex.message
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
 
         ' This runs even after a failure, so InvoiceNumber always changes. Rely on the return
@@ -311,6 +316,7 @@ Public Class clsSTAInvoice
             objConnection.Close()
 
         Catch ex As Exception
+            If objConnection IsNot Nothing Then objConnection.Close()
 
         End Try
 
@@ -370,8 +376,8 @@ Public Class clsSTAInvoice
     ''' </summary>
     Public Function Save() As Int32
         Dim success As Integer = 0
+        Dim objConnection As SqlConnection
         Try
-            Dim objConnection As SqlConnection
             objConnection = New SqlConnection
             objConnection.ConnectionString = mstrConnection
             objConnection.Open()
@@ -394,12 +400,14 @@ Public Class clsSTAInvoice
             Dim objCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(objAdapter)
             Dim objRow As DataRow
             Dim intReturnCode As Integer
+            Dim blnNewRow As Boolean = False
 
             Using objConnection
 
                 If objDataSet.Tables(0).Rows.Count = 0 Then
                     objRow = objDataSet.Tables(0).NewRow()
                     objDataSet.Tables(0).Rows.Add(objRow)
+                    blnNewRow = True
                 Else
                     objRow = objDataSet.Tables(0).Rows(0)
                 End If
@@ -468,7 +476,7 @@ Public Class clsSTAInvoice
                     objRow("DateSupplierPaid") = System.DBNull.Value
                 End If
 
-                ' A zero amount is stored as NULL, and loading a NULL leaves the field at 0, so
+                ' A zero amount is stored as NULL, and loading a NULL sets the field to 0, so
                 ' zero and empty read back alike.
                 If mdblAmountSupplierPaid <> 0 Then
                     objRow("AmountSupplierPaid") = mdblAmountSupplierPaid
@@ -592,7 +600,7 @@ Public Class clsSTAInvoice
                     ' Only a new row needs its identity read back. This must run on the same
                     ' connection as the Update, because @@IDENTITY reports the last identity value
                     ' generated on that connection.
-                    If mintInvoiceID = 0 Then
+                    If blnNewRow Then
                         Dim objIDCommand As SqlCommand = New SqlCommand()
                         objIDCommand.Connection = objConnection
                         objIDCommand.CommandText = "SELECT @@IDENTITY"
@@ -613,6 +621,7 @@ Public Class clsSTAInvoice
 
         Catch ex As Exception
             mstrErrorMessage = ex.message
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
 
         Return success
@@ -620,9 +629,8 @@ Public Class clsSTAInvoice
     End Function
 
     ''' <summary>
-    ''' Loads every column for mintInvoiceID. Only the allocation fields are cleared first; other
-    ''' fields keep their previous values when the column is NULL, so loading a second row into the
-    ''' same instance can mix values.
+    ''' Loads every column for mintInvoiceID. The allocation fields are cleared first; other
+    ''' fields are cleared when the column is NULL.
     ''' </summary>
     Public Function Retrieve() As Boolean
         Dim objConnection As SqlConnection
@@ -663,30 +671,30 @@ Public Class clsSTAInvoice
                 mstrInvoiceNumber = objRow.Item("InvoiceNumber")
                 mstrContractNumber = objRow.Item("ContractNumber")
                 mstrContainerNumber = objRow.Item("ContainerNumber")
-                If (objRow.IsNull("ContainerID") = False) Then mintContainerID = objRow.Item("ContainerID")
-                If (objRow.IsNull("Origin") = False) Then mstrOrigin = objRow.Item("Origin")
-                If (objRow.IsNull("Destination") = False) Then mstrDestination = objRow.Item("Destination")
-                If (objRow.IsNull("VesselName") = False) Then mstrVesselName = objRow.Item("VesselName")
-                If (objRow.IsNull("PaymentID") = False) Then mintPaymentID = objRow.Item("PaymentID")
-                If (objRow.IsNull("DateSupplierPaid") = False) Then mdtDateSupplierPaid = objRow.Item("DateSupplierPaid")
-                If (objRow.IsNull("AmountSupplierPaid") = False) Then mdblAmountSupplierPaid = objRow.Item("AmountSupplierPaid")
-                If (objRow.IsNull("ValAsPercentOfSale") = False) Then mdblValAsPercentOfSale = objRow.Item("ValAsPercentOfSale")
-                If (objRow.IsNull("ValAdditionalCharges") = False) Then mdblValAdditionalCharges = objRow.Item("ValAdditionalCharges")
-                If (objRow.IsNull("TxtAdditionalCharges") = False) Then mstrTxtAdditionalCharges = objRow.Item("TxtAdditionalCharges")
-                If (objRow.IsNull("LastChangeOfStatus") = False) Then mdtLastChangeOfStatus = objRow.Item("LastChangeOfStatus")
-                If (objRow.IsNull("DatePaid") = False) Then mdtDatePaid = objRow.Item("DatePaid")
-                If (objRow.IsNull("TotalItems") = False) Then mintTotalItems = objRow.Item("TotalItems")
-                If (objRow.IsNull("Notes") = False) Then mstrNotes = objRow.Item("Notes")
-                If (objRow.IsNull("SumOfReceivedContents") = False) Then mdblSumOfReceivedContents = objRow.Item("SumOfReceivedContents")
-                If (objRow.IsNull("SalePer") = False) Then mstrSalePer = objRow.Item("SalePer")
-                If (objRow.IsNull("Packer") = False) Then mstrPacker = objRow.Item("Packer")
-                If (objRow.IsNull("AdjComments") = False) Then mstrAdjComments = objRow.Item("AdjComments")
-                If (objRow.IsNull("FDARegNo") = False) Then mstrFDARegNo = objRow.Item("FDARegNo")
-                If (objRow.IsNull("BasedOnInvoice") = False) Then mstrBasedOnInvoice = objRow.Item("BasedOnInvoice")
+                If (objRow.IsNull("ContainerID") = False) Then mintContainerID = objRow.Item("ContainerID") Else mintContainerID = 0
+                If (objRow.IsNull("Origin") = False) Then mstrOrigin = objRow.Item("Origin") Else mstrOrigin = Nothing
+                If (objRow.IsNull("Destination") = False) Then mstrDestination = objRow.Item("Destination") Else mstrDestination = Nothing
+                If (objRow.IsNull("VesselName") = False) Then mstrVesselName = objRow.Item("VesselName") Else mstrVesselName = Nothing
+                If (objRow.IsNull("PaymentID") = False) Then mintPaymentID = objRow.Item("PaymentID") Else mintPaymentID = 0
+                If (objRow.IsNull("DateSupplierPaid") = False) Then mdtDateSupplierPaid = objRow.Item("DateSupplierPaid") Else mdtDateSupplierPaid = Nothing
+                If (objRow.IsNull("AmountSupplierPaid") = False) Then mdblAmountSupplierPaid = objRow.Item("AmountSupplierPaid") Else mdblAmountSupplierPaid = 0
+                If (objRow.IsNull("ValAsPercentOfSale") = False) Then mdblValAsPercentOfSale = objRow.Item("ValAsPercentOfSale") Else mdblValAsPercentOfSale = 0
+                If (objRow.IsNull("ValAdditionalCharges") = False) Then mdblValAdditionalCharges = objRow.Item("ValAdditionalCharges") Else mdblValAdditionalCharges = 0
+                If (objRow.IsNull("TxtAdditionalCharges") = False) Then mstrTxtAdditionalCharges = objRow.Item("TxtAdditionalCharges") Else mstrTxtAdditionalCharges = Nothing
+                If (objRow.IsNull("LastChangeOfStatus") = False) Then mdtLastChangeOfStatus = objRow.Item("LastChangeOfStatus") Else mdtLastChangeOfStatus = Nothing
+                If (objRow.IsNull("DatePaid") = False) Then mdtDatePaid = objRow.Item("DatePaid") Else mdtDatePaid = Nothing
+                If (objRow.IsNull("TotalItems") = False) Then mintTotalItems = objRow.Item("TotalItems") Else mintTotalItems = 0
+                If (objRow.IsNull("Notes") = False) Then mstrNotes = objRow.Item("Notes") Else mstrNotes = Nothing
+                If (objRow.IsNull("SumOfReceivedContents") = False) Then mdblSumOfReceivedContents = objRow.Item("SumOfReceivedContents") Else mdblSumOfReceivedContents = 0
+                If (objRow.IsNull("SalePer") = False) Then mstrSalePer = objRow.Item("SalePer") Else mstrSalePer = Nothing
+                If (objRow.IsNull("Packer") = False) Then mstrPacker = objRow.Item("Packer") Else mstrPacker = Nothing
+                If (objRow.IsNull("AdjComments") = False) Then mstrAdjComments = objRow.Item("AdjComments") Else mstrAdjComments = Nothing
+                If (objRow.IsNull("FDARegNo") = False) Then mstrFDARegNo = objRow.Item("FDARegNo") Else mstrFDARegNo = Nothing
+                If (objRow.IsNull("BasedOnInvoice") = False) Then mstrBasedOnInvoice = objRow.Item("BasedOnInvoice") Else mstrBasedOnInvoice = Nothing
                 mbytManuallyRaised = objRow.Item("ManuallyRaised")
-                If (objRow.IsNull("CreditControlNotes") = False) Then mstrCreditControlNotes = objRow.Item("CreditControlNotes")
+                If (objRow.IsNull("CreditControlNotes") = False) Then mstrCreditControlNotes = objRow.Item("CreditControlNotes") Else mstrCreditControlNotes = Nothing
                 mbytEstimateApplied = objRow.Item("EstimateApplied")
-                If (objRow.IsNull("BankID") = False) Then mintBankID = objRow.Item("BankID")
+                If (objRow.IsNull("BankID") = False) Then mintBankID = objRow.Item("BankID") Else mintBankID = 0
                 If (objRow.IsNull("AllocationNo") = False) Then mintAllocationNo = objRow.Item("AllocationNo")
                 If (objRow.IsNull("AllocationDate") = False) Then mdtAllocationDate = objRow.Item("AllocationDate")
 
@@ -697,6 +705,7 @@ Public Class clsSTAInvoice
             objConnection.Close()
         Catch ex As Exception
             mstrErrorMessage = ex.message
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
     End Function
 

@@ -21,7 +21,7 @@ Public Class Session
     Private ReadOnly mStream As NetworkStream
     Private mConn As SqliteConnection
     Private mPacketSize As Integer = 4096
-    Private mFmtOnly As Boolean, mBrowse As Boolean
+    Private mFmtOnly As Boolean, mBrowse As Boolean, mInTran As Boolean
     Private mOut As New MemoryStream
     Private mW As BinaryWriter
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
@@ -41,7 +41,7 @@ Public Class Session
                 Dim type As Byte, reset As Boolean
                 Dim payload = ReadMessage(type, reset)
                 If payload Is Nothing Then Exit While
-                If reset Then mFmtOnly = False : mBrowse = False
+                If reset Then mFmtOnly = False : mBrowse = False : EndTran(False)
                 mOut.SetLength(0)
                 Try
                     Select Case type
@@ -50,6 +50,7 @@ Public Class Session
                         Case &H1 : Batch(Encoding.Unicode.GetString(payload, AllHeaders(payload), payload.Length - AllHeaders(payload)))
                         Case &H3 : Rpc(payload)
                         Case &H6 : Done(&HFD, &H20, 0, 0)
+                        Case &HE : Transact(payload)
                         Case Else : Throw New TdsError(50000, "Unsupported request type " & type)
                     End Select
                 Catch ex As Exception
@@ -123,6 +124,30 @@ Public Class Session
     Private Sub EnvChange(type As Byte, nv As String, ov As String)
         mW.Write(CByte(&HE3)) : mW.Write(CUShort(3 + 2 * (nv.Length + ov.Length)))
         mW.Write(type) : BVarChar(nv) : BVarChar(ov)
+    End Sub
+
+    ''' <summary>Transaction manager request: begin (5), commit (7) or roll back (8) the session's transaction.</summary>
+    Private Sub Transact(p As Byte())
+        Dim kind = BitConverter.ToUInt16(p, AllHeaders(p)), desc = BitConverter.GetBytes(CLng(mMySpid))
+        If kind = 5 Then
+            Db.Exec(mConn, "BEGIN IMMEDIATE") : mInTran = True
+            TranChange(8, desc, {})
+        ElseIf kind = 7 OrElse kind = 8 Then
+            EndTran(kind = 7)
+            TranChange(If(kind = 7, CByte(9), CByte(10)), {}, desc)
+        Else
+            Throw New TdsError(50000, "Unsupported transaction request " & kind)
+        End If
+        Done(&HFD, 0, 0, 0)
+    End Sub
+
+    Private Sub EndTran(commit As Boolean)
+        If mInTran Then mInTran = False : Db.Exec(mConn, If(commit, "COMMIT", "ROLLBACK"))
+    End Sub
+
+    Private Sub TranChange(type As Byte, nv As Byte(), ov As Byte())
+        mW.Write(CByte(&HE3)) : mW.Write(CUShort(3 + nv.Length + ov.Length))
+        mW.Write(type) : mW.Write(CByte(nv.Length)) : mW.Write(nv) : mW.Write(CByte(ov.Length)) : mW.Write(ov)
     End Sub
 
     Private Sub Done(token As Byte, status As Integer, curCmd As Integer, count As Long)

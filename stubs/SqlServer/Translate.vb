@@ -228,6 +228,9 @@ Public Module Translator
                 l.Insert(e, New Tok("W"c, " LIMIT " & nt & " "))
                 l.RemoveRange(i, n - i + 1)
                 Continue While
+            ElseIf u = "WITH" AndAlso Is_(l, p, "(") Then
+                l.RemoveRange(i, Close(l, p) - i + 1) ' table hint, e.g. WITH (UPDLOCK)
+                Continue While
             ElseIf u = "INSERT" AndAlso Not Is_(l, p, "INTO") Then
                 t.Text = "INSERT INTO"
             ElseIf t.Kind = "S"c AndAlso IsCompare(l, PrevSig(l, i)) AndAlso IsDateCol(l, PrevSig(l, PrevSig(l, i)), dates) Then
