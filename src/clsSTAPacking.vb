@@ -19,7 +19,7 @@ Public Class clsSTAPacking
     ''' </summary>
     Public Function Save() As Integer
 
-        Dim cnDetail As SqlConnection
+        Dim cnDetail As SqlConnection = Nothing
         Dim dadDetail As SqlDataAdapter
         Dim dtsDetail As DataSet
         Dim dbcDetail As SqlCommandBuilder
@@ -27,6 +27,7 @@ Public Class clsSTAPacking
         Dim objCommand As SqlCommand
         Dim strSQL As String
         Dim intResult As Integer
+        Dim blnNewRow As Boolean = False
 
         Save = 0
 
@@ -57,6 +58,7 @@ Public Class clsSTAPacking
                 If dtsDetail.Tables(0).Rows.Count = 0 Then
                     sdrDetail = dtsDetail.Tables(0).NewRow
                     dtsDetail.Tables(0).Rows.Add(sdrDetail)
+                    blnNewRow = True
                 Else
                     sdrDetail = dtsDetail.Tables(0).Rows(0)
                 End If
@@ -87,7 +89,7 @@ Public Class clsSTAPacking
                     ' Only new records read the key, on the insert's connection, because
                     ' @@IDENTITY is per session. Past 2,147,483,647 the conversion to Integer
                     ' throws.
-                    If mintPackingID = 0 Then
+                    If blnNewRow Then
                         objCommand = New SqlCommand
                         objCommand.Connection = cnDetail
                         objCommand.CommandText = "SELECT @@IDENTITY"
@@ -104,6 +106,8 @@ Public Class clsSTAPacking
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If cnDetail IsNot Nothing Then cnDetail.Dispose()
         End Try
 
     End Function
@@ -115,7 +119,7 @@ Public Class clsSTAPacking
     ''' </summary>
     Public Function Retrieve() As Boolean
 
-        Dim cnDetail As SqlConnection
+        Dim cnDetail As SqlConnection = Nothing
         Dim dadDetail As SqlDataAdapter
         Dim dtsDetail As DataSet
         Dim sdrDetail As DataRow
@@ -161,6 +165,8 @@ Public Class clsSTAPacking
             cnDetail.Close()
         Catch Exp As Exception
             mstrErrorMessage = Exp.Message
+        Finally
+            If cnDetail IsNot Nothing Then cnDetail.Dispose()
         End Try
 
     End Function
