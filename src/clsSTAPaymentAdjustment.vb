@@ -64,12 +64,14 @@ Public Class clsSTAPaymentAdjustment
       Dim odrPCS As DataRow
       Dim oPCSSCB As New SqlCommandBuilder(oDaPCSSelect)
       Dim rowsAffected As Integer
+      Dim blnNewRow As Boolean = False
 
       Using oconPCS
         If oDs.Tables(0).Rows.Count = 0 Then
           ' No existing record, add a blank row.
           odrPCS = oDs.Tables(0).NewRow
           oDs.Tables(0).Rows.Add(odrPCS)
+          blnNewRow = True
         Else
           ' Existing record, update the contents.
           odrPCS = oDs.Tables(0).Rows(0)
@@ -151,7 +153,7 @@ Public Class clsSTAPaymentAdjustment
 
         If rowsAffected = 1 Then
           ' Row inserted. Get new identity.
-          If mintAdjustmentID = 0 Then
+          If blnNewRow Then
             ocmd = New SqlCommand
             ocmd.Connection = oconPCS
             ocmd.CommandText = "SELECT @@IDENTITY"
@@ -228,10 +230,10 @@ Public Class clsSTAPaymentAdjustment
           ' Required columns are read without a NULL check. A NULL makes the conversion throw, and
           ' Retrieve returns False with the message in ErrorMessage.
           mstrContractNumber = CStr(.Item("ContractNumber"))
-          ' InvoiceNumber and CompanyID are not cleared above, so a NULL in those columns keeps
-          ' whatever value the field already held.
-          If Not .IsNull("InvoiceNumber") Then mstrInvoiceNumber = CStr(.Item("InvoiceNumber"))
-          If Not .IsNull("CompanyID") Then mintCompanyID = CInt(.Item("CompanyID"))
+          ' A NULL in InvoiceNumber or CompanyID clears the field, which Save writes back as
+          ' NULL.
+          If Not .IsNull("InvoiceNumber") Then mstrInvoiceNumber = CStr(.Item("InvoiceNumber")) Else mstrInvoiceNumber = ""
+          If Not .IsNull("CompanyID") Then mintCompanyID = CInt(.Item("CompanyID")) Else mintCompanyID = 0
           mstrCurrency = CStr(.Item("Currency"))
           mstrAdjustmentType = CStr(.Item("AdjustmentType"))
           mstrAdjustmentNo = CStr(.Item("AdjustmentNo"))
