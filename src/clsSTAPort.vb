@@ -33,6 +33,7 @@ Public Class clsSTAPort
             Dim dsTemp As DataSet
 
             cnSTAPort = New SqlConnection
+            Using cnSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT COUNTRYNAME" & vbNewLine
@@ -56,6 +57,7 @@ Public Class clsSTAPort
             adpGetCountry = Nothing
             dsTemp = Nothing
             cnSTAPort.Close()
+            End Using
         Catch ex As Exception
             mstrErrorMessage = ex.Message
         End Try
@@ -78,6 +80,7 @@ Public Class clsSTAPort
         Try
             Save = 0
             cnSTAPort = New SqlConnection
+            Using cnSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT *" & vbNewLine
@@ -94,7 +97,6 @@ Public Class clsSTAPort
             ' Update needs it to write the row back.
             builder = New SqlCommandBuilder(adpInsert)
 
-            Using cnSTAPort
                 ' A row added here is inserted by Update. The fetched row is changed in place and
                 ' updated.
                 If dsTemp.Tables(0).Rows.Count = 0 Then
@@ -126,7 +128,7 @@ Public Class clsSTAPort
                 If intNumRows = 1 Then
                     ' Only a new record reads the generated identity. It uses the same open
                     ' connection, because @@IDENTITY is scoped to the session.
-                    If mintPortID = 0 Then
+                    If rowInsert.IsNull("PortID") Then
                         cmdLastID = New SqlCommand()
                         cmdLastID.Connection = cnSTAPort
                         cmdLastID.CommandText = "SELECT @@IDENTITY"
@@ -159,6 +161,7 @@ Public Class clsSTAPort
         Try
             Retrieve = False
             cnSTAPort = New SqlConnection
+            Using cnSTAPort
             cnSTAPort.ConnectionString = mstrConnection
             cnSTAPort.Open()
             strSQL = "SELECT *" & vbNewLine
@@ -175,9 +178,11 @@ Public Class clsSTAPort
                 rowRetrieve = dsTemp.Tables(0).Rows(0)
                 mintPortID = rowRetrieve("PortID")
                 mstrPort = rowRetrieve("Port")
-                ' A NULL CountryID leaves the current CountryID unchanged.
+                ' A NULL CountryID means no country and is read as 0.
                 If Not rowRetrieve.IsNull("CountryID") Then
                     mintCountryID = rowRetrieve("CountryID")
+                Else
+                    mintCountryID = 0
                 End If
                 mbytActive = rowRetrieve("Active")
                 Retrieve = True
@@ -186,6 +191,7 @@ Public Class clsSTAPort
             adpRetrieve = Nothing
             dsTemp = Nothing
             cnSTAPort.Close()
+            End Using
         Catch ex As Exception
             mstrErrorMessage = ex.Message
         End Try

@@ -310,6 +310,16 @@ Public Class ReferenceDataTests
         ptNone.Port = ""
         Assert.Equal(0, ptNone.Save())
 
+        ' Reused for a port without a country, pt2 holds no country of the port read before.
+        pt2.PortID = ptNone.PortID
+        Assert.True(pt2.Retrieve(), pt2.ErrorMessage)
+        Assert.Equal(0, pt2.CountryID)
+        ' Saving a country whose ID matches no row inserts it and gives the new row's ID.
+        Dim ct3 As New clsSTACountry With {.ConnectString = mdl.ConnectString, .CountryID = intCountry + 1000, .CountryName = "R7 Land C1", .Active = 1}
+        Dim intNew As Integer = ct3.Save()
+        Assert.True(intNew > intCountry AndAlso intNew < intCountry + 1000, ct3.ErrorMessage)
+        Assert.Equal(intNew, clsLookups.GetCountryFromName(mdl, "R7 Land C1"))
+
         Assert.Equal(intCountry, clsLookups.GetCountryFromName(mdl, "r7 land b6"))
         Assert.Equal(intPort, clsLookups.GetPortFromName(mdl, "R7 HAVEN"))
         Assert.Equal(0, clsLookups.GetCountryFromName(mdl, "R7 Atlantis"))
