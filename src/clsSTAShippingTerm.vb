@@ -36,11 +36,11 @@ Public Class clsSTAShippingTerm
 	Public Function Save() as Integer
 
 		dim intReturn as integer = 0
+		dim cnnDB as SqlConnection = new SqlConnection
 
 		try
 
 			dim strSQL as string
-			dim cnnDB as SqlConnection = new SqlConnection
 			cnnDB.ConnectionString = mstrConnection
 			cnnDB.Open()
 
@@ -60,11 +60,13 @@ Public Class clsSTAShippingTerm
 			' so that query must return the key column.
 			dim cmbCBuilder as New SqlCommandBuilder(adpCommand)
 			dim intResult as integer
+			dim blnNewRow as Boolean = False
 
 			Using cnnDB
 				if dsData.Tables(0).Rows.Count = 0 then
 					rowData = dsData.Tables(0).NewRow
 					dsData.Tables(0).Rows.Add(rowData)
+					blnNewRow = true
 				Else
 					rowData = dsData.Tables(0).Rows(0)
 				end if
@@ -91,10 +93,10 @@ Public Class clsSTAShippingTerm
 				rowData("StandardCode") = mbytStandardCode
 				rowData("Active") = mbytActive
 				intResult = adpCommand.Update(dsData, "Insert")
-				' Update returns 1 when the single row was written. A zero ID marks an insert
-				' whose new identity has to be read back.
+				' Update returns 1 when the single row was written. An inserted row has its new
+				' identity read back.
 				if intResult = 1 then
-					if mintShippingTermID = 0 then
+					if blnNewRow then
 						dim cmdIdentity as New SqlCommand
 						cmdIdentity.Connection = cnnDB
 						' @@IDENTITY belongs to the session, so this must run on cnnDB before End
@@ -117,6 +119,10 @@ Public Class clsSTAShippingTerm
 
 			mstrErrorMessage = ex.Message
 
+		Finally
+
+			cnnDB.Dispose()
+
 		End Try
 
 		return intReturn
@@ -125,17 +131,17 @@ Public Class clsSTAShippingTerm
 
 	''' <summary>
 	''' Found only when exactly one row matches; otherwise the properties keep their values. A NULL
-	''' NamedPlace leaves that property unchanged, while any other NULL column fails the conversion
+	''' NamedPlace sets that property to Nothing, while any other NULL column fails the conversion
 	''' and ends up in ErrorMessage.
 	''' </summary>
 	Public Function Retrieve() as Boolean
 
 		dim blnFound as boolean = false
+		dim cnnDB as SqlConnection = new SqlConnection
 
 		try
 
 			dim strSQL as string
-			dim cnnDB as SqlConnection = new SqlConnection
 			cnnDB.ConnectionString = mstrConnection
 			cnnDB.Open()
 
@@ -157,7 +163,7 @@ Public Class clsSTAShippingTerm
 					mintShippingTermID = .Item("ShippingTermID")
 					mstrShippingTermCode = .Item("ShippingTermCode")
 					mstrShippingTerm = .Item("ShippingTerm")
-					if not .IsNull("NamedPlace") then mstrNamedPlace = .Item("NamedPlace")
+					if not .IsNull("NamedPlace") then mstrNamedPlace = .Item("NamedPlace") else mstrNamedPlace = Nothing
 					mbytStandardCode = .Item("StandardCode")
 					mbytActive = .Item("Active")
 
@@ -174,6 +180,10 @@ Public Class clsSTAShippingTerm
 		Catch ex as Exception
 
 			mstrErrorMessage = ex.Message
+
+		Finally
+
+			cnnDB.Dispose()
 
 		End Try
 
