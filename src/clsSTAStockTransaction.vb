@@ -58,6 +58,7 @@ Public Class clsSTAStockTransaction
     Dim dbCmdBuilder As SqlCommandBuilder
     Dim dbRow As DataRow
     Dim intRowsAffected As Int32
+    Dim blnNewRow As Boolean = False
 
     dbConn.ConnectionString = mstrConnection
     ' Opened outside the Try, so a connection failure propagates as an exception instead of
@@ -69,7 +70,7 @@ Public Class clsSTAStockTransaction
       strSQL = "SELECT *" & vbNewLine
       strSQL &= " FROM PCSDBA.STA_STOCK_TRANSACTIONS" & vbNewLine
       ' The Id is an Int64 turned into text, so the clause holds a plain integer: Id 42 gives
-      ' WHERE ID = 42. An Id of 0 is what triggers the identity fetch after an insert.
+      ' WHERE ID = 42. An Id matching no row leads to an insert and the identity fetch.
       strSQL &= " WHERE ID = " & CStr(mlngId) & vbNewLine
       dbCmd = New SqlCommand(strSQL, dbConn)
       dbDataAdp = New SqlDataAdapter()
@@ -88,6 +89,7 @@ Public Class clsSTAStockTransaction
         If dbDataSet.Tables(0).Rows.Count = 0 Then
           dbRow = dbDataSet.Tables(0).NewRow
           dbDataSet.Tables(0).Rows.Add(dbRow)
+          blnNewRow = True
         Else
           dbRow = dbDataSet.Tables(0).Rows(0)
         End If
@@ -161,8 +163,8 @@ Public Class clsSTAStockTransaction
         If mdblPrice <> 0 Then
           dbRow("PRICE") = mdblPrice
         Else
-          ' A price of 0 cannot be stored: it is saved as NULL, and Retrieve then leaves Price
-          ' at its previous value.
+          ' A price of 0 cannot be stored: it is saved as NULL, and Retrieve then sets Price
+          ' to 0.
           dbRow("PRICE") = DBNull.Value
         End If
 
@@ -237,12 +239,11 @@ Public Class clsSTAStockTransaction
 
         ' Return ID as well.
         If intRowsAffected = 1 Then
-          If mlngId = 0 Then
+          If blnNewRow Then
             dbCmd = New SqlCommand
             dbCmd.Connection = dbConn
             ' @@IDENTITY is per session, so it must run on this same connection before the Using
-            ' block disposes it. Only an Id of 0 fetches it; a nonzero Id with no matching row
-            ' is inserted and keeps the Id it had.
+            ' block disposes it. Every inserted row fetches it, whatever Id was set before.
             dbCmd.CommandText = "SELECT @@IDENTITY"
             ' CInt throws when the identity exceeds the Int32 range; the catch then returns 0
             ' and sets ErrorMessage although the row is already inserted.
@@ -319,16 +320,21 @@ Public Class clsSTAStockTransaction
         mintSequenceNo = dbRow("SEQUENCE_NO")
         mstrStockLocation = dbRow("STOCK_LOCATION")
         mdblQuantity = dbRow("QUANTITY")
-        ' NULL optional columns are skipped, so those properties keep whatever they held before
-        ' the call, not zero or empty.
+        ' NULL optional columns set those properties to zero or Nothing.
         If Not dbRow.IsNull("PRICE") Then
           mdblPrice = dbRow("PRICE")
+        Else
+          mdblPrice = 0
         End If
         If Not dbRow.IsNull("BATCH_NO") Then
           mstrBatchNo = dbRow("BATCH_NO")
+        Else
+          mstrBatchNo = Nothing
         End If
         If Not dbRow.IsNull("WAREHOUSE_REFERENCE") Then
           mstrWarehouseReference = dbRow("WAREHOUSE_REFERENCE")
+        Else
+          mstrWarehouseReference = Nothing
         End If
         ' A NULL in a mandatory column makes the conversion throw; properties set above stay
         ' replaced while Retrieve returns False.
