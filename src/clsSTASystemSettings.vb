@@ -32,6 +32,7 @@ Public Class clsSTASystemSettings
 		Dim dsInsert As DataSet
 		Dim drInsert As DataRow
 		Dim cmdInsBuild As SqlClient.SqlCommandBuilder
+		Dim blnNewRow As Boolean
 		
 		sqlConn = New SqlClient.SqlConnection
 		sqlConn.ConnectionString = mstrConnection
@@ -62,6 +63,7 @@ Public Class clsSTASystemSettings
 				If dsInsert.Tables(0).Rows.Count = 0 Then
 					drInsert = dsInsert.Tables(0).NewRow
 					dsInsert.Tables(0).Rows.Add(drInsert)
+					blnNewRow = True
 				Else
 					drInsert = dsInsert.Tables(0).Rows(0)
 				End If
@@ -124,7 +126,7 @@ Public Class clsSTASystemSettings
 				' Update sends one INSERT or UPDATE for the single row, so 1 means it was saved.
 				intRowsAffected = sqlInsReader.Update(dsInsert, "Insert")
 				If intRowsAffected = 1 Then
-					If mintSettingsID = 0 Then
+					If blnNewRow Then
 						sqlCommand = New SqlClient.SqlCommand
 						sqlCommand.Connection = sqlConn
 						' @@IDENTITY is the last identity made in this connection's session. It
@@ -183,8 +185,7 @@ Public Class clsSTASystemSettings
 			dsLookup = New DataSet("dsLookup")
 			sqlReader.SelectCommand = sqlLookup
 			sqlReader.Fill(dsLookup, "Lookup")
-			' A NULL optional column leaves its property at its earlier value instead of clearing
-			' it.
+			' A NULL optional column clears its property.
 			If dsLookup.Tables(0).Rows.Count = 1 Then
 				drLookup = dsLookup.Tables(0).Rows(0)
 				mintSettingsID = drLookup.Item("SettingsID")
@@ -193,21 +194,33 @@ Public Class clsSTASystemSettings
 				mstrSystemTemplatesFolder = drLookup.Item("SYSTEM_TEMPLATES_FOLDER")
 				If drLookup.IsNull("BANK_CHARGE_IS_PERCENT") = False Then
 					mstrBankChargeIsPercent = drLookup.Item("BANK_CHARGE_IS_PERCENT")
+				Else
+					mstrBankChargeIsPercent = Nothing
 				End If
 				If drLookup.IsNull("POUNDS_PER_KILO") = False Then
 					mdblPoundsPerKilo = drLookup.Item("POUNDS_PER_KILO")
+				Else
+					mdblPoundsPerKilo = 0
 				End If
 				If drLookup.IsNull("POUNDS_UOM") = False Then
 					mstrPoundsUom = drLookup.Item("POUNDS_UOM")
+				Else
+					mstrPoundsUom = Nothing
 				End If
 				If drLookup.IsNull("UNKNOWN_COLD_STORE_SUBLOC") = False Then
 					mstrUnknownColdStoreSubloc = drLookup.Item("UNKNOWN_COLD_STORE_SUBLOC")
+				Else
+					mstrUnknownColdStoreSubloc = Nothing
 				End If
 				If drLookup.IsNull("GOODS_IN_TRANSIT_LOCATION") = False Then
 					mstrGoodsInTransitLocation = drLookup.Item("GOODS_IN_TRANSIT_LOCATION")
+				Else
+					mstrGoodsInTransitLocation = Nothing
 				End If
 				If drLookup.IsNull("GOODS_IN_TRANSIT_SUBLOCATION") = False Then
 					mstrGoodsInTransitSublocation = drLookup.Item("GOODS_IN_TRANSIT_SUBLOCATION")
+				Else
+					mstrGoodsInTransitSublocation = Nothing
 				End If
 				mintShippingAlertDays = drLookup.Item("SHIPPING_ALERT_DAYS")
 				mstrTermsTextSa = drLookup.Item("TERMS_TEXT_SA")
