@@ -19,7 +19,7 @@ Public Class clsShowSeafoodForms
     Public Shared Function ShowChooseStringForm(ByVal dl As clsDatabaseLogon, ByVal strCaption As String, _
         ByVal strComments As String, ByVal strProgramFamily As String, ByVal dtListData As DataTable) As String
 
-        Dim frmChoose As New Melnoro.Common.frmChoose()
+        Using frmChoose As New Melnoro.Common.frmChoose()
 
         With frmChoose
             .FormCaption = strCaption
@@ -35,6 +35,7 @@ Public Class clsShowSeafoodForms
             .ShowDialog()
             Return .Choice
         End With
+        End Using
 
     End Function
     ''' <summary>
@@ -43,7 +44,7 @@ Public Class clsShowSeafoodForms
     Public Shared Function ShowChooseValueForm(ByVal dl As clsDatabaseLogon, ByVal strCaption As String, _
         ByVal strComments As String, ByVal strProgramFamily As String, ByVal dtListData As DataTable) As Integer
 
-        Dim frmSelect As New Melnoro.Common.frmSelect()
+        Using frmSelect As New Melnoro.Common.frmSelect()
 
         With frmSelect
             .FormCaption = strCaption
@@ -59,6 +60,7 @@ Public Class clsShowSeafoodForms
             .ShowDialog()
             Return .Choice
         End With
+        End Using
 
     End Function
     ''' <summary>
@@ -79,6 +81,7 @@ Public Class clsShowSeafoodForms
             .StartPosition = FormStartPosition.CenterScreen
             .ShowDialog()
         End With
+        frmSCI.Dispose()
         frmSCI = Nothing
 
     End Function
