@@ -107,9 +107,8 @@ Public Class clsStock
             strSql = strSql & " D.DOCUMENT_TYPE," & vbNewLine
             strSql = strSql & " DI.ITEM_ID," & vbNewLine
             strSql = strSql & " ISNULL(DSI.QUALIFIER,'') + '|' + ISNULL(DSI.DESCRIPTION,'') AS ITEM_COUNT," & vbNewLine
-            ' Ordering is by concatenated text, not by number. For example, item 1 subitem 10
-            ' ("110") sorts before item 1 subitem 2 ("12").
-            strSql = strSql & " ROW_NUMBER() OVER (ORDER BY CAST(DI.REPLICA_ITEM_SEQ AS VARCHAR) + CAST(DSI.SUBITEM_SEQ AS VARCHAR)) AS SEQUENCE_NO," & vbNewLine
+            ' Ordering is numeric, by item sequence and then by subitem sequence.
+            strSql = strSql & " ROW_NUMBER() OVER (ORDER BY DI.REPLICA_ITEM_SEQ, DSI.SUBITEM_SEQ) AS SEQUENCE_NO," & vbNewLine
             strSql = strSql & " @StockLocation AS STOCK_LOCATION," & vbNewLine
             ' Inbound quantities are positive and outbound quantities are negative.
             strSql = strSql & " CASE @TransactionType WHEN 'RE' THEN 1 ELSE -1 END" & vbNewLine
@@ -231,16 +230,16 @@ Public Class clsStock
                 If objsta.Save() = 0 Then
                     strError = objsta.ErrorMessage
                     objsta = Nothing
-                    Exit Function
+                    Exit Try
                 Else
                     objsta = Nothing
                 End If
 
                 ' The balance for the whole contract and document is recalculated after every row.
-                ' A failed recalculation only sets strError: the loop continues and the result
-                ' still becomes True.
+                ' A failed recalculation sets strError, stops the loop and returns False.
                 If Not UpdateSTAStockBalance(strError, dl, objDR("CONTRACT_NO"), strDocumentNo, objDR("DOCUMENT_TYPE")) Then
-                    strError = "Could not update stock balance."
+                    strError = "Could not update stock balance: " & strError
+                    Exit Try
                 End If
 
             Next

@@ -475,9 +475,9 @@ Public Class InvoiceStockTests
 
         Dim dt As DataTable = StockRows(strIn)
         Assert.Equal(4, dt.Rows.Count)
-        ' ordered by the text of item and sub-item sequence: 11, 110, 12, 21
-        Assert.Equal(New String() {"A|Large", "A|Medium", "B|Small", "|Mixed"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEM_COUNT"))).ToArray())
-        Assert.Equal(New Double() {200, 120, 80}, dt.Rows.Cast(Of DataRow).Take(3).Select(Function(r) CDbl(r("QUANTITY"))).ToArray())
+        ' ordered by item sequence, then by sub-item sequence as numbers: 1-1, 1-2, 1-10, 2-1
+        Assert.Equal(New String() {"A|Large", "B|Small", "A|Medium", "|Mixed"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEM_COUNT"))).ToArray())
+        Assert.Equal(New Double() {200, 80, 120}, dt.Rows.Cast(Of DataRow).Take(3).Select(Function(r) CDbl(r("QUANTITY"))).ToArray())
         Assert.Equal(2 * 5 / 2.20462, CDbl(dt.Rows(3)("QUANTITY")), 3)
         Assert.Equal(5.0, CDbl(dt.Rows(0)("PRICE")))
         Assert.Equal(3 * 2.20462, CDbl(dt.Rows(3)("PRICE")), 3)
