@@ -2,8 +2,8 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' Shared helpers over contract documents, their lines (DSDBA.DOCUMENT_ITEMS) and sub-items
-''' (PCSDBA.D_DOCUMENT_SUBITEMS). Each method opens its own connection from dl.ConnectString and no
-''' method uses a transaction. A multi-step method that stops part-way leaves its earlier steps
+''' (PCSDBA.D_DOCUMENT_SUBITEMS). Each method opens its own connection from dl.ConnectString and only
+''' the sub-item replacement uses a transaction. A multi-step method that stops part-way leaves its earlier steps
 ''' saved.
 ''' </summary>
 Public Class clsUpdates
@@ -61,6 +61,7 @@ Public Class clsUpdates
         cnLook = New SqlClient.SqlConnection
         cnLook.ConnectionString = dl.ConnectString
         cnLook.Open()
+        Try
 
         pdEst = New PEx.Common.clsProactisDocument
         pdEst.ConnectString = dl.ConnectString
@@ -691,7 +692,9 @@ Public Class clsUpdates
         pdEst = Nothing
         pdDoc = Nothing
 
+        Finally
         cnLook.Close()
+        End Try
 
         ' Reaching this point always gives True. Database and conversion errors are not caught in
         ' this method and reach the caller as exceptions.
@@ -756,6 +759,7 @@ Public Class clsUpdates
         cnLook = New SqlClient.SqlConnection
         cnLook.ConnectionString = dl.ConnectString
         cnLook.Open()
+        Try
 
         pdEst = New PEx.Common.clsProactisDocument
         pdEst.ConnectString = dl.ConnectString
@@ -1348,7 +1352,9 @@ Public Class clsUpdates
         pdDoc = Nothing
         pdInv = Nothing
 
+        Finally
         cnLook.Close()
+        End Try
 
         blnOK = True
 
@@ -1701,10 +1707,11 @@ Public Class clsUpdates
                 'Update shipmentsales docs
                 If Not blnShipmentOnly Then
                     ' The invoice line and sub-items are refreshed from the contract's DS document
-                    ' (blnSI True). The invoice's line totals are not recalculated again in this
-                    ' method.
+                    ' (blnSI True). The invoice's line totals are then recalculated from its new
+                    ' sub-items.
                     AddOrUpdateItemFromSourceDocument(dl, strInvNo, strItemID, intRIS, strContractNo, False, True, blnAddItem)
                     UpdateSubItemsFromSourceDocument(dl, strInvNo, strItemID, intRIS, strContractNo, False, True)
+                    UpdateSalesContractFromSubItems(dl, strContractNo, False, True, True, , , strInvNo)
                 End If
 
             Catch ex As Exception
@@ -1784,6 +1791,7 @@ Public Class clsUpdates
                 strDocs += "@Doc" & intRow.ToString & ","
             Next
 
+            If dsDocs.Tables(0).Rows.Count = 0 Then strDocs += "NULL,"
             strDocs = Left(strDocs, strDocs.Length - 1)
             strDocs += ")"
 
@@ -1936,7 +1944,7 @@ Public Class clsUpdates
                 pdi.ItemId = strItemID
                 pdi.ReplicaItemSeq = intRIS
                 ' These columns are read without null checks. A DBNull in any of them throws, and
-                ' the empty Catch turns that into a False result.
+                ' the Catch shows the error and returns a False result.
                 pdi.Description = rowUpdate("DESCRIPTION")
                 pdi.Quantity = rowUpdate("QUANTITY")
                 pdi.UomCode = rowUpdate("UOM_CODE")
@@ -1994,6 +2002,8 @@ Public Class clsUpdates
             blnOK = True
 
         Catch ex As Exception
+            MessageBox.Show("An Error occurred adding/updating this item:" & vbNewLine & _
+                            ex.Message, dl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         'Close connection
@@ -2022,6 +2032,7 @@ Public Class clsUpdates
         Dim strSQL As String
         Dim cnUpdate As SqlClient.SqlConnection
         Dim cmUpdate As SqlClient.SqlCommand
+        Dim trUpdate As SqlClient.SqlTransaction = Nothing
 
         cnUpdate = New SqlClient.SqlConnection
         cnUpdate.ConnectionString = dl.ConnectString
@@ -2031,16 +2042,18 @@ Public Class clsUpdates
 
             'Clear any existing record in shipment sub-item for subitem
 
+            trUpdate = cnUpdate.BeginTransaction()
             cmUpdate = New SqlClient.SqlCommand
             cmUpdate.Connection = cnUpdate
+            cmUpdate.Transaction = trUpdate
 
             'Set SQL
             strSQL = "DELETE FROM PCSDBA.D_DOCUMENT_SUBITEMS" & vbNewLine
             strSQL += " WHERE DOCUMENT_NO =  @DocNo" & vbNewLine
             strSQL += " AND ITEM_ID = @ItemID" & vbNewLine
             strSQL += " AND REPLICA_ITEM_SEQ = @RIS"
-            ' The delete and the insert are separate statements with no transaction. If the insert
-            ' fails, the old sub-items for this item are already gone and the method returns
+            ' The delete and the insert share one transaction. If the insert fails, both are
+            ' rolled back, the old sub-items for this item stay, and the method returns
             ' False.
             cmUpdate.CommandText = strSQL
             cmUpdate.Parameters.AddWithValue("@DocNo", If(strDocToUpdate, ""))
@@ -2116,11 +2129,16 @@ Public Class clsUpdates
             'Execute
             cmUpdate.ExecuteNonQuery()
 
+            trUpdate.Commit()
+
             'Indicate all went OK
 
             blnOK = True
 
         Catch ex As Exception
+            If trUpdate IsNot Nothing AndAlso trUpdate.Connection IsNot Nothing Then trUpdate.Rollback()
+            MessageBox.Show("An Error occurred updating the sub-items of this item:" & vbNewLine & _
+                            ex.Message, dl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         'Close connection
@@ -2760,7 +2778,7 @@ Public Class clsUpdates
             End If
 
             'Update contract new values for docno and save - gets assigned first transfer reference on POR
-            csohNew.DocumentNo = Convert.ToInt16(Replace(strDocNoSO, "SFSO", ""))
+            If blnDocsOK Then csohNew.DocumentNo = Convert.ToInt32(Replace(strDocNoSO, "SFSO", ""))
             If Not (csohNew.SaveToDatabase = strContractNew) Then
                 MessageBox.Show("Error saving new contract (2)." & vbNewLine & csohNew.ErrorMessage, dl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 csohOld = Nothing
@@ -2802,6 +2820,8 @@ Public Class clsUpdates
 
         Catch ex As Exception
             MessageBox.Show("Failed to copy contract." & vbNewLine & ex.Message, dl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        Finally
+            cnLook.Close()
         End Try
 
         'Close connection
@@ -2905,6 +2925,7 @@ Public Class clsUpdates
 
         cnUpdate.ConnectionString = dl.ConnectString
         cnUpdate.Open()
+        Try
 
         strSQL = "UPDATE PCSDBA.STA_COMPANIES" & vbNewLine
         strSQL += " SET BankID = @BankID" & vbNewLine
@@ -2917,7 +2938,9 @@ Public Class clsUpdates
 
         If cmUpdate.ExecuteNonQuery > 0 Then blnOK = True
 
+        Finally
         cnUpdate.Close()
+        End Try
 
         ' CInt on a Boolean gives -1 for True and 0 for False. Callers therefore get -1 when a
         ' company row was updated and 0 when no row has that CompanyID, never 1.

@@ -2,14 +2,14 @@
 ''' Contract headers, numbers, status, closing, cancelling, copying and contract items (jobs C1-C10, D1),
 ''' through the library against the SQL Server stand-in. Contracts of this file are numbered "0K..."
 ''' (below every lettered prefix, so they never lead the contract numbering); its own documents are
-''' numbered from 28801 (below 32768: CopyContract reads a document number back as Int16). Contracts
+''' numbered from 40801 (above 32767, the Int16 limit, which a document number may pass). Contracts
 ''' that must lead the numbering are removed again by their test.
 ''' </summary>
 <Collection("Database")>
 Public Class ContractTests
 
     Private ReadOnly mdl As PEx.Common.clsDatabaseLogon
-    Private Shared mintDocNo As Integer = 28800
+    Private Shared mintDocNo As Integer = 40800
 
     Public Sub New(ByVal fixture As SqlServerFixture)
         mdl = TestSetup.Logon(fixture)

@@ -274,6 +274,14 @@ Public Class DocumentTests
         Assert.Equal("1:Large:1:2,2:Small:1:1", SubsOf("SFDS" & intInv))
         Assert.Equal("1:Large:1:2,2:Small:1:1", SubsOf("SFSI" & intInv))
         Assert.Equal("1:Large:1:7,2:Small:1:8", SubsOf("SFPO" & intOrder))
+        ' A contract with its estimates only has nothing else to line up.
+        Dim intOnly = NextNo(), strOnly = NewContract(intOnly)
+        NewDoc("SFSO", intOnly, strOnly) : NewDoc("SFPO", intOnly, strOnly)
+        NewLine("SFSO" & intOnly, "SOLE", 1, 2)
+        NewSub("SFSO" & intOnly, "SOLE", 1, 1, "Small", 1, 1, 5)
+        Using da As New DialogAnswerer()
+            Assert.True(clsUpdates.ReorderShipmentAndInvoiceItemFromContract(mdl, strOnly, "SOLE", 1))
+        End Using
 
         ' By description: DS takes sequence and prices of the sales estimate, GR of the purchase one, SI the sequence only.
         Const strPrices As String = ", DOCUMENT_GROSS_PRICE, DOCUMENT_CLAIM, DOCUMENT_COMMISSION, DOCUMENT_NET_PRICE"
