@@ -14,8 +14,8 @@ Public Class clsZENTEZOPayment
     Private mstrErrorMessage As String
 
     ''' <summary>
-    ''' A PaymentID of 0 marks a record not yet saved. Save reads the new identity back only while
-    ''' it is still 0.
+    ''' A PaymentID of 0 marks a record not yet saved. Save reads the new identity back whenever it
+    ''' inserts a row.
     ''' </summary>
     Private mintPaymentID As Integer
     Private mstrContractNumber As String
@@ -49,6 +49,7 @@ Public Class clsZENTEZOPayment
         Dim lrowUpdate As DataRow
         Dim lcnnSQL As SqlConnection
         Dim lintPaymentID As Integer
+        Dim blnNewRow As Boolean = False
 
         Try
             lcnnConnection = New SqlConnection
@@ -78,6 +79,7 @@ Public Class clsZENTEZOPayment
                     ' database to fill.
                     lrowUpdate = ldsSave.Tables(0).NewRow
                     ldsSave.Tables(0).Rows.Add(lrowUpdate)
+                    blnNewRow = True
                 Else
                     lrowUpdate = ldsSave.Tables(0).Rows(0)
                 End If
@@ -154,7 +156,7 @@ Public Class clsZENTEZOPayment
                     ' Only a new record needs its ID read back. @@IDENTITY is per connection, so
                     ' this must run on the connection that did the insert, before the Using block
                     ' ends.
-                    If mintPaymentID = 0 Then
+                    If blnNewRow Then
                         lcmdIdentity = New SqlCommand
                         lcmdIdentity.Connection = lcnnConnection
                         lcmdIdentity.CommandText = "SELECT @@IDENTITY"
@@ -171,6 +173,7 @@ Public Class clsZENTEZOPayment
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+            If lcnnConnection IsNot Nothing Then lcnnConnection.Dispose()
         End Try
 
     End Function
@@ -189,9 +192,10 @@ Public Class clsZENTEZOPayment
         Dim ldsLookup As DataSet
         Dim lrowLookup As DataRow
 
-        ' These two fields are reset so that a NULL in the row leaves them empty. InvoiceNumber,
-        ' CompanyID and CreditControlNotes are not reset and keep their earlier values when the
-        ' column is NULL.
+        ' The nullable fields are reset so that a NULL in the row leaves them empty.
+        mstrInvoiceNumber = Nothing
+        mintCompanyID = 0
+        mstrCreditControlNotes = Nothing
         mintAllocationNo = 0
         mdtAllocationDate = Nothing
         Try
@@ -246,6 +250,7 @@ Public Class clsZENTEZOPayment
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+            If lcnnConnection IsNot Nothing Then lcnnConnection.Dispose()
         End Try
 
     End Function
