@@ -39,6 +39,7 @@ Public Class clsZENTEZOPaymentTerm
         Dim lrowUpdate As DataRow
         Dim lcnnSQL As SqlConnection
         Dim lintPaymentTermID As Integer
+        Dim blnNewRow As Boolean = False
 
         Try
             lcnnConnection = New SqlConnection
@@ -62,6 +63,7 @@ Public Class clsZENTEZOPaymentTerm
                 If ldsSave.Tables(0).Rows.Count = 0 Then
                     lrowUpdate = ldsSave.Tables(0).NewRow
                     ldsSave.Tables(0).Rows.Add(lrowUpdate)
+                    blnNewRow = True
                 Else
                     lrowUpdate = ldsSave.Tables(0).Rows(0)
                 End If
@@ -88,7 +90,7 @@ Public Class clsZENTEZOPaymentTerm
                 If lintRecordsAffected = 1 Then
                     ' The new key is read only for an insert. @@IDENTITY is per connection, so it
                     ' must run here before the Using block disposes the connection.
-                    If mintPaymentTermID = 0 Then
+                    If blnNewRow Then
                         lcmdIdentity = New SqlCommand
                         lcmdIdentity.Connection = lcnnConnection
                         lcmdIdentity.CommandText = "SELECT @@IDENTITY"
@@ -105,6 +107,7 @@ Public Class clsZENTEZOPaymentTerm
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+            If lcnnConnection IsNot Nothing Then lcnnConnection.Dispose()
         End Try
 
     End Function
@@ -155,6 +158,7 @@ Public Class clsZENTEZOPaymentTerm
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+            If lcnnConnection IsNot Nothing Then lcnnConnection.Dispose()
         End Try
 
     End Function
