@@ -121,8 +121,8 @@ Public Class clsZENTEZOProdCommodity
 
 
     ''' <summary>
-    ''' Returns True only when exactly one row matches Code. LEDGER and ACCOUNT keep their earlier
-    ''' values when the column is NULL.
+    ''' Returns True only when exactly one row matches Code. LEDGER and ACCOUNT are set to ""
+    ''' when the column is NULL.
     ''' </summary>
     Public Function Retrieve() As Boolean
 
@@ -158,9 +158,13 @@ Public Class clsZENTEZOProdCommodity
                 mbytActive = lrowLookup.Item("Active")
                 If Not lrowLookup.IsNull("LEDGER") Then
                     mstrLedger = lrowLookup.Item("LEDGER")
+                Else
+                    mstrLedger = ""
                 End If
                 If Not lrowLookup.IsNull("ACCOUNT") Then
                     mstrAccount = lrowLookup.Item("ACCOUNT")
+                Else
+                    mstrAccount = ""
                 End If
                 Retrieve = True
             End If
