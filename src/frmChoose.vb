@@ -42,9 +42,10 @@ Public Class frmChoose
 
         If Me.DialogResult = System.Windows.Forms.DialogResult.OK Then
             If lstItems.SelectedItems.Count = 0 Then
-                ' The warning does not cancel the close, so Choice keeps its earlier value.
+                ' The warning cancels the close, so the user can pick an item.
                 MessageBox.Show("You must select an item from the list!", _
                     LocalAppAndVersion(), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                e.Cancel = True
             Else
                 mstrChoice = lstItems.SelectedItem.ToString()
             End If

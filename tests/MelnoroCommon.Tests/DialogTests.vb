@@ -52,24 +52,28 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub ChooseStringWarnsOnOKWithNothingSelectedAndKeepsTheEarlierChoice()
+    Public Sub ChooseStringWarnsOnOKWithNothingSelectedAndStaysOpen()
         Dim dt As New DataTable
         dt.Columns.Add("ContractNumber")
         dt.Rows.Add("DLG-X")
         dt.Rows.Add("DLG-Y")
-        Dim strChoice As String
+        Dim strChoice As String, blnOpen As Boolean
         Using da As New DialogAnswerer(Sub(frm)
                                            Dim lst = ListOf(frm)
                                            lst.SelectedIndex = 1
                                            GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lst, {EventArgs.Empty})
                                            lst.ClearSelected()
                                            DialogAnswerer.Click("Select")(frm)
+                                           blnOpen = frm.Visible
+                                           lst.SelectedIndex = 0
+                                           DialogAnswerer.Click("Select")(frm)
                                        End Sub, DialogAnswerer.Click("OK"))
             strChoice = clsShowSeafoodForms.ShowChooseStringForm(mdl, "Choose Contract", "", "Melnoro", dt)
             Assert.Equal(2, da.Seen.Count)
             Assert.EndsWith("|You must select an item from the list!", da.Seen(1))
         End Using
-        Assert.Equal("DLG-Y", strChoice)
+        Assert.True(blnOpen)
+        Assert.Equal("DLG-X", strChoice)
     End Sub
 
     <Fact>
