@@ -28,6 +28,7 @@ Handles MyBase.FormClosing
         If Me.DialogResult = Windows.Forms.DialogResult.OK Then
             If lstItems.SelectedItems.Count = 0 Then
                 MessageBox.Show("You must select an item from the list!", LocalAppAndVersion, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                e.Cancel = True
             Else
                 ' CODE must convert to Integer, or CInt throws here.
                 mintChoice = CInt(lstItems.SelectedValue)

@@ -98,15 +98,17 @@ Public Class DialogTests
         Assert.Equal(New String() {"Cold store North", "Cold store South"}, lstListed.ToArray())
         Assert.Equal(12, intChoice)
 
-        ' OK with nothing selected warns and returns 0.
+        ' OK with nothing selected warns and keeps the dialog open for a choice.
         Using da As New DialogAnswerer(Sub(frm)
                                            ListOf(frm).ClearSelected()
+                                           DialogAnswerer.Click("Select")(frm)
+                                           ListOf(frm).SelectedIndex = 0
                                            DialogAnswerer.Click("Select")(frm)
                                        End Sub, DialogAnswerer.Click("OK"))
             intChoice = clsShowSeafoodForms.ShowChooseValueForm(mdl, "Cold store", "", "Melnoro", dt)
             Assert.EndsWith("|You must select an item from the list!", da.Seen.Last())
         End Using
-        Assert.Equal(0, intChoice)
+        Assert.Equal(7, intChoice)
     End Sub
 
     <Fact>
