@@ -90,7 +90,7 @@ Public Class clsSTASurchargeContract
                 End If
 
                 ' Zero is stored as NULL, so an entered 0 and a stored NULL mean the same
-                ' thing. Retrieve skips NULL, so a fresh object reads it back as 0. For
+                ' thing. Retrieve reads NULL back as 0. For
                 ' example, saving a percentage of 0 and a value of 12.5 stores NULL and 12.5,
                 ' which read back as 0 and 12.5.
                 If mdblSurchargePercentage <> 0 Then
@@ -133,8 +133,7 @@ Public Class clsSTASurchargeContract
 
     ''' <summary>
     ''' Returns True only when exactly one row matches; otherwise the fields keep their values.
-    ''' A NULL percentage or value leaves the field as it was, so a reused object can carry a
-    ''' figure from an earlier record.
+    ''' A NULL percentage or value is read as 0.
     ''' </summary>
     Public Function Retrieve() As Boolean
 
@@ -174,10 +173,14 @@ Public Class clsSTASurchargeContract
                 mstrSurchargeCode = oSTASurchargeContractDataDR.Item("SURCHARGE_CODE")
                 If Not oSTASurchargeContractDataDR.IsNull("SURCHARGE_PERCENTAGE") Then
                     mdblSurchargePercentage = oSTASurchargeContractDataDR.Item("SURCHARGE_PERCENTAGE")
+                Else
+                    mdblSurchargePercentage = 0
                 End If
 
                 If Not oSTASurchargeContractDataDR.IsNull("SURCHARGE_VALUE") Then
                     mdblSurchargeValue = oSTASurchargeContractDataDR.Item("SURCHARGE_VALUE")
+                Else
+                    mdblSurchargeValue = 0
                 End If
                 Retrieve = True
 
