@@ -126,6 +126,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String
@@ -157,7 +158,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return shDocCount
 
     End Function
@@ -174,6 +177,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String
@@ -204,7 +208,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return shDocCount
 
     End Function
@@ -246,6 +252,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String
@@ -271,7 +278,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return shInvoiceCount
 
     End Function
@@ -324,6 +333,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         ' Setup the command object
         Dim strSQL As String
         ' The inner ISNULL turns null values into 0 and the outer one covers a document with no
@@ -349,7 +359,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dblTotValue
     End Function
 
@@ -449,6 +461,7 @@ Public Class clsLookups
         Dim dsLookup As New DataSet("dsLookup")
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         objCommand.CommandTimeout = 120 ' Two minutes...
         ' Setup the data adapter and dataset
         daLookup.SelectCommand = objCommand
@@ -466,7 +479,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return datSupPaid
     End Function
 
@@ -496,6 +511,7 @@ Public Class clsLookups
         Dim dsLookup As New DataSet("dsLookup")
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         objcommand.CommandTimeout = 120 ' Two minutes...
         ' Setup the data adapter and dataset
         daLookup.SelectCommand = objcommand
@@ -514,7 +530,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return blnYesHasPriorInvoices
 
     End Function
@@ -590,6 +608,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String = "SELECT TOP 1 ContractItemID" & vbCrLf
@@ -600,8 +619,10 @@ Public Class clsLookups
         AddStringParameter(objcommand, "@ContractNo", strContractNo)
         ' Lowest item id. With no item, ExecuteScalar gives Nothing, which becomes 0.
         intFirstItemID = objcommand.ExecuteScalar
+        Finally
         ' Close the connection before finishing...
         objConnection.Close()
+        End Try
         Return intFirstItemID
 
     End Function
@@ -621,6 +642,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Attempt one - using DSI link to the document...
         Dim strSQL As String = "SELECT DOCUMENT_NO" & vbCrLf
@@ -689,7 +711,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return strDocNo
     End Function
 
@@ -701,6 +725,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT DOCUMENT_DATE" & vbCrLf
         strSQL = strSQL & " FROM DSDBA.DOCUMENTS" & vbCrLf
         strSQL = strSQL & " WHERE COMPANY = @CompanyCode" & vbCrLf
@@ -732,7 +757,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return datInvoice
 
     End Function
@@ -746,6 +773,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object: live DS/GR documents of the contract naming another contract's container
         Dim strSQL As String = "SELECT COUNT(D.DOCUMENT_NO)" & vbCrLf
@@ -773,7 +801,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return blnSpurious
 
     End Function
@@ -786,6 +816,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         ' A null PROGRESS comes back as "". No header, or more than one, also gives "".
         Dim strSQL As String = "SELECT ISNULL(PROGRESS,'')" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_CONTRACT_HEADERS" & vbCrLf
@@ -809,7 +840,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return strStatus
     End Function
 
@@ -823,6 +856,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT D.DOCUMENT_TYPE," & vbCrLf
         If blnOuter Then
             strSQL = strSQL & " SUM(ISNULL(DI.OUTER_QTY,0))" & vbCrLf
@@ -868,7 +902,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dblQuantity
     End Function
 
@@ -904,6 +940,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String = "SELECT COUNT(ContainerID)" & vbCrLf
@@ -927,7 +964,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return intCount
 
 
@@ -947,6 +986,7 @@ Public Class clsLookups
         ' Setup the connection to the database.
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         strSQL = "SELECT COUNT(*)" & vbCrLf
@@ -975,7 +1015,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
 
         Return intSequence
     End Function
@@ -997,6 +1039,7 @@ Public Class clsLookups
         ' Setup the connection to the database.
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         strSQL = "SELECT COUNT(*)" & vbCrLf
@@ -1025,7 +1068,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
 
         Return blnStatus
 
@@ -1138,6 +1183,7 @@ Public Class clsLookups
         ' setup the connection to the database.
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Firstly - the DS and GR documents for the specific container number/id...
         strSQL = "SELECT D1.DOCUMENT_NO AS 'DS'," & vbCrLf
@@ -1317,7 +1363,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return blnDocsExist
 
     End Function
@@ -1501,6 +1549,7 @@ Public Class clsLookups
 
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         ' Setup the command object
         Dim strSQL As String = "SELECT I.INVOICEID," & vbCrLf
         strSQL = strSQL & " ISNULL(D.DOCUMENT_NO,'')" & vbCrLf
@@ -1533,8 +1582,10 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         ' Close the connection before finishing...
         objConnection.Close()
+        End Try
         Return strInvoiceNumber
 
     End Function
@@ -1547,6 +1598,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         Dim strSQL As String = "SELECT InvoiceID" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_INVOICES" & vbCrLf
@@ -1556,7 +1608,9 @@ Public Class clsLookups
         ' Nothing from ExecuteScalar, meaning no invoice with that number, becomes 0.
         intInvoiceID = objCommand.ExecuteScalar
 
+        Finally
         objConnection.Close()
+        End Try
         Return intInvoiceID
 
 
@@ -1570,6 +1624,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         Dim strSQL As String = "SELECT InvoiceNumber" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_INVOICES" & vbCrLf
@@ -1578,7 +1633,9 @@ Public Class clsLookups
         ' When no invoice has that id, the result is Nothing rather than "".
         strInvoiceNumber = objCommand.ExecuteScalar
 
+        Finally
         objConnection.Close()
+        End Try
         Return strInvoiceNumber
 
     End Function
@@ -1595,6 +1652,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT D2.DOCUMENT_NO" & vbCrLf
         strSQL = strSQL & " FROM DSDBA.DOCUMENTS D1" & vbCrLf
         strSQL = strSQL & " INNER JOIN DSDBA.DOCUMENTS D2" & vbCrLf
@@ -1623,8 +1681,10 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         ' Close the connection before finishing...
         objConnection.Close()
+        End Try
         Return strRetVal
 
     End Function
@@ -1703,6 +1763,8 @@ Public Class clsLookups
             objConnection.Close()
         Catch ex As Exception
 
+        Finally
+            objConnection.Close()
         End Try
         Return intRetVal
     End Function
@@ -2110,6 +2172,8 @@ Public Class clsLookups
             objConnection.Close()
         Catch ex As Exception
 
+        Finally
+            objConnection.Close()
         End Try
         Return blnRetVal
     End Function
@@ -2843,6 +2907,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String
         ' The query groups by document type, and a single document number has one type. TOP 1
         ' therefore does not change the result.
@@ -2900,7 +2965,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dblQuantity
 
     End Function
@@ -2917,6 +2984,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String
         If blnGetInvoiceStatus Then
             strSQL = "SELECT D.INVOICE_STATUS" & vbCrLf
@@ -2955,7 +3023,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return strStatus
 
     End Function
@@ -2973,6 +3043,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Setup the command object
         Dim strSQL As String = "SELECT COUNT(*)" & vbCrLf
@@ -3007,7 +3078,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
 
         Return blnRetVal
 
@@ -3126,6 +3199,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT TOP 1 ExchangeRate" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_CURRENCYDETAIL" & vbCrLf
         strSQL = strSQL & " WHERE Currency = @CurrencyCode" & vbCrLf
@@ -3151,7 +3225,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dbl
     End Function
 
@@ -3213,6 +3289,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT CT.CREDITINSURANCE" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_COMPANIES CO" & vbCrLf
         strSQL = strSQL & " INNER JOIN PCSDBA.STA_COUNTRIES CT" & vbCrLf
@@ -3233,7 +3310,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dblCrediInsurance
     End Function
 
@@ -3247,6 +3326,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT CT.COUNTRYNAME" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_COMPANIES CO" & vbCrLf
         strSQL = strSQL & " INNER JOIN PCSDBA.STA_COUNTRIES CT" & vbCrLf
@@ -3267,7 +3347,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return strCountry
     End Function
 
@@ -3278,6 +3360,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         ' A company with no bank gives 0.
         Dim strSQL As String = "SELECT ISNULL(BANKID,0)" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_COMPANIES" & vbCrLf
@@ -3297,7 +3380,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return intRetVal
     End Function
 
@@ -3315,6 +3400,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Clean tools for database searches...
         strNamePSF = strNamePSF.Replace("'", "''")
@@ -3350,7 +3436,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dtbComp
     End Function
 
@@ -3365,6 +3453,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT CountryID" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_COUNTRIES" & vbCrLf
         strSQL = strSQL & " WHERE COUNTRYNAME = @Country"
@@ -3384,7 +3473,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return intRetVal
 
     End Function
@@ -3399,6 +3490,7 @@ Public Class clsLookups
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT PortID" & vbCrLf
         strSQL = strSQL & " FROM PCSDBA.STA_PORTS" & vbCrLf
         strSQL = strSQL & " WHERE PORT = @Port"
@@ -3418,7 +3510,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return intRetVal
 
     End Function
@@ -3439,6 +3533,7 @@ Public Class clsLookups
         'get the interest rate per currrency
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         strSQL = "SELECT TOP 1 IRH.NEWRATE" & vbCrLf
         strSQL = strSQL & " FROM SQSDBA.M_CURRENCY AS CUR" & vbCrLf
         strSQL = strSQL & " INNER JOIN PCSDBA.STA_INTERESTRATEHISTORY AS IRH" & vbCrLf
@@ -3462,7 +3557,9 @@ Public Class clsLookups
         End If
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return dblRet
     End Function
 
@@ -3479,6 +3576,7 @@ Public Class clsLookups
         Dim objConnection As New System.Data.SqlClient.SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
         Dim strSQL As String = "SELECT DISTINCT DOCUMENT_NO" & vbCrLf
         strSQL = strSQL & " FROM DSDBA.DOCUMENTS" & vbCrLf
         strSQL = strSQL & " WHERE DOCUMENT_TITLE = @Title" & vbCrLf
@@ -3503,7 +3601,9 @@ Public Class clsLookups
         ' Clean up our resources...
         daLookup = Nothing
         dsLookup = Nothing
+        Finally
         objConnection.Close()
+        End Try
         Return strProduct
 
     End Function
