@@ -379,6 +379,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' Sort keys: <Select> is 1, <All> is 2 and real rows are 3. ORDER BY 1, 3 then sorts
         ' the real rows by DESCRIPTION.
@@ -447,7 +448,7 @@ Public Class clsPopulate
         End If
         strSQL &= " ORDER BY 1, 3"
 
-        ' No Try in this method, so query errors reach the caller.
+        ' Query errors are not caught in this method and reach the caller.
         sqlComm = New SqlCommand(strSQL, sqlConn)
         sqlAdpt = New SqlDataAdapter()
 
@@ -484,7 +485,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -548,10 +551,11 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' CODE and DESCRIPTION are the same string from PCSDBA.FormatDateAsString, one per
-        ' distinct value, sorted descending as text. No Try here, so query errors reach the
-        ' caller.
+        ' distinct value, sorted descending as text. Query errors are not caught here and
+        ' reach the caller.
         strSQL = "SELECT DISTINCT PCSDBA.FormatDateAsString(CONTRACTDATE,'YYYY-MM') AS CODE," & vbNewLine
         strSQL &= " PCSDBA.FormatDateAsString(CONTRACTDATE,'YYYY-MM') AS DESCRIPTION" & vbNewLine
         strSQL &= " FROM PCSDBA.STA_CONTRACT_HEADERS" & vbNewLine
@@ -581,7 +585,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -602,6 +608,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT C.CompanyID AS CODE," & vbNewLine
         strSQL &= " C.CompanyName as DESCRIPTION" & vbNewLine
@@ -629,7 +636,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -644,6 +653,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' The three modes exclude each other. blnOnlyInPSF takes precedence over
         ' blnIAoffInPSF, and blnActiveOnly only applies when both are False. In the first mode
@@ -695,7 +705,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -714,6 +726,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' The same three modes as PopulateSTACountryList, on the COMMODITY ledger. The first
         ' mode returns ledger ACCOUNTs; the others return the commodity Code.
@@ -761,7 +774,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -779,6 +794,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT BankID AS CODE," & vbNewLine
         strSQL &= " Currencycode + ': ' + BankName as DESCRIPTION" & vbNewLine
@@ -809,7 +825,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -833,6 +851,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT 3," & vbNewLine 'Puts it in codesort order.
         strSQL &= " C.CompanyID AS CODE," & vbNewLine
@@ -892,7 +911,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -906,6 +927,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT 2," & vbNewLine 'Puts it in codesort order.
         strSQL &= " BankID AS CODE," & vbNewLine
@@ -949,7 +971,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -965,6 +989,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT 2," & vbNewLine 'Puts it in codesort order.
         strSQL &= " CountryID AS CODE," & vbNewLine
@@ -1012,7 +1037,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1030,6 +1057,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT BrandID," & vbNewLine
         strSQL &= " Brand," & vbNewLine
@@ -1066,7 +1094,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1080,6 +1110,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT 2," & vbNewLine 'Puts it in codesort order.
         strSQL &= " CODE," & vbNewLine
@@ -1136,7 +1167,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1152,6 +1185,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT 2," & vbNewLine 'Puts it in codesort order.
         strSQL &= " CompanyTypeID AS CODE," & vbNewLine
@@ -1196,7 +1230,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1305,6 +1341,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' DISTINCT and UNION compare the full ContractDate, so two contracts on the same day
         ' at different times show the same text twice.
@@ -1354,7 +1391,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1383,6 +1422,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' With blnLockIfNone the combo is disabled before the query and re-enabled only when
         ' more than two rows come back, i.e. at least two contracts. A single contract is
@@ -1484,7 +1524,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
         Return intTempCount
 
@@ -1505,6 +1547,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT DISTINCT 2," & vbNewLine 'Puts it in codedate order.
         strSQL &= " CH.CONTRACTNUMBER AS CODE," & vbNewLine
@@ -1557,7 +1600,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1623,6 +1668,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT I.INVOICEID AS CODE," & vbNewLine
         strSQL &= " I.INVOICENUMBER AS DESCRIPTION" & vbNewLine
@@ -1654,7 +1700,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1667,6 +1715,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT CONTAINERID AS CODE," & vbNewLine
         strSQL &= " CONTAINERNUMBER AS DESCRIPTION" & vbNewLine
@@ -1690,7 +1739,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -1938,6 +1989,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         strSQL = "SELECT I.INVOICEID," & vbNewLine
         strSQL &= " C.CONTAINERID," & vbNewLine
@@ -1994,7 +2046,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -2012,6 +2066,7 @@ Public Class clsPopulate
 
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
 
         ' Sorts by ContactID, then Forename. The subitems after the ID are salutation,
         ' forename, surname, phone and notes.
@@ -2051,7 +2106,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Sub
 
@@ -2470,6 +2527,7 @@ Public Class clsPopulate
         dsLookup = New DataSet("dsLookup")
         sqlConn.ConnectionString = dl.ConnectString
         sqlConn.Open()
+        Try
         ' Allows 120 seconds rather than the 30-second SqlCommand default.
         sqlComm.CommandTimeout = 120
         sqlAdpt.SelectCommand = sqlComm
@@ -2480,7 +2538,9 @@ Public Class clsPopulate
         sqlAdpt = Nothing
         dsLookup = Nothing
 
+        Finally
         sqlConn.Close()
+        End Try
 
     End Function
 
