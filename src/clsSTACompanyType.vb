@@ -57,11 +57,13 @@ Public Class clsSTACompanyType
 			Dim cmbInsert As SqlCommandBuilder = New SqlCommandBuilder(adpInsert)
 			Dim drNew As DataRow
 			Dim intResult As Integer
+			Dim blnNewRow As Boolean = False
 
 			Using cndSTACompanyType
 				If dstInsert.Tables(0).Rows.Count = 0 Then
 					drNew = dstInsert.Tables(0).NewRow
 					dstInsert.Tables(0).Rows.Add(drNew)
+					blnNewRow = True
 				Else
 					drNew = dstInsert.Tables(0).Rows(0)
 				End If
@@ -102,7 +104,7 @@ Public Class clsSTACompanyType
 				If intResult = 1 Then
 					' The identity is read only for a new record. It uses the same open connection
 					' because @@IDENTITY is per session.
-					If mintCompanyTypeID = 0 Then
+					If blnNewRow Then
 						Dim objCommand As SqlCommand = New SqlCommand
 						objCommand.Connection = cndSTACompanyType
 						objCommand.CommandText = "SELECT @@IDENTITY"
@@ -157,17 +159,24 @@ Public Class clsSTACompanyType
 				mstrCompanyType = drNew.Item("CompanyType")
 				If Not drNew.IsNull("LEDGER") Then
 					mstrLedger = drNew.Item("LEDGER")
+				Else
+					mstrLedger = Nothing
 				End If
 				If Not drNew.IsNull("KEYNAME") Then
 					mstrKeyname = drNew.Item("KEYNAME")
+				Else
+					mstrKeyname = Nothing
 				End If
 				If Not drNew.IsNull("KEYVALUE") Then
 					mstrKeyvalue = drNew.Item("KEYVALUE")
+				Else
+					mstrKeyvalue = Nothing
 				End If
-				' A NULL Active keeps the previous value, so reading back a type saved as inactive
-				' leaves mblnActive as it was.
+				' A NULL Active is read as False, since Save stores an inactive type as NULL.
 				If Not drNew.IsNull("Active") Then
 					mblnActive = drNew.Item("Active")
+				Else
+					mblnActive = False
 				End If
 				Retrieve = True
 
