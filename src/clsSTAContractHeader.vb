@@ -270,6 +270,8 @@ Public Class clsSTAContractHeader
         Catch objException As Exception
             ' Set error condition
             mstrErrorMessage = objException.Message
+        Finally
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
 
         ' Return value
@@ -279,9 +281,8 @@ Public Class clsSTAContractHeader
 
     ''' <summary>
     ''' Loads the header row for ContractNumber plus the name of its progress code. Returns True
-    ''' only when exactly one row matches. Columns that are NULL leave the field's current value
-    ''' unchanged rather than clearing it, so a reused instance can carry values over from an
-    ''' earlier contract.
+    ''' only when exactly one row matches. A NULL column clears its field, except the
+    ''' decimal-place fields, which keep the defaults set below.
     ''' </summary>
     Public Function Retrieve() As Boolean
 
@@ -310,8 +311,8 @@ Public Class clsSTAContractHeader
             strSearch = "SELECT H.*," & vbCrLf
             strSearch = strSearch & " S.CONTRACTSTATUS" & vbCrLf
             strSearch = strSearch & " FROM PCSDBA.STA_CONTRACT_HEADERS H" & vbCrLf
-            ' The left join keeps the row when Progress has no matching status. ProgressName then
-            ' keeps its previous value.
+            ' The left join keeps the row when Progress has no matching status. ProgressName is
+            ' then cleared.
             strSearch = strSearch & " LEFT JOIN PCSDBA.STA_CONTRACTSTATUSES S" & vbCrLf
             strSearch = strSearch & " ON S.CONTRACTSTATUSCODE = H.PROGRESS" & vbCrLf
             strSearch = strSearch & " WHERE H.ContractNumber = @ContractNumber" & vbCrLf
@@ -331,39 +332,39 @@ Public Class clsSTAContractHeader
                 drRecord = dsLookup.Tables(0).Rows(0)
                 ' Populate object with data received
                 mstrContractNumber = CType(drRecord.Item("ContractNumber"), String)
-                If drRecord.IsNull("ContractDate") = False Then mdtContractDate = CType(drRecord.Item("ContractDate"), Date)
-                If drRecord.IsNull("Containers") = False Then mintContainers = CType(drRecord.Item("Containers"), Integer)
-                If drRecord.IsNull("SupplierID") = False Then mintSupplierID = CType(drRecord.Item("SupplierID"), Integer)
-                If drRecord.IsNull("CustomerID") = False Then mintCustomerID = CType(drRecord.Item("CustomerID"), Integer)
-                If drRecord.IsNull("ProfitCurrency") = False Then mstrProfitCurrency = CType(drRecord.Item("ProfitCurrency"), String)
-                If drRecord.IsNull("Alert") = False Then mintAlert = CType(drRecord.Item("Alert"), Integer)
-                If drRecord.IsNull("DateQualifier") = False Then mstrDateQualifier = CType(drRecord.Item("DateQualifier"), String)
-                If drRecord.IsNull("ShipmentDate") = False Then mdtShipmentDate = CType(drRecord.Item("ShipmentDate"), Date)
-                If drRecord.IsNull("ShipmentText") = False Then mstrShipmentText = CType(drRecord.Item("ShipmentText"), String)
-                If drRecord.IsNull("Origin") = False Then mintOrigin = CType(drRecord.Item("Origin"), Integer)
-                If drRecord.IsNull("Destination") = False Then mintDestination = CType(drRecord.Item("Destination"), Integer)
-                If drRecord.IsNull("Via") = False Then mintVia = CType(drRecord.Item("Via"), Integer)
+                If drRecord.IsNull("ContractDate") = False Then mdtContractDate = CType(drRecord.Item("ContractDate"), Date) Else mdtContractDate = Nothing
+                If drRecord.IsNull("Containers") = False Then mintContainers = CType(drRecord.Item("Containers"), Integer) Else mintContainers = 0
+                If drRecord.IsNull("SupplierID") = False Then mintSupplierID = CType(drRecord.Item("SupplierID"), Integer) Else mintSupplierID = 0
+                If drRecord.IsNull("CustomerID") = False Then mintCustomerID = CType(drRecord.Item("CustomerID"), Integer) Else mintCustomerID = 0
+                If drRecord.IsNull("ProfitCurrency") = False Then mstrProfitCurrency = CType(drRecord.Item("ProfitCurrency"), String) Else mstrProfitCurrency = Nothing
+                If drRecord.IsNull("Alert") = False Then mintAlert = CType(drRecord.Item("Alert"), Integer) Else mintAlert = 0
+                If drRecord.IsNull("DateQualifier") = False Then mstrDateQualifier = CType(drRecord.Item("DateQualifier"), String) Else mstrDateQualifier = Nothing
+                If drRecord.IsNull("ShipmentDate") = False Then mdtShipmentDate = CType(drRecord.Item("ShipmentDate"), Date) Else mdtShipmentDate = Nothing
+                If drRecord.IsNull("ShipmentText") = False Then mstrShipmentText = CType(drRecord.Item("ShipmentText"), String) Else mstrShipmentText = Nothing
+                If drRecord.IsNull("Origin") = False Then mintOrigin = CType(drRecord.Item("Origin"), Integer) Else mintOrigin = 0
+                If drRecord.IsNull("Destination") = False Then mintDestination = CType(drRecord.Item("Destination"), Integer) Else mintDestination = 0
+                If drRecord.IsNull("Via") = False Then mintVia = CType(drRecord.Item("Via"), Integer) Else mintVia = 0
                 ' These columns are read without a NULL check, so a NULL in any of them raises an
                 ' exception. The result is False and the message is in ErrorMessage.
                 mbytShippingComplete = CType(drRecord.Item("ShippingComplete"), Byte)
                 mbytClaimsComplete = CType(drRecord.Item("ClaimsComplete"), Byte)
-                If drRecord.IsNull("Progress") = False Then mstrProgress = CType(drRecord.Item("Progress"), String)
-                If drRecord.IsNull("Creator") = False Then mstrCreator = CType(drRecord.Item("Creator"), String)
-                If drRecord.IsNull("Closed") = False Then mdtClosed = CType(drRecord.Item("Closed"), Date)
+                If drRecord.IsNull("Progress") = False Then mstrProgress = CType(drRecord.Item("Progress"), String) Else mstrProgress = Nothing
+                If drRecord.IsNull("Creator") = False Then mstrCreator = CType(drRecord.Item("Creator"), String) Else mstrCreator = Nothing
+                If drRecord.IsNull("Closed") = False Then mdtClosed = CType(drRecord.Item("Closed"), Date) Else mdtClosed = Nothing
                 mbytWasCancelled = CType(drRecord.Item("WasCancelled"), Byte)
-                If drRecord.IsNull("Notes") = False Then mstrNotes = CType(drRecord.Item("Notes"), String)
-                If drRecord.IsNull("ETD") = False Then mdtEtd = CType(drRecord.Item("ETD"), Date)
-                If drRecord.IsNull("ETA") = False Then mdtEta = CType(drRecord.Item("ETA"), Date)
-                If drRecord.IsNull("AdminNotes") = False Then mstrAdminNotes = CType(drRecord.Item("AdminNotes"), String)
-                If drRecord.IsNull("TraderNotes") = False Then mstrTraderNotes = CType(drRecord.Item("TraderNotes"), String)
-                If drRecord.IsNull("EstimateNotes") = False Then mstrEstimateNotes = CType(drRecord.Item("EstimateNotes"), String)
-                If drRecord.IsNull("DocumentNo") = False Then mintDocumentNo = CType(drRecord.Item("DocumentNo"), Integer)
-                If drRecord.IsNull("ContractStatus") = False Then mstrProgressName = CType(drRecord.Item("ContractStatus"), String)
+                If drRecord.IsNull("Notes") = False Then mstrNotes = CType(drRecord.Item("Notes"), String) Else mstrNotes = Nothing
+                If drRecord.IsNull("ETD") = False Then mdtEtd = CType(drRecord.Item("ETD"), Date) Else mdtEtd = Nothing
+                If drRecord.IsNull("ETA") = False Then mdtEta = CType(drRecord.Item("ETA"), Date) Else mdtEta = Nothing
+                If drRecord.IsNull("AdminNotes") = False Then mstrAdminNotes = CType(drRecord.Item("AdminNotes"), String) Else mstrAdminNotes = Nothing
+                If drRecord.IsNull("TraderNotes") = False Then mstrTraderNotes = CType(drRecord.Item("TraderNotes"), String) Else mstrTraderNotes = Nothing
+                If drRecord.IsNull("EstimateNotes") = False Then mstrEstimateNotes = CType(drRecord.Item("EstimateNotes"), String) Else mstrEstimateNotes = Nothing
+                If drRecord.IsNull("DocumentNo") = False Then mintDocumentNo = CType(drRecord.Item("DocumentNo"), Integer) Else mintDocumentNo = 0
+                If drRecord.IsNull("ContractStatus") = False Then mstrProgressName = CType(drRecord.Item("ContractStatus"), String) Else mstrProgressName = Nothing
                 If drRecord.IsNull("DPsQtySales") = False Then mintDPsQtySales = CType(drRecord.Item("DPsQtySales"), Integer)
                 If drRecord.IsNull("DPsPriceSales") = False Then mintDPsPriceSales = CType(drRecord.Item("DPsPriceSales"), Integer)
                 If drRecord.IsNull("DPsQtyPurch") = False Then mintDPsQtyPurch = CType(drRecord.Item("DPsQtyPurch"), Integer)
                 If drRecord.IsNull("DPsPricePurch") = False Then mintDPsPricePurch = CType(drRecord.Item("DPsPricePurch"), Integer)
-                If drRecord.IsNull("SalesSector") = False Then mstrSalesSector = CType(drRecord.Item("SalesSector"), String)
+                If drRecord.IsNull("SalesSector") = False Then mstrSalesSector = CType(drRecord.Item("SalesSector"), String) Else mstrSalesSector = Nothing
                 mintCashContract = CType(drRecord.Item("CashContract"), Integer)
                 mintViewed = CType(drRecord.Item("Viewed"), Integer)
                 blnResult = True
@@ -377,6 +378,8 @@ Public Class clsSTAContractHeader
         Catch objException As Exception
             ' Set error condition
             mstrErrorMessage = objException.Message
+        Finally
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
 
         ' Return value
@@ -847,6 +850,8 @@ Public Class clsSTAContractHeader
         Catch objException As Exception
             ' Set error condition
             mstrErrorMessage = objException.Message
+        Finally
+            If objConnection IsNot Nothing Then objConnection.Close()
         End Try
 
         ' Return value
@@ -1938,7 +1943,7 @@ ContractShipped:
     ''' suffix is one more than the suffix of the first contract in the descending order below. That
     ''' query is not limited to dtIn's prefix, so the highest existing contract across all prefixes
     ''' sets the next suffix. Example: dtIn in March 2023 with "CB017" first in order gives "CC018".
-    ''' There is no Try in this method, so connection and conversion errors reach the caller.
+    ''' Connection and conversion errors reach the caller.
     ''' </summary>
     Public Shared Function GetNewContractNumber(ByVal dl As clsDatabaseLogon, ByVal dtIn As Date) As String
         ' Purpose : Allocate the next available unique contract number for a given contract date
@@ -1953,6 +1958,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Get all contract numbers, highest first
         Dim strSearch As String = "SELECT ContractNumber"
@@ -2036,8 +2042,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         Return strResult
 
@@ -2123,6 +2131,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Count the records matching the contract number
         Dim strSearch As String = "SELECT COUNT(*)" & vbCrLf
@@ -2146,8 +2155,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Return value
         Return blnResult
@@ -2168,6 +2179,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the specified record
         Dim strSearch As String = "SELECT ContractNumber" & vbCrLf
@@ -2194,8 +2206,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Return contract number; or '' if not found
         Return strResult
@@ -2216,6 +2230,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the grand total no of Estimate Items quantity = on an unreceipted contract
         Dim strSearch As String = "SELECT D.REFERENCE_1," & vbCrLf
@@ -2261,8 +2276,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Return value
         Return dblResult
@@ -2283,6 +2300,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the specified record
         Dim strSearch As String = "SELECT ContractNumber" & vbCrLf
@@ -2308,8 +2326,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Return contract number; or '' if not found
         Return strResult
@@ -2329,6 +2349,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the specified record
         Dim strSearch As String = "SELECT cur.ExchangeRate" & vbCrLf
@@ -2364,8 +2385,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Returns the latest rate                             
         Return dblResult
@@ -2387,6 +2410,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the specified record
         Dim strSearch As String = "SELECT ExchangeRate" & vbCrLf
@@ -2449,8 +2473,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         ' Returns the latest rate                             
         Return dblResult
@@ -2470,6 +2496,7 @@ ContractShipped:
         Dim objConnection As New SqlConnection
         objConnection.ConnectionString = dl.ConnectString
         objConnection.Open()
+        Try
 
         ' Define SQL Statement to check the specified record
         If strSP = "S" Then
@@ -2499,8 +2526,10 @@ ContractShipped:
         objDataAdapter = Nothing
         dsLookup = Nothing
 
+        Finally
         ' Close connection
         objConnection.Close()
+        End Try
 
         Return intResult
 
