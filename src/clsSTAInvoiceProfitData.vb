@@ -119,7 +119,7 @@ Public Class clsSTAInvoiceProfitData
                 End If
                 ' #12:00:00 AM# is the default Date value, so it means the property was never
                 ' set. It is stored as NULL, since a SQL Server datetime cannot hold year 1.
-                ' Retrieve skips NULL dates, so a fresh object gets the default back.
+                ' Retrieve reads a NULL date back as the default.
                 If mdtSupplierPaidDate <> #12:00:00 AM# Then
                     oInvoiceProfitDataDR.Item("SupplierPaidDate") = mdtSupplierPaidDate
                 Else
@@ -224,22 +224,31 @@ Public Class clsSTAInvoiceProfitData
                 mdblExchangeRate = oInvoiceProfitDataDR.Item("ExchangeRate")
                 mdblSupplierPaidValue = oInvoiceProfitDataDR.Item("SupplierPaidValue")
                 mbytInAspic = oInvoiceProfitDataDR.Item("InAspic")
-                ' A NULL column leaves the field at its current value, so reusing one object
-                ' for another key can keep values from the previous record.
+                ' A NULL column clears the field.
                 If Not oInvoiceProfitDataDR.IsNull("Notes") Then
                     mstrNotes = oInvoiceProfitDataDR.Item("Notes")
+                Else
+                    mstrNotes = Nothing
                 End If
                 If Not oInvoiceProfitDataDR.IsNull("SupplierPaidDate") Then
                     mdtSupplierPaidDate = oInvoiceProfitDataDR.Item("SupplierPaidDate")
+                Else
+                    mdtSupplierPaidDate = Nothing
                 End If
                 If Not oInvoiceProfitDataDR.IsNull("PaymentDue") Then
                     mdtPaymentDue = oInvoiceProfitDataDR.Item("PaymentDue")
+                Else
+                    mdtPaymentDue = Nothing
                 End If
                 If Not oInvoiceProfitDataDR.IsNull("PaymentMade") Then
                     mdtPaymentMade = oInvoiceProfitDataDR.Item("PaymentMade")
+                Else
+                    mdtPaymentMade = Nothing
                 End If
                 If Not oInvoiceProfitDataDR.IsNull("SupplierCurrency") Then
                     mstrSupplierCurrency = oInvoiceProfitDataDR.Item("SupplierCurrency")
+                Else
+                    mstrSupplierCurrency = Nothing
                 End If
                 mdblCustomerCreditTotal = oInvoiceProfitDataDR.Item("CustomerCreditTotal")
                 mdblSupplierDebitTotal = oInvoiceProfitDataDR.Item("SupplierDebitTotal")
@@ -247,6 +256,8 @@ Public Class clsSTAInvoiceProfitData
 
                 If Not oInvoiceProfitDataDR.IsNull("ProfitCurrency") Then
                     mstrProfitCurrency = oInvoiceProfitDataDR.Item("ProfitCurrency")
+                Else
+                    mstrProfitCurrency = Nothing
                 End If
 
                 Retrieve = True
