@@ -96,6 +96,8 @@ Partial Public Class clsSurcharges
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cn.Close()
         End Try
 
         Return dsOut
@@ -360,6 +362,8 @@ Partial Public Class clsSurcharges
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cn.Close()
         End Try
 
         Return blnOut
@@ -532,6 +536,8 @@ ExitSub:
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cn.Close()
         End Try
         mstrEstimateNo = strSavedEstimateNo
 
@@ -591,6 +597,8 @@ ExitSub:
 
         Catch ex As Exception
             mstrErrorMessage = ex.Message
+        Finally
+            cn.Close()
         End Try
 
         Return dsOut
