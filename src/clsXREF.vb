@@ -301,7 +301,7 @@ Public Class clsXREF
     ''' After the user confirms, deletes every row in each group that holds the contract's CT
     ''' row, not just that row. The CT row is found by the document number of the SO document
     ''' whose REFERENCE_1 equals strContract. Returns True once the delete has run, even if no
-    ''' rows matched, and False when the user cancels. There is no Try block, so database errors
+    ''' rows matched, and False when the user cancels. Database errors are not caught and
     ''' reach the caller.
     ''' </summary>
     Public Shared Function ClearContractXrefs(ByVal dl As clsDatabaseLogon, ByVal strContract As String) As Boolean
@@ -318,6 +318,7 @@ Public Class clsXREF
 
             cnSecurityProfiles.ConnectionString = dl.ConnectString
             cnSecurityProfiles.Open()
+            Try
 
             strSQL = "DELETE" & ControlChars.NewLine
             strSQL = strSQL & " FROM DSDBA.DOCUMENT_XREF" & ControlChars.NewLine
@@ -338,7 +339,9 @@ Public Class clsXREF
             cmSecurityProfiles.ExecuteNonQuery()
             blnResult = True
 
+            Finally
             cnSecurityProfiles.Close()
+            End Try
 
         End If
 
