@@ -1,5 +1,5 @@
 ''' <summary>
-''' Contract headers, numbers, status, closing, cancelling, copying and contract items (jobs C1-C10, D1),
+''' Contract headers, numbers, status, closing, cancelling, copying and contract items,
 ''' through the library against the SQL Server stand-in. Contracts of this file are numbered "0K..."
 ''' (below every lettered prefix, so they never lead the contract numbering); its own documents are
 ''' numbered from 40801 (above 32767, the Int16 limit, which a document number may pass). Contracts

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Look-ups over documents, invoices and containers (jobs F1-F9 of clsLookups and clsDatasets) against the SQL
+''' Look-ups over documents, invoices and containers (clsLookups and clsDatasets) against the SQL
 ''' Server stand-in, on rows made with DocumentTestData (DocumentTests.vb).
 ''' </summary>
 <Collection("Database")>

@@ -114,7 +114,7 @@ Public MustInherit Class DocumentTestData
 End Class
 
 ''' <summary>
-''' Document lines and sub-items of a contract (jobs E1-E4 of clsUpdates) against the SQL Server stand-in.
+''' Document lines and sub-items of a contract (clsUpdates) against the SQL Server stand-in.
 ''' </summary>
 <Collection("Database")>
 Public Class DocumentTests

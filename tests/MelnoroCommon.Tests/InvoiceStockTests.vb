@@ -1,5 +1,5 @@
 ''' <summary>
-''' Containers, invoices, payments, stock and audit (jobs G1-G6, J1-J3, K1, K2) through the library's
+''' Containers, invoices, payments, stock and audit through the library's
 ''' record classes and helpers against the SQL Server stand-in.
 ''' </summary>
 <Collection("Database")>

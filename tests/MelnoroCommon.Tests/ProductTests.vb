@@ -1,5 +1,5 @@
 ''' <summary>
-''' Products and layered product codes (jobs A1-A5) through clsSTAProduct and the product-code
+''' Products and layered product codes through clsSTAProduct and the product-code
 ''' table classes against the SQL Server stand-in. Codes start with "P7" so no other test meets them.
 ''' </summary>
 <Collection("Database")>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Data sets, pickers, combos and lists for screens (jobs L1-L4, M2-M12), filling real WinForms
+''' Data sets, pickers, combos and lists for screens, filling real WinForms
 ''' controls. Rows made here use contract numbers starting Q12, document numbers 812xxx and names
 ''' starting Q12.
 ''' </summary>
