@@ -1942,7 +1942,8 @@ ContractShipped:
     ''' Builds a contract number from two letters for dtIn followed by a three-digit suffix. The
     ''' suffix is one more than the suffix of the first contract in the descending order below. That
     ''' query is not limited to dtIn's prefix, so the highest existing contract across all prefixes
-    ''' sets the next suffix. Example: dtIn in March 2023 with "CB017" first in order gives "CC018".
+    ''' sets the next suffix, unless dtIn's prefix already has a higher one, which then does. Example:
+    ''' dtIn in March 2023 with "CB017" first in order gives "CC018".
     ''' Connection and conversion errors reach the caller.
     ''' </summary>
     Public Shared Function GetNewContractNumber(ByVal dl As clsDatabaseLogon, ByVal dtIn As Date) As String
@@ -2028,6 +2029,11 @@ ContractShipped:
         Else
             intThisNumber = 0 'Start of series; use '001' ...
         End If
+        ' A backdated contract can leave higher suffixes under dtIn's prefix than in the first
+        ' row, so the suffix also goes above those, or the number would exist already.
+        For Each drPrefix As DataRow In dsLookup.Tables(0).Rows
+            If Microsoft.VisualBasic.Left(CStr(drPrefix("ContractNumber")), 2) = strContractNumber Then intThisNumber = Math.Max(intThisNumber, CInt(Val(Microsoft.VisualBasic.Right(CStr(drPrefix("ContractNumber")), 3))))
+        Next
         ' After 999 the suffix wraps to 001. Whether that number already exists is not checked
         ' here.
         If intThisNumber < 999 Then
@@ -2485,7 +2491,7 @@ ContractShipped:
 
     ''' <summary>
     ''' "S" returns the customer ID and any other value returns the supplier ID. The result is 0
-    ''' when the contract is not found.
+    ''' when the contract is not found or has no such company.
     ''' </summary>
     Public Shared Function GetCompanyID(ByVal dl As clsDatabaseLogon, ByVal strContract As String, ByVal strSP As String) As Integer
 
@@ -2520,7 +2526,7 @@ ContractShipped:
         ' Check that record was retrieved                
         If dsLookup.Tables(0).Rows.Count > 0 Then
             Dim drRecord As DataRow = dsLookup.Tables(0).Rows(0)
-            intResult = CType(drRecord.Item(0), Integer)
+            If drRecord.IsNull(0) = False Then intResult = CType(drRecord.Item(0), Integer)
         End If
         ' Tidy up
         objDataAdapter = Nothing

@@ -198,6 +198,17 @@ Public Class ContractTests
         Finally
             DropContracts("ZZK8999", "CC998", "CC999")
         End Try
+
+        ' A backdated contract took the next suffix under an earlier prefix: a further contract
+        ' of that period goes above it instead of repeating its number.
+        Try
+            NewHeader("ZL018")
+            NewHeader("ZK019")
+            Assert.Equal("ZK020", clsSTAContractHeader.GetNewContractNumber(mdl, #11/15/2046#))
+            Assert.Equal("ZL019", clsSTAContractHeader.GetNewContractNumber(mdl, #12/15/2046#))
+        Finally
+            DropContracts("ZL018", "ZK019")
+        End Try
     End Sub
 
     <Fact>
@@ -476,6 +487,9 @@ Public Class ContractTests
         Assert.Equal(intCust, clsSTAContractHeader.GetCompanyID(mdl, C, "S"))
         Assert.Equal(intSupp, clsSTAContractHeader.GetCompanyID(mdl, C, "P"))
         Assert.Equal(0, clsSTAContractHeader.GetCompanyID(mdl, "0K9999", "S"))
+        ' A contract saved with no supplier stores NULL, which reads as 0.
+        NewHeader("0K9002", "NC", 0, intCust)
+        Assert.Equal(0, clsSTAContractHeader.GetCompanyID(mdl, "0K9002", "P"))
     End Sub
 
     <Fact>
