@@ -84,7 +84,7 @@ Public Class clsStock
     ''' <summary>
     ''' Creates one stock transaction per delivered subitem of the document and then recalculates
     ''' the stock balance. Returns True once every row has saved, including when the document has no
-    ''' rows. On failure, strError holds the message.
+    ''' rows. On failure, strError holds the message and the transactions saved so far are deleted.
     ''' </summary>
     Public Shared Function CreateStockTransactions(ByVal dl As clsDatabaseLogon, ByRef strError As String, ByVal strDocumentNo As String, ByVal strSublocation As String, ByVal dtTransactionDate As Date, ByVal strYeacode As String, ByVal strPeriod As String, ByVal strTransactionType As String, ByVal strRevereseTransaction As String, ByVal strColdstoreTransaction As String, Optional ByVal strBatchNo As String = "", Optional strWareHouseReference As String = "") As Boolean
 
@@ -97,6 +97,7 @@ Public Class clsStock
         Dim objConn As New SqlConnection
         objConn.ConnectionString = dl.ConnectString
         objConn.Open()
+        Dim lstSaved As New List(Of clsSTAStockTransaction)
 
         Try
 
@@ -226,13 +227,13 @@ Public Class clsStock
                 objsta.ColdstoreTransaction = objDR("COLDSTORE_TRANSACTION")
 
                 ' Save returns 0 on failure. The loop stops at the first failing row and returns
-                ' False, and rows saved before it remain.
+                ' False, and rows saved before it are removed again below.
                 If objsta.Save() = 0 Then
                     strError = objsta.ErrorMessage
                     objsta = Nothing
                     Exit Try
                 Else
-                    objsta = Nothing
+                    lstSaved.Add(objsta)
                 End If
 
                 ' The balance for the whole contract and document is recalculated after every row.
@@ -253,6 +254,13 @@ Public Class clsStock
             strError = objException.Message
         End Try
         objConn.Close()
+        ' On failure the caller unauthorises the document, so no transaction of it may stay.
+        If Not CreateStockTransactions And lstSaved.Count > 0 Then
+            For Each objSaved As clsSTAStockTransaction In lstSaved
+                objSaved.Delete()
+            Next
+            UpdateSTAStockBalance("", dl, lstSaved(0).ContractNo, strDocumentNo, lstSaved(0).DocumentType)
+        End If
         Return CreateStockTransactions
 
     End Function

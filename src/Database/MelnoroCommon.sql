@@ -528,9 +528,10 @@ CREATE TABLE PCSDBA.STA_SYSTEM_SETTINGS (
 )
 GO
 
--- Recomputes the stock balance of every (company, contract, item, count, location) that the
--- document's transactions touch, as the sum of all the contract's transactions for that key.
--- clsStock runs it after each transaction it saves, so it sets totals rather than adding to them.
+-- Recomputes the contract's stock balance of every (company, contract, item, count, location) as the
+-- sum of the contract's transactions for that key; a key left without transactions has no balance.
+-- clsStock runs it after each transaction it saves, and after removing them again on a failure, so it
+-- sets totals rather than adding to them. The document arguments are taken but not needed for that.
 CREATE PROCEDURE PCSDBA.usp_STA_CalcStockBalance
     @as_contract_no NVARCHAR(50),
     @as_document_no NVARCHAR(50),
@@ -541,30 +542,12 @@ BEGIN
     DELETE FROM PCSDBA.STA_STOCK_BALANCE
     WHERE COMPANY = @as_company
     AND CONTRACT_NO = @as_contract_no
-    AND EXISTS (SELECT 1
-        FROM PCSDBA.STA_STOCK_TRANSACTIONS T
-        WHERE T.COMPANY = @as_company
-        AND T.CONTRACT_NO = @as_contract_no
-        AND T.DOCUMENT_NO = @as_document_no
-        AND T.DOCUMENT_TYPE = @as_document_type
-        AND T.ITEM_ID = PCSDBA.STA_STOCK_BALANCE.ITEM_ID
-        AND T.ITEM_COUNT = PCSDBA.STA_STOCK_BALANCE.ITEM_COUNT
-        AND T.STOCK_LOCATION = PCSDBA.STA_STOCK_BALANCE.STOCK_LOCATION)
 
     INSERT INTO PCSDBA.STA_STOCK_BALANCE (COMPANY, CONTRACT_NO, ITEM_ID, ITEM_COUNT, STOCK_LOCATION, QUANTITY)
     SELECT S.COMPANY, S.CONTRACT_NO, S.ITEM_ID, S.ITEM_COUNT, S.STOCK_LOCATION, SUM(S.QUANTITY)
     FROM PCSDBA.STA_STOCK_TRANSACTIONS S
     WHERE S.COMPANY = @as_company
     AND S.CONTRACT_NO = @as_contract_no
-    AND EXISTS (SELECT 1
-        FROM PCSDBA.STA_STOCK_TRANSACTIONS T
-        WHERE T.COMPANY = S.COMPANY
-        AND T.CONTRACT_NO = S.CONTRACT_NO
-        AND T.DOCUMENT_NO = @as_document_no
-        AND T.DOCUMENT_TYPE = @as_document_type
-        AND T.ITEM_ID = S.ITEM_ID
-        AND T.ITEM_COUNT = S.ITEM_COUNT
-        AND T.STOCK_LOCATION = S.STOCK_LOCATION)
     GROUP BY S.COMPANY, S.CONTRACT_NO, S.ITEM_ID, S.ITEM_COUNT, S.STOCK_LOCATION
 END
 GO

@@ -74,6 +74,11 @@ Public Class InvoiceStockTests
         Assert.Equal(0, c3.ColdStore)
         Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM PCSDBA.STA_CONTAINERS WHERE ContractNumber = @p0", strContract)))
 
+        ' the object reused for a container without those details keeps none of the first one's
+        c2.ContainerID = NewContainer("MSKU7654321", strContract).Save()
+        Assert.True(c2.RetrieveFromNumbersOrID(True))
+        Assert.Equal({Nothing, "0", "0"}, {c2.Bol, CStr(c2.InsValue), CStr(c2.Etd.Ticks)})
+
         Assert.Equal(1, c3.Delete())
         Dim c4 As New clsSTAContainer
         c4.ConnectString = mdl.ConnectString
@@ -459,6 +464,16 @@ Public Class InvoiceStockTests
             Assert.Contains("StockLocation", da.Seen(2))
             Assert.Contains("Could not authorise the outbound shipment", da.Seen(3))
         End Using
+
+        ' the last sub-item cannot be posted: the three posted before it are removed again
+        Sql("UPDATE DSDBA.DOCUMENTS SET STATUS = 'UA' WHERE DOCUMENT_NO = @p0", strDoc)
+        Sql("UPDATE PCSDBA.D_DOCUMENT_SUBITEMS SET DELIVERED_QUANTITY = NULL WHERE DOCUMENT_NO = @p0 AND ITEM_ID = 'HAKE'", strDoc)
+        Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
+            Assert.False(clsStock.AuthoriseShipmentDetails(mdl, "DE", strDoc, "COLD1", #4/2/2092#))
+            Assert.Contains("Could not create transactions for the outbound shipment:", da.Seen.Single())
+        End Using
+        Assert.Equal("UA", CStr(Sql("SELECT STATUS FROM DSDBA.DOCUMENTS WHERE DOCUMENT_NO = @p0", strDoc)))
+        Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM PCSDBA.STA_STOCK_BALANCE WHERE CONTRACT_NO = @p0", strContract)))
         Assert.Equal(0, StockRows(strDoc).Rows.Count)
         Assert.False(clsLookups.DocumentHasStockTransactions(mdl, "SFDS", strContract))
     End Sub
