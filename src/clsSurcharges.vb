@@ -280,6 +280,10 @@ Partial Public Class clsSurcharges
                         End If
                         dl = Nothing
                     Next
+                Else
+                    ' No single contract row (e.g. no customer or shipping terms): nothing is
+                    ' created, and the caller explains what the contract lacks.
+                    Exit Try
                 End If
             End If
 
@@ -961,7 +965,9 @@ ExitSub:
 
                                 Case "MARI", "USMARI"
                                     If Not drInvoiceHeader.IsNull("CustomerShippingTerm") Then
-                                        If drInvoiceHeader("CustomerShippingTerm") = "CIF" Or Left(drInvoiceHeader("CustomerShippingTerm"), 1) = "D" Then
+                                        ' A positive percentage is charged once, on the insert value below, as the
+                                        ' ungrouped calculation's later assignment does.
+                                        If (drInvoiceHeader("CustomerShippingTerm") = "CIF" Or Left(drInvoiceHeader("CustomerShippingTerm"), 1) = "D") And drContractSurcharge("SURCHARGE_PERCENTAGE") <= 0 Then
                                             dblOutlayValue += Math.Round((dblInsuranceValue * drContractSurcharge("SURCHARGE_PERCENTAGE")) / 100, 2)
                                         End If
                                     End If

@@ -484,7 +484,8 @@ Public Class ucSurcharges
     ''' Writes each grid row back to the database, one record at a time, with no transaction. In
     ''' P&amp;L mode every row becomes an actual surcharge. Otherwise only Contract, Invoice and
     ''' Recharge rows are saved. True only means the loop finished: failures on single rows are
-    ''' reported by message box, not by the return value.
+    ''' reported by message box, not by the return value. An error that stops the loop is shown and
+    ''' gives False.
     ''' </summary>
     Public Function SaveSurcharges() As Boolean
         SaveSurcharges = False
@@ -727,6 +728,8 @@ Public Class ucSurcharges
 
             SaveSurcharges = True
         Catch ex As Exception
+            ' Rows after the failing one stay unsaved, so the user is told.
+            MessageBox.Show("An Error occurred saving the surcharges:" & vbNewLine & ex.Message, Me.mdl.AppAndVersion(2), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Function

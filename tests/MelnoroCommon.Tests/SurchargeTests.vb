@@ -193,6 +193,12 @@ Public Class SurchargeTests
         Assert.Equal("BANKF:0:15|CRED:0.75:0|LOC:0.75:0|USMARI:0.3:0", Rows(strSql, strUSA))
         Assert.True(s.ContractSurchargesExist(True))
 
+        ' No customer: nothing can be worked out, and the caller is told so.
+        Dim strNoCustomer As String = Contract("UK", "CIF")
+        Scalar("UPDATE PCSDBA.STA_CONTRACT_HEADERS SET CustomerID = NULL WHERE ContractNumber = @p0", strNoCustomer)
+        Assert.False(Surcharges(strNoCustomer).CreateContractSurcharges())
+        Assert.Equal("", Rows(strSql, strNoCustomer))
+
         ' Rows without a value count only when asked for; deletion clears the contract's rows alone.
         Dim strZero As String = Contract("UK", "FOB")
         ContractSurcharge(strZero, "LEV", 0, Nothing)
@@ -330,6 +336,20 @@ Public Class SurchargeTests
             Scalar("DELETE FROM SQSDBA.M_CURRENCY WHERE CURRENCY = 'XIN'")
         End Try
 
+        ' Contract 3 (CIF): marine insurance in a group, 0.5% of the container's insured value 6000, charged once.
+        Dim strContract3 As String = Contract("Ruritania", "CIF")
+        Dim strInvoice3 As String = Invoice(strContract3)
+        Dim intContainer As Integer = NewId("PCSDBA.STA_CONTAINERS", "ContainerID", "ContainerNumber, ContractNumber, Special, InsValue", "CONT1", strContract3, 0, 6000)
+        Scalar("UPDATE PCSDBA.STA_INVOICES SET ContainerID = @p0 WHERE InvoiceNumber = @p1", intContainer, strInvoice3)
+        ContractSurcharge(strContract3, "MARI", 0.5, 0)
+        Scalar("INSERT INTO PCSDBA.D_SURCHARGE_GROUPS (COMPANY, SURCHARGE_GROUP_CODE, SURCHARGE_CODE) VALUES ('SEA', 'GMAR', 'MARI')")
+        Try
+            Assert.True(Surcharges(strContract3, strInvoice3).CalculatePandLData(False, blnApplied))
+            Assert.Equal("GMAR:30", Rows(strSql.Replace("ORDER BY", "AND SURCHARGE_CODE = 'GMAR' ORDER BY"), strContract3))
+        Finally
+            Scalar("DELETE FROM PCSDBA.D_SURCHARGE_GROUPS WHERE SURCHARGE_GROUP_CODE = 'GMAR'")
+        End Try
+
         ' An invoice without its document: the P&L stops with a message.
         Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
             Assert.False(Surcharges(strContract, "SFSI0").CalculatePandLData(False, blnApplied))
@@ -455,6 +475,13 @@ Public Class SurchargeTests
                 Assert.Contains("CUP is zero value. Delete it?", da.Seen.Single())
             End Using
             Assert.Equal("CREDI:3:0|SUP:0:50", Rows(strSql, strInvoice))
+
+            ' A purchase invoice number does not convert: the save stops and says so.
+            uc.InvoiceNo = "PF000123SL01"
+            Using da As New DialogAnswerer(DialogAnswerer.Click("OK"))
+                Assert.False(uc.SaveSurcharges())
+                Assert.Contains("An Error occurred saving the surcharges", da.Seen.Single())
+            End Using
 
             ' The grid menu deletes the current row's surcharge and reloads.
             uc = Control(frm, "Invoice", strContract, strInvoice, False)
