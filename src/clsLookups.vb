@@ -2639,7 +2639,7 @@ Public Class clsLookups
     ''' <summary>
     ''' Reads the next number for a document label from DSDBA.DOCUMENT_RANGES without reserving it.
     ''' SetNextDocumentNumber has to be called to move the sequence on. The result is the label
-    ''' followed by the number, or "" when the range is used up or the lookup fails.
+    ''' followed by the number, or "" when the label's ranges are used up or the lookup fails.
     ''' </summary>
     Public Shared Function GetNextPExDocumentNo(ByVal dl As clsDatabaseLogon, _
                                                 ByVal strDocumentLabel As String) As String
@@ -2659,7 +2659,10 @@ Public Class clsLookups
             strSQL = strSQL & " START_RANGE," & vbCrLf
             strSQL = strSQL & " END_RANGE" & vbCrLf
             strSQL = strSQL & " FROM DSDBA.DOCUMENT_RANGES" & vbCrLf
-            strSQL = strSQL & " WHERE DOCUMENT_LABEL = @DocumentLabel"
+            strSQL = strSQL & " WHERE DOCUMENT_LABEL = @DocumentLabel" & vbCrLf
+            ' The same range that SetNextDocumentNumber advances: the first not used up.
+            strSQL = strSQL & " AND DOCUMENT_NO_SEQ < END_RANGE" & vbCrLf
+            strSQL = strSQL & " ORDER BY START_RANGE"
 
             Dim objcommand As New System.Data.SqlClient.SqlCommand(strSQL, objConnection)
             AddStringParameter(objcommand, "@DocumentLabel", strDocumentLabel)
@@ -2672,8 +2675,8 @@ Public Class clsLookups
             ' Get the data...
             daLookup.Fill(dsLookup, "NextSeq")
 
-            ' A label with no range row makes Rows(0) throw. The Catch then leaves the number at
-            ' -1, so "" is returned.
+            ' A label with no range row left makes Rows(0) throw. The Catch then leaves the number
+            ' at -1, so "" is returned.
             Dim drLookup As System.Data.DataRow = dsLookup.Tables(0).Rows(0)
             ' Worked example with START_RANGE 1000 and END_RANGE 1999. DOCUMENT_NO_SEQ 0 gives
             ' 1000 and 1005 gives 1006, so label SFDS would return SFDS1006. 1999 gives nothing,
@@ -2707,7 +2710,8 @@ Public Class clsLookups
 
     ''' <summary>
     ''' Adds one to DOCUMENT_NO_SEQ on the first range for the label that is not yet used up, lowest
-    ''' START_RANGE first. It returns True only when exactly one row was written.
+    ''' START_RANGE first; a sequence of 0 becomes START_RANGE. It returns True only when exactly one
+    ''' row was written.
     ''' </summary>
     Public Shared Function SetNextDocumentNumber(ByVal dl As clsDatabaseLogon, _
                                                  ByVal strDocumentLabel As String) As Boolean
@@ -2760,6 +2764,8 @@ Public Class clsLookups
 
                 ' Set values on row...
                 longValue = drLookup("DOCUMENT_NO_SEQ")
+                ' A range not used yet hands out its start first, as GetNextPExDocumentNo reads it.
+                If longValue = 0 Then longValue = drLookup("START_RANGE") - 1
                 longValue = longValue + 1
                 drLookup("DOCUMENT_NO_SEQ") = longValue
                 ' Update returns the number of rows changed, so 1 means the increment was stored.

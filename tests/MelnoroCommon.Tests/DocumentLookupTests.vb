@@ -306,6 +306,11 @@ Public Class DocumentLookupTests
         Assert.Equal("", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
         Assert.False(clsLookups.SetNextDocumentNumber(mdl, strLabel))
         Assert.Equal("", clsLookups.GetNextPExDocumentNo(mdl, "NONE"))
+        ' A further range, not used yet, is read and advanced from its start.
+        Sql("INSERT INTO DSDBA.DOCUMENT_RANGES (DOCUMENT_LABEL, START_RANGE, END_RANGE, DOCUMENT_NO_SEQ) VALUES (@p0, 5000, 5999, 0)", strLabel)
+        Assert.Equal(strLabel & "5000", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
+        Assert.True(clsLookups.SetNextDocumentNumber(mdl, strLabel))
+        Assert.Equal(strLabel & "5001", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
         ' A fresh range starts at its start.
         Sql("UPDATE DSDBA.DOCUMENT_RANGES SET DOCUMENT_NO_SEQ = 0 WHERE DOCUMENT_LABEL = @p0", strLabel)
         Assert.Equal(strLabel & "1000", clsLookups.GetNextPExDocumentNo(mdl, strLabel))
