@@ -2469,7 +2469,8 @@ ContractShipped:
                 ' Check that record was retrieved 
                 If dsLookup.Tables(0).Rows.Count > 0 Then
                     drRecord = dsLookup.Tables(0).Rows(0)
-                    If drRecord.Item(0) > 0 Then
+                    ' A rate saved as 0 is stored as NULL, which is no positive rate either.
+                    If Not drRecord.IsNull(0) AndAlso drRecord.Item(0) > 0 Then
                         dblResult = CType(drRecord.Item(0), Double)
                     End If
                 End If

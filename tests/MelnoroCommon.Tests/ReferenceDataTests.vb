@@ -441,6 +441,10 @@ Public Class ReferenceDataTests
         Assert.Equal(1.6, clsSTAContractHeader.GetContractExchangeRate(mdl, "R7B9A", "R7I1"))
         Assert.Equal(1.1, clsSTAContractHeader.GetContractExchangeRate(mdl, "R7B9A", "R7I2"))
         Assert.Equal(1.0, clsSTAContractHeader.GetContractExchangeRate(mdl, "R7B9A", "R7I9"))
+        ' The first detail's rate was saved as 0, i.e. NULL: no positive rate, so 1.
+        Exec("INSERT INTO PCSDBA.STA_INVOICE_PROFIT_DATA (ContractNumber, InvoiceNumber, InvoiceValueGoods, InvoiceValueTotal, ExchangeRate," &
+             " SupplierPaidValue, InAspic, CustomerCreditTotal, SupplierDebitTotal, EstimateApplied) VALUES ('R7B9C', 'R7I3', 0, 0, 0, 0, 0, 0, 0, 0)")
+        Assert.Equal(1.0, clsSTAContractHeader.GetContractExchangeRate(mdl, "R7B9C", "R7I3"))
 
         ' Contract currency: the live SO's (or PO's) currency or its title, else the customer's (supplier's) company code without "SEA_".
         Dim intCustomer As Integer = NewCompany("R7 Buyer B9")
